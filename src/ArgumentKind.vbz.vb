@@ -12,4 +12,5 @@ Public Enum ArgumentKind As Short
    Print = 7
    [RaiseEvent] = 8
    CompilerDirective = 9
+   Expression = 10
 End Enum

@@ -6,4 +6,6 @@ Public Enum ClassRenderMode
    ClassAndInterface = 1
    [Interface] = 2
    [Module] = 3
+   Skeleton = 4
+   CallBackDelegate = 5
 End Enum

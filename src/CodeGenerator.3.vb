@@ -198,7 +198,7 @@ Partial Public Class CodeGenerator
         If methodSymb.Kind <> SymbolKind.Sub Then
             methCall = "Return " & methCall
         End If
-        Dim warningMsg As String = GetRemarkText(Nothing, VB6WarningID.HasFixedArgs, 0, methodSymb.Name)
+        Dim warningMsg As String = VBWarning.GetRemarkText(Nothing, VB6WarningID.HasFixedArgs, 0, methodSymb.Name)
         Dim newBody As String = FormatCode("§0§n§t§1§n§tTry§n§t§t§2§n§tFinally§n§t§t§3§n§tEnd Try§nEnd §4§n§n",
                                            newSignature, dimStat, methCall, assignStat, methodSymb.Kind)
         ' The wrapper and its warning go before the original method, which stays unchanged.

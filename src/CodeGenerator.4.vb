@@ -199,7 +199,7 @@ Partial Public Class CodeGenerator
                 Try
                     Dim symbol As VBSymbol = _projectItem.FindSymbol(_projectItem.DataFieldProperty)
                     If Not symbol Is Nothing Then _
-                        convertSymbolType = ConvertSymbolType(symbol)
+                        convertSymbolType = Me.ConvertSymbolType(symbol)
                 Catch ex As Exception
 
                 End Try
@@ -293,7 +293,7 @@ Partial Public Class CodeGenerator
         If _projectItem.IsMtsClass Then
             If hasObjectControlInterface Then EmitCode(VBWarning.GetRemarkText(symbol, VB6WarningID.RemovingObjectControlMethods, 0))
         End If
-        EmitCode(GenerateDescriptionText())
+        EmitCode(GenerateDescriptionText(""))
         EmitCode(GenerateCustomAttributes(symbol))
 
         If publicClass Then
@@ -484,7 +484,7 @@ Partial Public Class CodeGenerator
         Dim boundary As String
 
         If symbol.TestModifiers(SymbolModifiers.UseZeroLBound) OrElse symbol.TestModifiers(SymbolModifiers.UseShiftedBounds) Then
-            boundary = ConvertIndices(symbol)
+            boundary = ConvertIndices(symbol, False)
             ' add the lower bound
             boundary = "0, " & boundary.Replace(",", ",0 ,")
         Else

@@ -508,7 +508,7 @@ Partial Public Class CodeGenerator
         If symb.IsVariant OrElse symb.TestModifiers(SymbolModifiers.MissingAs) Then
             ' The value is evaluated to choose a concrete type name for an untyped or Variant
             ' constant.
-            Dim o As Object = VBArgument.Evaluate(symb.Value.ToString, _projectItem, ArgumentKind.Value, False)
+            Dim o As Object = VBArgument.Evaluate(symb.Value.ToString, _projectItem, ArgumentKind.Scalar, False)
             symb.TypeSymbol = Nothing
             symb.TypeName = ParseHelpers.GetConstantTypeName(o, False)
 
@@ -518,7 +518,7 @@ Partial Public Class CodeGenerator
             ' then quoted again as a plain String.
             symb.Value = TranslateHelpers.EmbedInQuotes(VB6FixedString.Truncate(stringValue, CInt(symb.FixedStringSize), " "c), False)
             symb.TypeName = "String"
-            symb.TypeSymbol = VB6String
+            symb.TypeSymbol = VBSymbols.VB6String
         End If
 
     End Sub

@@ -33,7 +33,7 @@ Partial Public Class CodeGenerator
 
         ' Obtém true se a propriedade threadsafe estiver definida e for
         ' apropriado implementar o campo como sincronizado
-        Dim syncThreadField As Boolean = _projectItem.Kind = ProjectItemKind.BasClass AndAlso
+        Dim syncThreadField As Boolean = _projectItem.Kind = ProjectItemKind.Class AndAlso
                                          symbol.GetBooleanPragma("threadsafe", False)
 
         ' Prevê aviso se a variável estática estiver dentro de um procedimento sincronizado

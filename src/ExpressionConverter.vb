@@ -171,7 +171,7 @@ Public Class ExpressionConverter
                         argText = "New Font(""Arial"", 8)"
                     End If
                 Case "addressof"
-                    argText = FormatCode("AddressOf §0", ConvertArgument(operandArg, ArgumentKind.Reference))
+                    argText = FormatCode("AddressOf §0", ConvertArgument(operandArg, ArgumentKind.Method))
                     If Not baseSymb.Symbol.IsDeclare Then _codeGenerator.AppendWarning(VB6WarningID.AddressOfNotSupported)
                 Case "+§", "-§"
                     ' in VB6 it can appear after "=", "(" or comparison operators

@@ -65,7 +65,7 @@ Public Class ExpressionParser
         Dim instSymbol As VBSymbol = Nothing
         SyncLock _project.Solution.Locker
             If Not _project.GlobalClasses.TryGetValue(className, instSymbol) Then
-                instSymbol = New VBSymbol(className.Replace("."c, "_"c) + TranslateHelpers.GlobalObjectSuffix, Nothing, _projectItem.Symbol, SymbolKind.Variable, SymbolScope.Shared)
+                instSymbol = New VBSymbol(className.Replace("."c, "_"c) + TranslateHelpers.GlobalObjectSuffix, Nothing, _projectItem.Symbol, SymbolKind.ClassVar, SymbolScope.Public)
                 instSymbol.TypeName = className
                 instSymbol.TypeSymbol = symbol
                 _project.GlobalClasses.Add(className, instSymbol)
@@ -301,9 +301,9 @@ Public Class ExpressionParser
     ''' </summary>
     Private Function CreateLateBoundSymbol(token As String) As VBSymbol
         'Create symbol.
-        Dim symbol As New VBSymbol(token, Nothing, Nothing, SymbolKind.Function, SymbolScope.Global)
+        Dim symbol As New VBSymbol(token, Nothing, Nothing, SymbolKind.Function, SymbolScope.Public)
         symbol.NetType = Types.Object
-        Dim argSymbol As New VBSymbol("lateboundparams§", Nothing, symbol, SymbolKind.Parameter, SymbolScope.Local, SymbolModifiers.ParamArray)
+        Dim argSymbol As New VBSymbol("lateboundparams§", Nothing, symbol, SymbolKind.Parameter, SymbolScope.None, SymbolModifiers.ParamArray)
         argSymbol.TypeName = "Object"
         Return symbol
     End Function
@@ -591,7 +591,7 @@ Public Class ExpressionParser
                             ' An undeclared name with no qualifier becomes an implicitly
                             ' declared local of the current procedure. It is registered as
                             ' static when that procedure is Static.
-                            symbol = New VBSymbol(originalToken, Nothing, _projectItem.PeekSymbol(), SymbolKind.LocalVar, SymbolScope.Local, SymbolModifiers.ImplicitlyDeclared, _projectItem.ImplicitTypes)
+                            symbol = New VBSymbol(originalToken, Nothing, _projectItem.PeekSymbol(), SymbolKind.LocalVar, SymbolScope.None, SymbolModifiers.ImplicitlyDeclared, _projectItem.ImplicitTypes)
                             If _projectItem.PeekSymbol.TestModifiers(SymbolModifiers.Static) Then
                                 _projectItem.RegisterStaticVariable(symbol)
                             End If
@@ -722,9 +722,9 @@ Public Class ExpressionParser
                 End If
                 If memberSymbol Is Nothing AndAlso parentArg.Symbol.SupportsLateBinding Then
                     'No parameterized default Item property, so use the supplied dummy symbol.
-                    memberSymbol = New VBSymbol(prevToken, Nothing, Nothing, SymbolKind.Function, SymbolScope.Global)
+                    memberSymbol = New VBSymbol(prevToken, Nothing, Nothing, SymbolKind.Function, SymbolScope.Public)
                     memberSymbol.TypeName = "Object"
-                    Dim argSymbol As New VBSymbol("dummy§", Nothing, memberSymbol, SymbolKind.Parameter, SymbolScope.Local, SymbolModifiers.ParamArray)
+                    Dim argSymbol As New VBSymbol("dummy§", Nothing, memberSymbol, SymbolKind.Parameter, SymbolScope.None, SymbolModifiers.ParamArray)
                     argSymbol.TypeName = "String"
                 End If
                 MarkAsReferenced(memberSymbol)
@@ -1419,7 +1419,7 @@ ProcessToken:
                     MarkAsReferenced(intfSymbol)
                     'Render the implemented class of the project as an interface too.
                     Dim projItem As VBProjectItem = intfSymbol.GetProjectItem
-                    If projItem IsNot Nothing AndAlso projItem.RenderMode = ClassRenderMode.None Then
+                    If projItem IsNot Nothing AndAlso projItem.RenderMode = ClassRenderMode.Class Then
                         projItem.RenderMode = ClassRenderMode.ClassAndInterface
                     End If
                 End If

@@ -22,6 +22,7 @@ Friend Module Functions
    ''' <summary>
    ''' Imita Choose using um array
    ''' </summary>
+   <Runtime.CompilerServices.Extension>
    Public Function Choose(Of T)(index As Integer, ParamArray values As T()) As T
       ' The index is zero-based, unlike the VB Choose function: Choose(0, a, b) returns a. An
       ' out-of-range index throws.
@@ -173,6 +174,7 @@ Friend Module Functions
 
    End Function
 
+   <Runtime.CompilerServices.Extension>
    Public Function DeleteFromEnd(text As String, numChars As Integer) As String
 
       If text.Length >= numChars Then
@@ -198,13 +200,15 @@ Friend Module Functions
       Return "(" & text & ")"
    End Function
 
+   <Runtime.CompilerServices.Extension>
    Public Function EndsWithAnyOf(text As String, ParamArray values As String()) As Boolean
-      For Each val In values
+      For Each val As String In values
          If text.EndsWith(val, StringComparison.OrdinalIgnoreCase) Then Return True
       Next
       Return False
    End Function
 
+   <Runtime.CompilerServices.Extension>
    Public Function EqualStrings(s1 As String, s2 As String) As Boolean
       Return String.Equals(s1, s2, StringComparison.OrdinalIgnoreCase)
    End Function
@@ -256,6 +260,7 @@ Friend Module Functions
 
    End Function
 
+   <Runtime.CompilerServices.Extension>
    Public Function FixNullString(value As String) As String
       If value Is Nothing Then value = String.Empty
       Return value
@@ -320,6 +325,7 @@ Friend Module Functions
    ''' Returns Nothing when the attribute is absent. A member carrying several instances makes
    ''' Attribute.GetCustomAttribute throw, so use GetCustomAttributes there.
    ''' </summary>
+   <Runtime.CompilerServices.Extension>
    Public Function GetCustomAttribute(Of T As Attribute)(mi As MemberInfo) As T
       If Attribute.IsDefined(mi, GetType(T)) Then Return DirectCast(Attribute.GetCustomAttribute(mi, GetType(T)), T)
       Return Nothing
@@ -398,6 +404,7 @@ Friend Module Functions
                                           Environment.SpecialFolder.ProgramFiles))
    End Function
 
+   <Runtime.CompilerServices.Extension>
    Public Function IsAnyOf(search As String, ParamArray values As String()) As Boolean
       For index As Integer = 0 To values.Length - 1
          If EqualStrings(search, values(index)) Then Return True
@@ -405,6 +412,7 @@ Friend Module Functions
       Return False
    End Function
 
+   <Runtime.CompilerServices.Extension>
    Public Function IsAnyOfChar(search As String, ParamArray values As Char()) As Boolean
       For index As Integer = 0 To values.Length - 1
          If search.Length = 1 AndAlso search(0) = values(index) Then Return True
@@ -507,6 +515,7 @@ Friend Module Functions
       Return FixNullString(text).Split(New String() {vbCrLf}, StringSplitOptions.None)
    End Function
 
+   <Runtime.CompilerServices.Extension>
    Public Function StartsEndsWith(text As String, startText As String, Optional endText As String = Nothing) As Boolean
       If endText Is Nothing Then endText = startText
       ' Case-sensitive. With endText omitted, a single character such as """" satisfies both tests
@@ -515,8 +524,9 @@ Friend Module Functions
              text.EndsWith(endText, StringComparison.Ordinal)
    End Function
 
+   <Runtime.CompilerServices.Extension>
    Public Function StartsWithAnyOf(text As String, ParamArray values As String()) As Boolean
-      For Each val In values
+      For Each val As String In values
          If text.StartsWith(val, StringComparison.OrdinalIgnoreCase) Then Return True
       Next
       Return False

@@ -53,6 +53,8 @@ ByRef lpBuffer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFilePart
 #End Region
 
 #Region "Private Constants, Variables, Arrays"
+    Private Const SYNCHRONIZE As Integer = &H100000
+    Private Const INFINITE As Integer = &HFFFFFFFF
 
     ''' <summary>
     ''' Files currently being expanded, innermost on top; guarded by _lockObject together with the
@@ -133,17 +135,10 @@ ByRef lpBuffer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFilePart
     Public Function CombinePath(ByVal path1 As String, ByVal path2 As String) As String
         Dim result As String = IO.Path.Combine(path1, path2)
 
-        ' add a full path normalization
+        ' add a full path normalization; the "\" of VB6 paths becomes the platform's separator,
+        ' paths with wildcards keep the plain combined form.
         If result.ContainsChar("?"c) = False AndAlso result.ContainsChar("*"c) = False Then
-            Dim buf As String = Space(256)
-            Dim length As Integer = Len(buf)
-            Dim filePart As String = Nothing
-
-            length = GetFullPathName(result, length, buf, filePart)
-
-            ' GetFullPathName returns the number of characters written, so Left drops the space
-            ' padding; paths with wildcards keep the plain combined form.
-            result = Left(buf, length)
+            result = IO.Path.GetFullPath(result.Replace("\"c, IO.Path.DirectorySeparatorChar))
         End If
         Return result
     End Function
@@ -580,6 +575,7 @@ ByRef lpBuffer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFilePart
     ''' A one-character text equal to the delimiter both starts and ends with it, so a lone quote
     ''' counts as delimited.
     ''' </summary>
+    <Runtime.CompilerServices.Extension>
     Public Function IsDelimitedString(ByVal text As String, _
                                       ByVal ParamArray delimiters() As String) As Boolean
         For Each delimiter As String In delimiters

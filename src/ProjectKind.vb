@@ -16,5 +16,6 @@ Public Enum ProjectKind As Short
     ''' Not used - only for backward-compatibility
     ''' </summary>
     Control = 3
+    Unknown = -1
 
 End Enum

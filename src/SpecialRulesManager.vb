@@ -167,7 +167,7 @@ Public Class SpecialRules
             ' falls through and False is returned.
             If EqualStrings(ty.FullName, "ADODB.DataTypeEnum") AndAlso ty.GetField("adDBFileTime") Is Nothing Then
                 ' Add missing constant in ADODB.DataTypeEnum
-                Dim adDBFileTime As New VBSymbol("adDBFileTime", Nothing, symbol, SymbolKind.Field)
+                Dim adDBFileTime As New VBSymbol("adDBFileTime", Nothing, symbol, SymbolKind.EnumItem)
                 adDBFileTime.NetType = Types.Short
                 adDBFileTime.Value = 135 ' 0x0087
                 adDBFileTime.SetModifiers(SymbolModifiers.External)

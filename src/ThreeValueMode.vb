@@ -15,4 +15,5 @@ Public Enum ThreeValueMode
     ''' Value is explicitly forced.
     ''' </summary>
     Force
+    Auto
 End Enum

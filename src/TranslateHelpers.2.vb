@@ -151,6 +151,7 @@ Partial Public Module TranslateHelpers
         Return "[" & token & "]"
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Function EmbedInQuotes(text As String, Optional omitIfEmpty As Boolean = False) As String
         text = text.FixNullString
         ' With omitIfEmpty, empty input yields an empty string rather than "".

@@ -113,10 +113,11 @@ Partial Public Module TranslateHelpers
         End If
 
         Dim relativePath As String = String.Empty
-        If dirPath.EndsWithChar("\"c) Then dirPath = dirPath.Remove(dirPath.Length - 1)
+        If dirPath.EndsWithChar(Path.DirectorySeparatorChar) Then dirPath = dirPath.Remove(dirPath.Length - 1)
         Do
-            If filePath.IndexOf(dirPath & "\"c, StringComparison.CurrentCultureIgnoreCase) = 0 Then
-                Return relativePath & filePath.Substring(dirPath.Length + 1)
+            ' The relative path goes into .vbproj files, so it is written with "\" separators.
+            If filePath.IndexOf(dirPath & Path.DirectorySeparatorChar, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                Return relativePath & filePath.Substring(dirPath.Length + 1).Replace(Path.DirectorySeparatorChar, "\"c)
             End If
             ' Each failed pass climbs one level and adds one "..\". The loop stops at an empty
             ' path or a rooted path of three characters or fewer, such as "C:\", so the root
@@ -135,6 +136,7 @@ Partial Public Module TranslateHelpers
         Return "'"c
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Function GetSBString(sb As StringBuilder) As String
         ' The capacity is trimmed to the current length before the string is built.
         sb.Capacity = sb.Length
@@ -171,8 +173,7 @@ Partial Public Module TranslateHelpers
     End Function
 
     Friend Function GetVBMTAppDataPath() As String
-        Return OutputCode.FormatString("§0\VB Migration Tool",
-            Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData))
+        Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "VB Migration Tool")
     End Function
 
     Public Function GuessProjectItemKind(fileName As String) As ProjectItemKind

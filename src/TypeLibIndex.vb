@@ -119,7 +119,7 @@ Public Class TypeLibIndex
 
     Public Shared Sub SetTlbCachePath(ByVal tlbCachePath As String)
         If String.IsNullOrEmpty(tlbCachePath) Then
-            tlbCachePath = TranslateHelpers.GetVBMTAppDataPath() & "\Interop"
+            tlbCachePath = Path.Combine(TranslateHelpers.GetVBMTAppDataPath(), "Interop")
         End If
 
         ' Relative paths are resolved against the application directory. Changing the path reloads

@@ -3,7 +3,7 @@ Option Infer Off
 Option Strict On
 
 Imports VBLibrary
-Imports VBLibrary.VB6TranslateAttribute
+Imports VBMigration.VBSymbols
 
 <DebuggerDisplay("{Symbol.Name} [{Kind}]")>
 Public Class VBArgument

@@ -11,7 +11,7 @@ Public Class VBCodeMetrics
     Shared Sub New()
         '---- load metric infos
         Dim XmlMetrics As New Xml.XmlDocument
-        XmlMetrics.LoadXml(GetManifestResourceFile("VBMetricInfos.xml"))
+        XmlMetrics.LoadXml(ResourceUtils.GetManifestResourceFile("VBMetricInfos.xml"))
 
         For Each XmlMetric As XmlElement In XmlMetrics.SelectNodes("//metrics/metric")
             Dim Info As New MetricInfo(XmlMetric.GetAttribute("name"),
@@ -28,7 +28,7 @@ Public Class VBCodeMetrics
 
         Me(CodeMetric.ProjectItems) = prj.ProjectItems.Count
 
-        For Each Item In prj.ProjectItems
+        For Each Item As VBProjectItem In prj.ProjectItems
             Select Case Item.Kind
                 Case ProjectItemKind.Module
                     Me(CodeMetric.Modules) += 1

@@ -26,7 +26,7 @@ Public Class VBPragmaInfo : Implements IComparable
     Shared Sub New()
         'Creates a list of valid pragmas
         Dim xDoc As New XmlDocument
-        xDoc.LoadXml(GetManifestResourceFile("VBPragmaInfos.xml"))
+        xDoc.LoadXml(ResourceUtils.GetManifestResourceFile("VBPragmaInfos.xml"))
         For Each elem As XmlElement In xDoc.SelectNodes("//pragmas/pragma")
             Dim pi As New VBPragmaInfo(elem)
             AllPragmas.Add(pi)

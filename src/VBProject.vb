@@ -263,7 +263,7 @@ Public Class VBProject
         End If
 
         'Binary Compatibility contains relative path
-        compatibleEXE32 = Path.Combine(FilePath, compatibleEXE32)
+        compatibleEXE32 = ParseHelpers.CombinePath(FilePath, compatibleEXE32)
         If Not File.Exists(compatibleEXE32) Then
             Exit Sub
         End If
@@ -1763,9 +1763,8 @@ Public Class VBProject
         Dim moduleText As String = PreProcessCode(Me.FileText, True)
         ' split input code in text lines
         Dim items As New List(Of String)
-        ' Lines are split on CRLF only, and blank lines are dropped; a file with bare LF endings
-        ' arrives as a single row.
-        For Each row As String In moduleText.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        ' Lines are split on CRLF or bare LF, and blank lines are dropped.
+        For Each row As String In moduleText.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
             Dim rowMatch As Match = re.Match(row)
             ' skip everything starting from the first section (such as [MS Transaction Server])
             If rowMatch.Groups("section").Success Then Exit For
@@ -2106,7 +2105,7 @@ Public Class VBProject
             Case "adddatafile"
                 ' This pragma must be processed when generating code
                 If codeGenerationStep Then
-                    Dim filePattern As String = pragma.Arguments(0)
+                    Dim filePattern As String = pragma.Arguments(0).Replace("\"c, Path.DirectorySeparatorChar)
                     ' paths must be relative
                     If Path.IsPathRooted(filePattern) Then
                         Solution.LogException(ParserMessageCategory.PragmaError, My.Resources.Resources.PragmaPathArgumentCannotBeAbsolute, "adddatafile", filePattern)

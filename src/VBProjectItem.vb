@@ -741,7 +741,7 @@ Public Class VBProjectItem
         ' item of kind None to reach here.
         If symbolsList.Count = 0 Then
             ' No inner coding: skip globals only if it already existed
-            If insertAppTrace AndAlso Me.Kind = ProjectItemKind.None Then
+            If insertAppTrace AndAlso Me.Kind = ProjectItemKind.Module Then
                 Me.FileText &= glbCode
                 insertAppTrace = False
             End If
@@ -821,7 +821,7 @@ Public Class VBProjectItem
                 ' is therefore placed before it, and only once per project because insertAppTrace
                 ' is cleared through ByRef.
                 If symbIndex < 0 Then
-                    If insertAppTrace AndAlso Me.Kind = ProjectItemKind.None Then
+                    If insertAppTrace AndAlso Me.Kind = ProjectItemKind.Module Then
                         builder.Insert(delta - argsDelta + Me.Statements(statIndex).StartIndex, glbCode)
                         insertAppTrace = False
                     End If
@@ -860,7 +860,7 @@ Public Class VBProjectItem
         If pragma.IsValid Then
             ' Apply rules
             Select Case pragma.SyntaxInfo.Behavior
-                Case PragmaBehavior.IgnoredInConversion
+                Case PragmaBehavior.DoNothing
                     Return pragma
                 Case PragmaBehavior.AssociateAtParsing
                     If generationStep Then Return pragma

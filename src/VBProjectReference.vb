@@ -216,7 +216,7 @@ Public Class VBProjectReference
         For Each prj In _solution.Projects
             ' This skips the owning project so a reference never points back at itself.
             If prj Is Project Then Continue For
-            If prj.Kind = VBProject.KindOfProject.Unknown Then Continue For
+            If prj.Kind = ProjectKind.Unknown Then Continue For
             'compare the project output file
             If prj.OutputExeFile = FileName Then
                 Kind = ProjectReferenceKind.Project
@@ -622,7 +622,7 @@ Public Class VBProjectReference
         AdjustTypelibReferences()
 
         'The main symbol for this reference
-        Symbol = New VBSymbol(Name, Nothing, Project.Symbol, SymbolKind.ProjectReference)
+        Symbol = New VBSymbol(Name, Nothing, Project.Symbol, SymbolKind.PrjReference)
         Symbol.Value = Me
 
         If Kind = ProjectReferenceKind.VBLibrary Then

@@ -121,8 +121,8 @@ Public Class VBSolution
     Public Function CompileSolution(projectName As String,
                                     Optional ByRef compiledProjects As Integer = 0,
                                     Optional ByRef failedProjects As Integer = 0,
-                                    Optional errorCount As Integer = 0,
-                                    Optional warningCount As Integer = 0) As CompileError()
+                                    Optional ByRef errorCount As Integer = 0,
+                                    Optional ByRef warningCount As Integer = 0) As CompileError()
 
         If FindVisualStudioPath().Length = 0 Then Throw New Exception("Não foi possível executar o Microsoft Visual Studio")
 
@@ -139,7 +139,7 @@ Public Class VBSolution
         End If
         args = String.Format(args, OutputFile, logFilePath)
         ' This blocks until the process exits, so the log is complete before it is read.
-        System.Diagnostics.Process.Start(New ProcessStartInfo(FileName, args) With {.CreateNoWindow = True}).WaitForExit()
+        System.Diagnostics.Process.Start(New ProcessStartInfo(FindVisualStudioPath(), args) With {.CreateNoWindow = True}).WaitForExit()
 
         ' Log da compilação:
         Dim regexCompileErrors As New Regex("^(\d+>)?(?<location>.*?)\s:\s((?<error>error)|(?<warning>warning))\s.*?:\s(?<description>.*?)$", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
@@ -260,7 +260,7 @@ Public Class VBSolution
     End Sub
 
     Private Function GenerateSolutionFile() As String
-        Dim fileText = GetManifestResourceFile("Solution.sln.txt")
+        Dim fileText = ResourceUtils.GetManifestResourceFile("Solution.sln.txt")
 
         Dim projectList As String = String.Empty
         Dim projectConfig As String = String.Empty
@@ -293,12 +293,13 @@ Public Class VBSolution
         '                       {3CA9BA2D-6FC9-43CB-B6EA-BE26257F72DC}.Release|Any CPU.Build.0 = Release|Any CPU
         '               EndGlobalSection
         '       EndGlobal
-        Dim outputPrjPath = Path.GetDirectoryName(OutputFile) & "\"
+        Dim outputPrjPath = Path.GetDirectoryName(OutputFile) & Path.DirectorySeparatorChar
         For Each prj In Projects
             Dim prjFileName = prj.OutputProjectFile
             ' Path must be relative or file will be deleted after conversion
-            If (Path.GetDirectoryName(prjFileName) & "\").StartsWith(outputPrjPath, StringComparison.Ordinal) Then
-                prjFileName = prjFileName.Substring(outputPrjPath.Length)
+            ' The .sln is read by Visual Studio, so the relative path is written with "\".
+            If (Path.GetDirectoryName(prjFileName) & Path.DirectorySeparatorChar).StartsWith(outputPrjPath, StringComparison.Ordinal) Then
+                prjFileName = prjFileName.Substring(outputPrjPath.Length).Replace(Path.DirectorySeparatorChar, "\"c)
             End If
             ' The §0 to §3 markers take the arguments in order, and each project contributes one
             ' Project/EndProject pair.
@@ -458,7 +459,7 @@ Public Class VBSolution
         FileText = ReadTextFile(FileName, True)
         ExtenderManager.Notify(OperationType.SolutionRead, Me, Nothing, Nothing, Nothing, Nothing, Nothing)
         ' Blank lines are dropped, so the group header must be the first non-empty line.
-        Dim fileLines = FileText.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim fileLines = FileText.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         If EqualStrings(fileLines(0), "VBGROUP 5.0") Then
             ' - load the text of each project, add them to the solution
             For lineIndex = 1 To fileLines.Length - 1
@@ -580,7 +581,7 @@ Public Class VBSolution
             somethingChanged = False
             For Each prj In Projects
                 For Each prjItem In prj.ProjectItems
-                    If prjItem.Kind = ProjectItemKind.None Then Continue For
+                    If prjItem.Kind = ProjectItemKind.Module Then Continue For
                     Dim itemSymbol = prjItem.Symbol
                     If Not itemSymbol.TestModifiers(SymbolModifiers.Disposable) AndAlso itemSymbol.RequiresVariablesCleanUp Then
                         itemSymbol.SetModifiers(SymbolModifiers.Disposable)

@@ -10,59 +10,59 @@ Public NotInheritable Class VBSymbols
    ''' <summary>
    ''' Any maps to Object, like Variant, Object and IUnknown.
    ''' </summary>
-   Friend Shared ReadOnly VB6Any As New VBSymbol("Any", SymbolKind.DataType, GetType(Object))
+   Friend Shared ReadOnly VB6Any As New VBSymbol("Any", SymbolKind.PrimitiveType, GetType(Object))
    ''' <summary>
    ''' Indicates a variable holding logical values (in VB.NET: boolean).
    ''' </summary>
-   Friend Shared ReadOnly VB6Boolean As New VBSymbol("Boolean", SymbolKind.DataType, GetType(Boolean))
+   Friend Shared ReadOnly VB6Boolean As New VBSymbol("Boolean", SymbolKind.PrimitiveType, GetType(Boolean))
    ''' <summary>
    ''' Indicates a variable holding a small integral value (in VB.NET: byte).
    ''' </summary>
-   Friend Shared ReadOnly VB6Byte As New VBSymbol("Byte", SymbolKind.DataType, GetType(Byte))
+   Friend Shared ReadOnly VB6Byte As New VBSymbol("Byte", SymbolKind.PrimitiveType, GetType(Byte))
    ''' <summary>
    ''' Indicates a variable holding fixed point values (in VB.NET: decimal).
    ''' </summary>
-   Friend Shared ReadOnly VB6Currency As New VBSymbol("Currency", SymbolKind.DataType, GetType(Decimal))
+   Friend Shared ReadOnly VB6Currency As New VBSymbol("Currency", SymbolKind.PrimitiveType, GetType(Decimal))
    ''' <summary>
    ''' Indicates a variable holding date or time values (in VB.NET: datetime).
    ''' </summary>
-   Friend Shared ReadOnly VB6Date As New VBSymbol("Date", SymbolKind.DataType, GetType(Date))
+   Friend Shared ReadOnly VB6Date As New VBSymbol("Date", SymbolKind.PrimitiveType, GetType(Date))
    ''' <summary>
    ''' Indicates a variable holding double-precision floating point values (in VB.NET: Double).
    ''' </summary>
-   Friend Shared ReadOnly VB6Double As New VBSymbol("Double", SymbolKind.DataType, GetType(Double))
+   Friend Shared ReadOnly VB6Double As New VBSymbol("Double", SymbolKind.PrimitiveType, GetType(Double))
    ''' <summary>
    ''' Indicates a variable holding a string of fixed length (in VB.NET : VB6FixedString).
    ''' </summary>
-   Friend Shared ReadOnly VB6FixedString As New VBSymbol("String*", SymbolKind.DataType, GetType(VB6FixedString))
+   Friend Shared ReadOnly VB6FixedString As New VBSymbol("String*", SymbolKind.PrimitiveType, GetType(VB6FixedString))
    ''' <summary>
    ''' Indicates a variable holding small and ordinary integral values (in VB.NET: Short).
    ''' </summary>
-   Friend Shared ReadOnly VB6Integer As New VBSymbol("Integer", SymbolKind.DataType, GetType(Short))
+   Friend Shared ReadOnly VB6Integer As New VBSymbol("Integer", SymbolKind.PrimitiveType, GetType(Short))
    ''' <summary>
    ''' Predefined data type is converted (only) as method's argument type (in VB.NET: Object).
    ''' </summary>
-   Friend Shared ReadOnly VB6IUnknown As New VBSymbol("IUnknown", SymbolKind.DataType, GetType(Object))
+   Friend Shared ReadOnly VB6IUnknown As New VBSymbol("IUnknown", SymbolKind.PrimitiveType, GetType(Object))
    ''' <summary>
    ''' Indicates a variable holding normal integral values (in VB.NET: Integer).
    ''' </summary>
-   Friend Shared ReadOnly VB6Long As New VBSymbol("Long", SymbolKind.DataType, GetType(Int32))
+   Friend Shared ReadOnly VB6Long As New VBSymbol("Long", SymbolKind.PrimitiveType, GetType(Int32))
    ''' <summary>
    ''' Indicates a variable holding a dynamically typed reference value (translated in VB.NET as Object).
    ''' </summary>
-   Friend Shared ReadOnly VB6Object As New VBSymbol("Object", SymbolKind.DataType, GetType(Object))
+   Friend Shared ReadOnly VB6Object As New VBSymbol("Object", SymbolKind.PrimitiveType, GetType(Object))
    ''' <summary>
    ''' Indicates a variable holding single-precision floating point values (in VB.NET: Single).
    ''' </summary>
-   Friend Shared ReadOnly VB6Single As New VBSymbol("Single", SymbolKind.DataType, GetType(Single))
+   Friend Shared ReadOnly VB6Single As New VBSymbol("Single", SymbolKind.PrimitiveType, GetType(Single))
    ''' <summary>
    ''' Indicates a variable holding text (indicated with "elaboration") (in VB.NET: string).
    ''' </summary>
-   Friend Shared ReadOnly VB6String As New VBSymbol("String", SymbolKind.DataType, GetType(String))
+   Friend Shared ReadOnly VB6String As New VBSymbol("String", SymbolKind.PrimitiveType, GetType(String))
    ''' <summary>
    ''' Indicates a variable holding dynamically typed values (in VB.NET: variant).
    ''' </summary>
-   Friend Shared ReadOnly VB6Variant As New VBSymbol("Variant", SymbolKind.DataType, GetType(Object))
+   Friend Shared ReadOnly VB6Variant As New VBSymbol("Variant", SymbolKind.PrimitiveType, GetType(Object))
 
    ''' <summary>
    ''' Symbol associated to the ">=" operator.
@@ -85,7 +85,7 @@ Public NotInheritable Class VBSymbols
    ''' <remarks>
    ''' Commonly utilized in source processor.
    ''' </remarks>
-   Public Shared ReadOnly EmptySymbol As New VBSymbol(String.Empty, SymbolKind.DataConstant, String.Empty)
+   Public Shared ReadOnly EmptySymbol As New VBSymbol(String.Empty, SymbolKind.Literal, String.Empty)
    ''' <summary>
    ''' Maps names of language operators with the respective symbols.
    ''' </summary>
@@ -111,18 +111,18 @@ Public NotInheritable Class VBSymbols
    ''' <remarks>
    ''' This symbol doesn't exist in VB legacy. It is used to translate the uses of augmented addition assignments (+=).
    ''' </remarks>
-   Public Shared ReadOnly SurelyAdditionSymbol As New VBSymbol("++", SymbolKind.Operator)
+   Public Shared ReadOnly SurelyAdditionSymbol As New VBSymbol("++", SymbolKind.BinaryOperator)
    ''' <summary>
    ''' Symbol designed for the generic and undefined data type.
    ''' </summary>
    ''' <remarks>
    ''' This symbol should be not translated and it is used for particular statement.
    ''' </remarks>
-   Public Shared ReadOnly VoidSymbol As New VBSymbol("void", SymbolKind.DataType)
+   Public Shared ReadOnly VoidSymbol As New VBSymbol("void", SymbolKind.PrimitiveType)
    ''' <summary>
    ''' Indicates the "With" scope in member access.
    ''' </summary>
-   Public Shared ReadOnly WithSymbol As New VBSymbol(String.Empty, SymbolKind.WithReference, String.Empty)
+   Public Shared ReadOnly WithSymbol As New VBSymbol(String.Empty, SymbolKind.WithOperator, String.Empty)
 
    ''' <summary>
    ''' Private so that no instance is created; every member is Shared.
@@ -143,49 +143,49 @@ Public NotInheritable Class VBSymbols
       ' The numeric argument ranks operators in VB order: ^ (30) above * / \ Mod (20), above + -
       ' (18), above &amp; Like (12), comparisons (10), Not (8), And (7), Or Xor (6), Imp Eqv (4).
       For Each symb In {
-         New VBSymbol("^", SymbolKind.Operator, 30, GetType(Double)),
-         New VBSymbol("*", SymbolKind.Operator, 20, GetType(Double)),
-         New VBSymbol("/", SymbolKind.Operator, 20, GetType(Double)),
-         New VBSymbol("\", SymbolKind.Operator, 20, GetType(Integer)),
-         New VBSymbol("mod", SymbolKind.Operator, 20, GetType(Double)),
-         New VBSymbol("+", SymbolKind.Operator, 18, GetType(Double)),
-         New VBSymbol("-", SymbolKind.Operator, 18, GetType(Double)),
-         New VBSymbol("&", SymbolKind.Operator, 12, GetType(String)),
-         New VBSymbol("like", SymbolKind.Operator, 12, GetType(Boolean)),
-         New VBSymbol("is", SymbolKind.Operator, 10, GetType(Boolean)),
-         New VBSymbol("=", SymbolKind.Operator, 10, GetType(Boolean)),
-         New VBSymbol("<>", SymbolKind.Operator, 10, GetType(Boolean)),
-         New VBSymbol("<", SymbolKind.Operator, 10, GetType(Boolean)),
-         New VBSymbol("<=", SymbolKind.Operator, 10, GetType(Boolean)),
-         New VBSymbol(">", SymbolKind.Operator, 10, GetType(Boolean)),
-         New VBSymbol(">=", SymbolKind.Operator, 10, GetType(Boolean)),
+         New VBSymbol("^", SymbolKind.BinaryOperator, 30, GetType(Double)),
+         New VBSymbol("*", SymbolKind.BinaryOperator, 20, GetType(Double)),
+         New VBSymbol("/", SymbolKind.BinaryOperator, 20, GetType(Double)),
+         New VBSymbol("\", SymbolKind.BinaryOperator, 20, GetType(Integer)),
+         New VBSymbol("mod", SymbolKind.BinaryOperator, 20, GetType(Double)),
+         New VBSymbol("+", SymbolKind.BinaryOperator, 18, GetType(Double)),
+         New VBSymbol("-", SymbolKind.BinaryOperator, 18, GetType(Double)),
+         New VBSymbol("&", SymbolKind.BinaryOperator, 12, GetType(String)),
+         New VBSymbol("like", SymbolKind.BinaryOperator, 12, GetType(Boolean)),
+         New VBSymbol("is", SymbolKind.BinaryOperator, 10, GetType(Boolean)),
+         New VBSymbol("=", SymbolKind.BinaryOperator, 10, GetType(Boolean)),
+         New VBSymbol("<>", SymbolKind.BinaryOperator, 10, GetType(Boolean)),
+         New VBSymbol("<", SymbolKind.BinaryOperator, 10, GetType(Boolean)),
+         New VBSymbol("<=", SymbolKind.BinaryOperator, 10, GetType(Boolean)),
+         New VBSymbol(">", SymbolKind.BinaryOperator, 10, GetType(Boolean)),
+         New VBSymbol(">=", SymbolKind.BinaryOperator, 10, GetType(Boolean)),
          New VBSymbol("not", SymbolKind.UnaryOperator, 8, GetType(Int32)),
-         New VBSymbol("and", SymbolKind.Operator, 7, GetType(Int32)),
-         New VBSymbol("or", SymbolKind.Operator, 6, GetType(Int32)),
-         New VBSymbol("xor", SymbolKind.Operator, 6, GetType(Int32)),
-         New VBSymbol("imp", SymbolKind.Operator, 4, GetType(Boolean)),
-         New VBSymbol("eqv", SymbolKind.Operator, 4, GetType(Boolean)),
-         New VBSymbol("typeof", SymbolKind.Operator, 30, GetType(Boolean)),
+         New VBSymbol("and", SymbolKind.BinaryOperator, 7, GetType(Int32)),
+         New VBSymbol("or", SymbolKind.BinaryOperator, 6, GetType(Int32)),
+         New VBSymbol("xor", SymbolKind.BinaryOperator, 6, GetType(Int32)),
+         New VBSymbol("imp", SymbolKind.BinaryOperator, 4, GetType(Boolean)),
+         New VBSymbol("eqv", SymbolKind.BinaryOperator, 4, GetType(Boolean)),
+         New VBSymbol("typeof", SymbolKind.BinaryOperator, 30, GetType(Boolean)),
          New VBSymbol("addressof", SymbolKind.UnaryOperator, 30, GetType(Int32)),
          New VBSymbol("new", SymbolKind.UnaryOperator, 30, GetType(Object)),
          New VBSymbol("byval", SymbolKind.UnaryOperator, 8, GetType(Int32)),
          New VBSymbol("(", SymbolKind.UnaryOperator, -1),
-         New VBSymbol(")", SymbolKind.Operator, -1),
+         New VBSymbol(")", SymbolKind.BinaryOperator, -1),
          New VBSymbol(",", SymbolKind.UnaryOperator, -1),
-         New VBSymbol(".", SymbolKind.Operator, 50),
-         New VBSymbol("!", SymbolKind.Operator, 50),
+         New VBSymbol(".", SymbolKind.BinaryOperator, 50),
+         New VBSymbol("!", SymbolKind.BinaryOperator, 50),
          New VBSymbol("+§", SymbolKind.UnaryOperator, 40, GetType(Double)),
          New VBSymbol("-§", SymbolKind.UnaryOperator, 40, GetType(Double)),
-         New VBSymbol("=§", SymbolKind.Operator, -1, Nothing),
-         New VBSymbol("start§", SymbolKind.Operator, -2),
-         New VBSymbol("end§", SymbolKind.Operator, -1),
-         New VBSymbol(":=", SymbolKind.Operator, 1),
-         New VBSymbol("MissingValue6", SymbolKind.Constant, Nothing, GetType(Object)),
-         New VBSymbol(" ", SymbolKind.Constant, Nothing, GetType(Object)),
-         New VBSymbol("Nothing", SymbolKind.DataConstant),
-         New VBSymbol("True", SymbolKind.DataConstant, True, GetType(Boolean)),
-         New VBSymbol("False", SymbolKind.DataConstant, False, GetType(Boolean)),
-         New VBSymbol("SPC(0)", SymbolKind.DataConstant, False, GetType(String))
+         New VBSymbol("=§", SymbolKind.BinaryOperator, -1, Nothing),
+         New VBSymbol("start§", SymbolKind.BinaryOperator, -2),
+         New VBSymbol("end§", SymbolKind.BinaryOperator, -1),
+         New VBSymbol(":=", SymbolKind.BinaryOperator, 1),
+         New VBSymbol("MissingValue6", SymbolKind.Const, Nothing, GetType(Object)),
+         New VBSymbol(" ", SymbolKind.Const, Nothing, GetType(Object)),
+         New VBSymbol("Nothing", SymbolKind.Literal),
+         New VBSymbol("True", SymbolKind.Literal, True, GetType(Boolean)),
+         New VBSymbol("False", SymbolKind.Literal, False, GetType(Boolean)),
+         New VBSymbol("SPC(0)", SymbolKind.Literal, False, GetType(String))
       }
          ' Lower-casing makes "MissingValue6" reachable only as "missingvalue6", as used below.
          LanguageOperators.Add(symb.Name.ToLower, symb)

@@ -153,7 +153,7 @@ Public Class VBSymbolCollection
 
    Private Function ObjectClone() As Object Implements ICloneable.Clone
       Dim list As New VBSymbolCollection
-      For Each item In Me
+      For Each item As VBSymbol In Me
          list.Add(item.Clone)
       Next
       Return list

@@ -44,10 +44,12 @@ Friend Module OutputCode
         sb.Append(codeLine)
     End Sub
 
+    <Runtime.CompilerServices.Extension>
     Public Function FormatCode(text As String, ParamArray args() As Object) As String
         Return FormatString(text, args)
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Function FormatString(format As String, ParamArray args() As Object) As String
         Dim f As New Formatter(args)
         Return f.Format(format)

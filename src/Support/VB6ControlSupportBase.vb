@@ -64,15 +64,15 @@ Public MustInherit Class VB6ControlSupportBase
         top -= heightFix
     End Sub
 
-    Public Overridable Function GenerateEpilogueCode(info As ControlSupportInfo) As String
+    Public Overridable Overloads Function GenerateEpilogueCode(info As ControlSupportInfo) As String
         Return String.Empty
     End Function
 
     Public Overrides Function GenerateEpilogueCode(info As Object) As String
-        Return MyBase.GenerateEpilogueCode(DirectCast(info, ControlSupportInfo))
+        Return GenerateEpilogueCode(DirectCast(info, ControlSupportInfo))
     End Function
 
-    Public Overridable Function GeneratePropertyCode(info As ControlSupportInfo) As String
+    Public Overridable Overloads Function GeneratePropertyCode(info As ControlSupportInfo) As String
         Return String.Empty
     End Function
 
@@ -85,7 +85,7 @@ Public MustInherit Class VB6ControlSupportBase
         If item IsNot Nothing Then item.Solution.LogWarning(category, msg, args)
     End Sub
 
-    Public Overridable Function ParseProperties(info As ControlSupportInfo) As VBComponent()
+    Public Overridable Overloads Function ParseProperties(info As ControlSupportInfo) As VBComponent()
         Return Nothing
     End Function
 

@@ -47,7 +47,7 @@ Public Class VB6ListView_Support
         ' Replace hex representation of image
         Dim listViewComp As VBComponent = info.Component
 
-        ReplaceBinaryProperty(listViewComp, "Picture", info.FileBytes, VB6BinaryFormat.Text, Nothing)
+        ResourceUtils.ReplaceBinaryProperty(listViewComp, "Picture", info.FileBytes, VB6BinaryFormat.Text, Nothing)
 
         ' Create ListView peer control
         Dim addControls As New List(Of VBComponent)
@@ -61,7 +61,7 @@ Public Class VB6ListView_Support
         lvComp.Properties.Add("ShowItemToolTips", True)
 
         ' Replace hex representation of image
-        ReplaceBinaryProperty(listViewComp, "Picture", info.FileBytes, VB6BinaryFormat.Ole, Nothing)
+        ResourceUtils.ReplaceBinaryProperty(listViewComp, "Picture", info.FileBytes, VB6BinaryFormat.Ole, Nothing)
 
         ' Move control properties to the Control subobject
         Dim dummyValue As New Object

@@ -1,0 +1,27 @@
+/* Stand-in for user32.dll on Linux/Mono: the entry points ParseHelpers.vb declares
+ * (DllImport "user32") for its Escape-key check. There is no Windows desktop here, so
+ * no key is down and no window is in front. Built as libuser32.so beside the assemblies.
+ * Integer parameters and results follow the managed declarations (32-bit). */
+#include <string.h>
+
+/* SHORT GetAsyncKeyState(int vKey): high bit set while the key is down. */
+short GetAsyncKeyState(int vKey)
+{
+    (void)vKey;
+    return 0;
+}
+
+/* HWND GetForegroundWindow(void): NULL when no window is in front. */
+int GetForegroundWindow(void)
+{
+    return 0;
+}
+
+/* int GetWindowTextA(HWND, LPSTR, int): copies the title; no window gives "" and 0. */
+int GetWindowTextA(int hWnd, char *lpString, int nMaxCount)
+{
+    (void)hWnd;
+    if (lpString != NULL && nMaxCount > 0)
+        lpString[0] = '\0';
+    return 0;
+}
