@@ -1128,7 +1128,8 @@ Friend Class ResToResX
         Public Property Type() As String
             Get
                 If _type Is Nothing Then
-                    Return "fmt" & Marshal.PtrToStringAnsi(TypePtr)
+                    ' An integer type ID becomes its decimal text, so custom type 256 gives "fmt256".
+                    Return "fmt" & TypePtr.ToString()
                 End If
                 Return _type
             End Get

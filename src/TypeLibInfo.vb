@@ -51,8 +51,9 @@ Public Class TypeLibInfo
         ' We use the following template: <full path to cache>\<lib name>_<version>_<guid>
         Dim baseName As String = Path.GetFileNameWithoutExtension(typeLibFileName)
         ' For example, typeLibFileName "C:\LIB\MSCOMCTL.OCX", version "2.0" and guid "{G}" give
-        ' "<cache>\MSCOMCTL_2.0_{G}".
-        Dim folderName As String = String.Format("{0}_{1}_{2}", baseName, version, guid)
+        ' "<cache>\MSCOMCTL_2.0_{G}". The GUID is upper-cased as the Guid property stores it, so the
+        ' folder CreateInteropAssembly makes is the one a cached entry names.
+        Dim folderName As String = String.Format("{0}_{1}_{2}", baseName, version, guid.ToUpper)
         Return ParseHelpers.CombinePath(TypeLibIndex.CachePath, folderName)
     End Function
 
@@ -132,8 +133,9 @@ Public Class TypeLibInfo
             Return _typeLibFileName
         End Get
         Set(ByVal value As String)
-            ' Stored uppercase. Setting Nothing throws.
-            _typeLibFileName = value.ToUpper
+            ' Stored as given, so the file and the cache folder named after it are found on a
+            ' case-sensitive file system too.
+            _typeLibFileName = value
         End Set
     End Property
 

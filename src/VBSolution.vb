@@ -128,7 +128,7 @@ Public Class VBSolution
 
         ' Any previous log is deleted first so that stale results from an earlier build are never
         ' parsed.
-        Dim logFilePath = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData & "\Build " & Name & ".txt"
+        Dim logFilePath = Path.Combine(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, "Build " & Name & ".txt")
         If File.Exists(logFilePath) Then File.Delete(logFilePath)
         Dim args = """{0}"" /build debug /out ""{1}"""
         If Not String.IsNullOrEmpty(projectName) Then

@@ -1,6 +1,6 @@
 /* Stand-in for kernel32.dll on Linux/Mono: the entry points the managed code declares
  * (DllImport / Declare Lib "kernel32"), built as libkernel32.so beside the assemblies.
- * Integer parameters and results follow the managed declarations (32-bit).
+ * Parameter and result sizes follow the managed declarations (Integer is 32-bit).
  *
  * Process handles (ParseHelpers.ShellAndWait): OpenProcess opens a pidfd for the process
  * id that VB's Shell returned, WaitForSingleObject polls it until the process has ended
