@@ -33,7 +33,12 @@ Module Program
         End If
         Dim sol As New VBSolution(Path.GetFullPath(args(1)))
         AddHandler sol.ParseMessage, AddressOf OnMessage
-        sol.Parse()
+        Try
+            sol.Parse()
+        Catch ex As Exception
+            Console.Error.WriteLine("Cannot read {0}: {1}", args(1), ex.Message)
+            Return 2
+        End Try
         Dim result = RunCommand(sol, args)
         Console.WriteLine("--- activity log ---")
         Console.Write(sol.GetActivityLogText())

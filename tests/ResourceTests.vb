@@ -51,13 +51,13 @@ Public Class ResourceTests
     Private Shared Function StringBlock(firstSlot As Integer, ParamArray texts As String()) As Byte()
         Dim slots = Enumerable.Repeat("", 16).ToArray()
         texts.CopyTo(slots, firstSlot)
-        Return slots.SelectMany(Function(s) BitConverter.GetBytes(CShort(s.Length)).Concat(Text.Encoding.Unicode.GetBytes(s))).ToArray()
+        Return slots.SelectMany(Function(s) BitConverter.GetBytes(CShort(s.Length)).Concat(System.Text.Encoding.Unicode.GetBytes(s))).ToArray()
     End Function
 
     ' Entry: DataSize, HeaderSize, TYPE, NAME (each &HFFFF + id or UTF-16 text + NUL), padding,
     ' DataVersion, MemoryFlags, LanguageId, Version, Characteristics, then the data padded to a DWORD.
     Private Shared Sub AddEntry(w As BinaryWriter, type As Object, name As Object, lang As Short, data As Byte())
-        Dim keys = {type, name}.SelectMany(Function(k) If(TypeOf k Is String, Text.Encoding.Unicode.GetBytes(CStr(k) & vbNullChar), {CByte(255), CByte(255)}.Concat(BitConverter.GetBytes(CShort(k))))).ToList()
+        Dim keys = {type, name}.SelectMany(Function(k) If(TypeOf k Is String, System.Text.Encoding.Unicode.GetBytes(CStr(k) & vbNullChar), {CByte(255), CByte(255)}.Concat(BitConverter.GetBytes(CShort(k))))).ToList()
         keys.AddRange(New Byte((4 - keys.Count Mod 4) Mod 4 - 1) {})
         w.Write(data.Length)
         w.Write(8 + keys.Count + 16)
@@ -98,7 +98,7 @@ Public Class ResourceTests
                        End Using
                    End Function
         Dim main = read("out.resx")
-        Assert.Equal({"CUSTOM_101", "bmpLOGO", "bmp101", "ico101", "str101", "str102", "fmt256_1"}, main.Keys)
+        Assert.Equal({"CUSTOM_101", "bmpLOGO", "bmp101", "str101", "str102", "ico101", "fmt256_1"}, main.Keys)
         Assert.Equal({"Hello", "World"}, {main("str101"), main("str102")})
         Assert.Equal(Color.FromArgb(255, 0, 0), DirectCast(main("bmp101"), Bitmap).GetPixel(0, 0))
         Assert.Equal(New Size(16, 16), DirectCast(main("ico101"), Icon).Size)

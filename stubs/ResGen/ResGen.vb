@@ -3,7 +3,8 @@
 ' It reads the .resx and writes the binary .resources (by default beside the input) and, with
 ' /str:language[,namespace[,class[,file]]], the strongly typed class (by default named after the
 ' .resources file), through the framework's ResXResourceReader, ResourceWriter and
-' StronglyTypedResourceBuilder. The class file gets CRLF line ends, as ResGen writes on Windows.
+' StronglyTypedResourceBuilder. The class file gets CRLF line ends and "Global." type names, as
+' ResGen writes them on Windows.
 Module ResGen
 
     Function Main(args As String()) As Integer
@@ -35,9 +36,11 @@ Module ResGen
                 Dim codeFile = If(str.Length > 3, str(3), Path.ChangeExtension(output, provider.FileExtension))
                 Dim unmatchable As String() = Nothing
                 Dim unit = StronglyTypedResourceBuilder.Create(input, className, If(str.Length > 1, str(1), Nothing), provider, True, unmatchable)
-                Using code As New StreamWriter(codeFile) With {.NewLine = ControlChars.CrLf}
-                    provider.GenerateCodeFromCompileUnit(unit, code, New CodeGeneratorOptions())
-                End Using
+                Dim code As New StringWriter() With {.NewLine = ControlChars.CrLf}
+                provider.GenerateCodeFromCompileUnit(unit, code, New CodeGeneratorOptions())
+                ' Mono's builder leaves the framework types unmarked, where the .NET one marks them
+                ' global, so they get back the "Global." that the Windows ResGen writes before them.
+                File.WriteAllText(codeFile, Regex.Replace(code.ToString(), "(?<=[\s(<,])System\.", "Global.System."))
                 For Each name In unmatchable
                     Console.WriteLine("ResGen : warning: resource '{0}' has no valid property name and was skipped", name)
                 Next

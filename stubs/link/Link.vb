@@ -9,8 +9,8 @@ Module Link
         Dim outFile As String = Nothing, machine As String = "IX86"
         Dim inputs As New List(Of String)
         For Each arg In args
-            ' An absolute Linux path also starts with "/", so an existing file is an input.
-            If Not arg.StartsWith("/") OrElse File.Exists(arg) Then
+            ' An absolute Linux path also starts with "/"; an option has no other "/" before its ":".
+            If Not arg.StartsWith("/") OrElse arg.Split(":"c)(0).LastIndexOf("/"c) > 0 Then
                 inputs.Add(arg)
             ElseIf arg.StartsWith("/out:", StringComparison.OrdinalIgnoreCase) Then
                 outFile = arg.Substring(5)

@@ -1,0 +1,81 @@
+''' <summary>One test a job, through the engine's entry points as the start program calls them.</summary>
+Public Class JobTests
+    <Fact>
+    Public Sub ConvertWritesSolutionProjectAndCode()
+        Dim sol = Sample.Open("Sample", convert:=True)
+        Dim sln = File.ReadAllText(sol.OutputFile)
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(sln, "^Project\(", Text.RegularExpressions.RegexOptions.Multiline).Count)
+        Dim prj = sol.Projects.Single()
+        Xml.Linq.XDocument.Load(prj.OutputProjectFile)
+        Dim folder = Path.GetDirectoryName(prj.OutputProjectFile)
+        Assert.Contains("Function Twice(ByVal n As Short) As Short", File.ReadAllText(Path.Combine(folder, "Main.vb")))
+        Assert.Contains("Text1", File.ReadAllText(Path.Combine(folder, "Form1.Designer.vb")))
+        Assert.True(File.Exists(Path.Combine(sol.OutputPath, "References", "VBLibrary.dll")))
+    End Sub
+
+    <Fact>
+    Public Sub AnalyzeDeclaresSymbols()
+        Dim sol = Sample.Open("Sample")
+        sol.Analyze()
+        Dim main = sol.Projects.Single().ProjectItems.Single(Function(i) i.Name = "Main")
+        Dim names = main.Symbol.Symbols.Cast(Of VBSymbol).ToDictionary(Function(s) s.Name, Function(s) s.Kind)
+        Assert.Equal(SymbolKind.Const, names("APP_TITLE"))
+        Assert.Equal(SymbolKind.ClassVar, names("m_total"))
+        Assert.Equal(SymbolKind.Function, names("Twice"))
+    End Sub
+
+    <Fact>
+    Public Sub MetricsCountMethods()
+        Dim sol = Sample.Open("Sample")
+        sol.Process()
+        Dim table = VBCodeMetrics.LoadMetricsData(sol)
+        Dim names = table.Rows.Cast(Of Data.DataRow).Select(Function(r) CStr(r("Item Name"))).ToList()
+        Assert.Contains("Twice", names)
+        Assert.Contains("Counter", names)
+    End Sub
+
+    <Fact>
+    Public Sub TraceInsertThenRemoveRestoresSources()
+        Dim sol = Sample.Open("Sample")
+        Dim file = sol.Projects.Single().ProjectItems.Single(Function(i) i.Name = "Main").FileName
+        Dim before = IO.File.ReadAllText(file)
+        sol.InsertTraceCode()
+        Save(sol)
+        Assert.NotEqual(before, IO.File.ReadAllText(file))
+        sol = New VBSolution(sol.FileName)
+        sol.Parse()
+        sol.RemoveTraceCode()
+        Save(sol)
+        Assert.Equal(before, IO.File.ReadAllText(file))
+    End Sub
+
+    Private Shared Sub Save(sol As VBSolution)
+        For Each prj In sol.Projects
+            prj.SaveSourceFile()
+            For Each item In prj.ProjectItems.Where(Function(i) i.IsModified)
+                item.SaveSourceFile()
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub UpToDateFollowsExecutableTime()
+        Dim sol = Sample.Open("Sample")
+        Dim prj = sol.Projects.Single()
+        Assert.False(sol.IsUpToDate())
+        File.WriteAllText(prj.OutputExeFile, "")
+        File.SetLastWriteTime(prj.OutputExeFile, Date.Now.AddMinutes(1))
+        Assert.True(sol.IsUpToDate())
+    End Sub
+
+    <Fact>
+    Public Sub ExtenderIsLoadedFromProgramFolder()
+        Assert.Contains(ExtenderManager.InstalledExtenders, Function(e) e.Name = "NotificationLogger")
+    End Sub
+
+    <Fact>
+    Public Sub StartProgramRejectsUnknownCommandAndMissingFile()
+        Assert.NotEqual(0, VBMigrationTool.Program.Main({"frobnicate", "x"}))
+        Assert.NotEqual(0, VBMigrationTool.Program.Main({"convert", "/no/such/file.vbp"}))
+    End Sub
+End Class
