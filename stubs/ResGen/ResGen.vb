@@ -4,7 +4,7 @@
 ' /str:language[,namespace[,class[,file]]], the strongly typed class (by default named after the
 ' .resources file), through the framework's ResXResourceReader, ResourceWriter and
 ' StronglyTypedResourceBuilder. The class file gets CRLF line ends and "Global." type names, as
-' ResGen writes them on Windows.
+' the Windows ResGen writes them.
 Module ResGen
 
     Function Main(args As String()) As Integer
@@ -38,8 +38,8 @@ Module ResGen
                 Dim unit = StronglyTypedResourceBuilder.Create(input, className, If(str.Length > 1, str(1), Nothing), provider, True, unmatchable)
                 Dim code As New StringWriter() With {.NewLine = ControlChars.CrLf}
                 provider.GenerateCodeFromCompileUnit(unit, code, New CodeGeneratorOptions())
-                ' Mono's builder leaves the framework types unmarked, where the .NET one marks them
-                ' global, so they get back the "Global." that the Windows ResGen writes before them.
+                ' Mono's builder marks no type global, so "Global." goes before every framework type;
+                ' on Windows it stands before the ResourceManager and attribute types, as the caller reads.
                 File.WriteAllText(codeFile, Regex.Replace(code.ToString(), "(?<=[\s(<,])System\.", "Global.System."))
                 For Each name In unmatchable
                     Console.WriteLine("ResGen : warning: resource '{0}' has no valid property name and was skipped", name)

@@ -66,6 +66,32 @@ Namespace VBLibrary.VBRUN
         vbCenter = 2
     End Enum
 
+    <VB6Object("VBRUN.AlignConstants")>
+    Public Enum AlignConstants
+        vbAlignNone = 0
+        vbAlignTop = 1
+        vbAlignBottom = 2
+        vbAlignLeft = 3
+        vbAlignRight = 4
+    End Enum
+
+    <VB6Object("VBRUN.BackFillStyleConstants")>
+    Public Enum BackFillStyleConstants
+        vbTransparent = 0
+        vbOpaque = 1
+    End Enum
+
+    <VB6Object("VBRUN.BorderStyleConstants")>
+    Public Enum BorderStyleConstants
+        vbTransparent = 0
+        vbBSSolid = 1
+        vbBSDash = 2
+        vbBSDot = 3
+        vbBSDashDot = 4
+        vbBSDashDotDot = 5
+        vbBSInsideSolid = 6
+    End Enum
+
     <VB6Object("VBRUN.ButtonConstants")>
     Public Enum ButtonConstants
         vbButtonStandard = 0
@@ -106,6 +132,57 @@ Namespace VBLibrary.VBRUN
         vbOver = 2
     End Enum
 
+    <VB6Object("VBRUN.DrawModeConstants")>
+    Public Enum DrawModeConstants
+        vbBlackness = 1
+        vbNotMergePen = 2
+        vbMaskNotPen = 3
+        vbNotCopyPen = 4
+        vbMaskPenNot = 5
+        vbInvert = 6
+        vbXorPen = 7
+        vbNotMaskPen = 8
+        vbMaskPen = 9
+        vbNotXorPen = 10
+        vbNop = 11
+        vbMergeNotPen = 12
+        vbCopyPen = 13
+        vbMergePenNot = 14
+        vbMergePen = 15
+        vbWhiteness = 16
+    End Enum
+
+    <VB6Object("VBRUN.DrawStyleConstants")>
+    Public Enum DrawStyleConstants
+        vbSolid = 0
+        vbDash = 1
+        vbDot = 2
+        vbDashDot = 3
+        vbDashDotDot = 4
+        vbInvisible = 5
+        vbInsideSolid = 6
+    End Enum
+
+    <VB6Object("VBRUN.FillStyleConstants")>
+    Public Enum FillStyleConstants
+        vbFSSolid = 0
+        vbFSTransparent = 1
+        vbHorizontalLine = 2
+        vbVerticalLine = 3
+        vbUpwardDiagonal = 4
+        vbDownwardDiagonal = 5
+        vbCross = 6
+        vbDiagonalCross = 7
+    End Enum
+
+    <VB6Object("VBRUN.FormArrangeConstants")>
+    Public Enum FormArrangeConstants
+        vbCascade = 0
+        vbTileHorizontal = 1
+        vbTileVertical = 2
+        vbArrangeIcons = 3
+    End Enum
+
     <VB6Object("VBRUN.FormBorderStyleConstants")>
     Public Enum FormBorderStyleConstants
         vbBSNone = 0
@@ -116,10 +193,39 @@ Namespace VBLibrary.VBRUN
         vbSizableToolWindow = 5
     End Enum
 
+    <VB6Object("VBRUN.FormShowConstants")>
+    Public Enum FormShowConstants
+        vbModeless = 0
+        vbModal = 1
+    End Enum
+
+    <VB6Object("VBRUN.FormWindowStateConstants")>
+    Public Enum FormWindowStateConstants
+        vbNormal = 0
+        vbMinimized = 1
+        vbMaximized = 2
+    End Enum
+
     <VB6Object("VBRUN.ListBoxConstants")>
     Public Enum ListBoxConstants
         vbListBoxStandard = 0
         vbListBoxCheckbox = 1
+    End Enum
+
+    <VB6Object("VBRUN.MenuControlConstants")>
+    Public Enum MenuControlConstants
+        vbPopupMenuLeftAlign = 0
+        vbPopupMenuLeftButton = 0
+        vbPopupMenuRightButton = 2
+        vbPopupMenuCenterAlign = 4
+        vbPopupMenuRightAlign = 8
+    End Enum
+
+    <VB6Object("VBRUN.MouseButtonConstants")>
+    Public Enum MouseButtonConstants
+        vbLeftButton = 1
+        vbRightButton = 2
+        vbMiddleButton = 4
     End Enum
 
     <VB6Object("VBRUN.MousePointerConstants")>
@@ -171,6 +277,16 @@ Namespace VBLibrary.VBRUN
         vbDropEffectMove = 2
     End Enum
 
+    <VB6Object("VBRUN.QueryUnloadConstants")>
+    Public Enum QueryUnloadConstants
+        vbFormControlMenu = 0
+        vbFormCode = 1
+        vbAppWindows = 2
+        vbAppTaskManager = 3
+        vbFormMDIForm = 4
+        vbFormOwner = 5
+    End Enum
+
     <VB6Object("VBRUN.ScaleModeConstants")>
     Public Enum ScaleModeConstants
         vbUser = 0
@@ -192,6 +308,37 @@ Namespace VBLibrary.VBRUN
         vbHorizontal = 1
         vbVertical = 2
         vbBoth = 3
+    End Enum
+
+    <VB6Object("VBRUN.ShapeConstants")>
+    Public Enum ShapeConstants
+        vbShapeRectangle = 0
+        vbShapeSquare = 1
+        vbShapeOval = 2
+        vbShapeCircle = 3
+        vbShapeRoundedRectangle = 4
+        vbShapeRoundedSquare = 5
+    End Enum
+
+    <VB6Object("VBRUN.ShiftConstants")>
+    Public Enum ShiftConstants
+        vbShiftMask = 1
+        vbCtrlMask = 2
+        vbAltMask = 4
+    End Enum
+
+    <VB6Object("VBRUN.StartUpPositionConstants")>
+    Public Enum StartUpPositionConstants
+        vbStartUpManual = 0
+        vbStartUpOwner = 1
+        vbStartUpScreen = 2
+        vbStartUpWindowsDefault = 3
+    End Enum
+
+    <VB6Object("VBRUN.ZOrderConstants")>
+    Public Enum ZOrderConstants
+        vbBringToFront = 0
+        vbSendToBack = 1
     End Enum
 
     ''' <summary>Options of the graphic methods (Line, Circle, PSet, ...) in converted code.</summary>
@@ -452,10 +599,24 @@ Namespace VBLibrary.MSComctlLib
         sbrKana = 7
     End Enum
 
+    <VB6Object("MSComctlLib.PlacementConstants")>
+    Public Enum PlacementConstants
+        tabPlacementTop = 0
+        tabPlacementBottom = 1
+        tabPlacementLeft = 2
+        tabPlacementRight = 3
+    End Enum
+
     <VB6Object("MSComctlLib.SbarStyleConstants")>
     Public Enum SbarStyleConstants
         sbrNormal = 0
         sbrSimple = 1
+    End Enum
+
+    <VB6Object("MSComctlLib.ScrollingConstants")>
+    Public Enum ScrollingConstants
+        ccScrollingStandard = 0
+        ccScrollingSmooth = 1
     End Enum
 
     <VB6Object("MSComctlLib.TabStyleConstants")>
@@ -478,6 +639,18 @@ Namespace VBLibrary.MSComctlLib
         sldTopLeft = 1
         sldBoth = 2
         sldNoTicks = 3
+    End Enum
+
+    <VB6Object("MSComctlLib.TextPositionConstants")>
+    Public Enum TextPositionConstants
+        sldAboveLeft = 0
+        sldBelowRight = 1
+    End Enum
+
+    <VB6Object("MSComctlLib.ToolbarStyleConstants")>
+    Public Enum ToolbarStyleConstants
+        tbrStandard = 0
+        tbrFlat = 1
     End Enum
 
     <VB6Object("MSComctlLib.ToolbarTextAlignConstants")>
@@ -618,6 +791,14 @@ Namespace VBLibrary.MSComCtl2
         cc2NullValueNotAllowed = 35787
         cc2DTPickerError = 35788
         cc2ScrollValueOutOfRange = 35789
+    End Enum
+
+    <VB6Object("MSComCtl2.FormatConstants")>
+    Public Enum FormatConstants
+        dtpLongDate = 0
+        dtpShortDate = 1
+        dtpTime = 2
+        dtpCustom = 3
     End Enum
 
     <VB6Object("MSComCtl2.OLEDropConstants")>
