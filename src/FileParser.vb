@@ -247,7 +247,8 @@ Public Class FileParser
     ''' <summary>
     ''' A control gets a Component symbol typed with its VB6 type name. The elements of a control
     ''' array (controls with an Index) share one symbol marked Array and are listed in
-    ''' ControlArrays; other controls are event sources.
+    ''' ControlArrays; other controls are event sources, except the main menu made for the
+    ''' menus.
     ''' </summary>
     Private Sub CreateComponentSymbol(comp As VBComponent)
         Dim scope As SymbolScope = If(_item.IsForm, SymbolScope.Public, SymbolScope.Private)
@@ -328,8 +329,10 @@ Public Class FileParser
                 SetImplicitTypes(keyword, stat.ArgumentText)
                 stat.Keyword = "excluded§"
             Case "pragma§"
-                ' A pragma without a scope belongs to the current symbol (the item, or the
-                ' method it is written in); the others are resolved by ParsePragma later.
+                ' ParseMode and Remove act on the statements that follow. A pragma without a
+                ' scope belongs to the current symbol (the item, or the method it is written
+                ' in); one with a symbol scope is resolved by ParsePragma when expressions are
+                ' parsed, after every symbol exists.
                 Dim pragma As New VBPragma(stat.CodeText)
                 If pragma.IsValid AndAlso pragma.Name = "parsemode" Then
                     _parseMode = ParseEnum(Of MigrationMode)(pragma.Arguments(0))
@@ -353,9 +356,7 @@ Public Class FileParser
                     Dim symb As New VBSymbol(m.Groups("name").Value, stat, current, SymbolKind.Const, stat.Scope)
                     If m.Groups("type").Success Then symb.TypeName = m.Groups("type").Value
                     symb.Value = m.Groups("value").Value.Trim()
-                    ' Without As or a type character the type is the literal's, as in VB6;
-                    ' EvalTypeSymbol turns NetType into the type name.
-                    If symb.TypeName.Length = 0 AndAlso symb.Value.ToString().Length > 0 Then symb.NetType = ParseHelpers.GetConstantType(symb.Value.ToString())
+                    MarkMissingAs(symb, m)
                     If Not current.IsCodeBlock Then RegisterMember(symb)
                 Next
             Case "enum", "type"
@@ -509,6 +510,7 @@ Public Class FileParser
             symb.TypeName = m.Groups("type").Value
             If m.Groups("size").Success Then symb.TypeName &= "*" & m.Groups("size").Value
         End If
+        MarkMissingAs(symb, m)
         If m.Groups("bounds").Success Then
             Dim bounds As New List(Of String)
             For Each dimension As String In SplitList(m.Groups("bounds").Value)
@@ -550,6 +552,8 @@ Public Class FileParser
         If returnMatch.Success Then
             symb.TypeName = returnMatch.Groups("type").Value
             If returnMatch.Groups("array").Success Then symb.SetModifiers(SymbolModifiers.Array)
+        ElseIf kind = SymbolKind.Function OrElse kind = SymbolKind.PropertyGet Then
+            MarkMissingAs(symb, m)
         End If
         If (kind = SymbolKind.Function OrElse kind = SymbolKind.PropertyGet) AndAlso Not symb.IsDeclare Then
             Dim returnModifiers As SymbolModifiers = SymbolModifiers.ReturnVariable Or (symb.Modifiers And SymbolModifiers.Array)
@@ -570,6 +574,15 @@ Public Class FileParser
         Dim symb As New VBSymbol(m.Groups("name").Value, stat, parent, SymbolKind.Parameter, SymbolScope.None, modifiers, _item.ImplicitTypes)
         If m.Groups("type").Success Then symb.TypeName = m.Groups("type").Value
         If m.Groups("value").Success Then symb.Value = m.Groups("value").Value.Trim()
+        MarkMissingAs(symb, m)
+    End Sub
+
+    ''' <summary>
+    ''' A declaration with neither As nor a type character is typed by default (Def or Variant),
+    ''' which MissingAs records.
+    ''' </summary>
+    Private Shared Sub MarkMissingAs(symb As VBSymbol, m As Match)
+        If Not m.Groups("type").Success AndAlso Not Regex.IsMatch(m.Groups("name").Value, "[%&!#@$]$") Then symb.SetModifiers(SymbolModifiers.MissingAs)
     End Sub
 
     ''' <summary>
@@ -608,6 +621,7 @@ Public Class FileParser
             Case SymbolKind.PropertyGet
                 propData.GetSymbol = accessor
                 mainSymbol.TypeName = accessor.TypeName
+                If accessor.TestModifiers(SymbolModifiers.MissingAs) Then mainSymbol.SetModifiers(SymbolModifiers.MissingAs)
                 If accessor.IsArray Then mainSymbol.SetModifiers(SymbolModifiers.Array)
             Case SymbolKind.PropertyLet
                 propData.LetSymbol = accessor

@@ -8,7 +8,7 @@ Public Class JobTests
         Dim prj = sol.Projects.Single()
         Xml.Linq.XDocument.Load(prj.OutputProjectFile)
         Dim folder = Path.GetDirectoryName(prj.OutputProjectFile)
-        Assert.Contains("Function Twice(ByVal n As Short) As Short", File.ReadAllText(Path.Combine(folder, "Main.vb")))
+        Assert.Contains("Function Twice(n As Short) As Short", File.ReadAllText(Path.Combine(folder, "Main.vb")))
         Assert.Contains("Text1", File.ReadAllText(Path.Combine(folder, "Form1.Designer.vb")))
         Assert.True(File.Exists(Path.Combine(sol.OutputPath, "References", "VBLibrary.dll")))
     End Sub

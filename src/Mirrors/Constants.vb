@@ -6,6 +6,7 @@ Namespace Mirrors
         ''' Control-character constants mapped to ControlChars fields. They can be Const because the
         ''' ControlChars members are constants.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.Constants")>
         Public Class Constants
             <VB6TranslateAttribute("ControlChars.Back")>

@@ -6,6 +6,7 @@ Namespace Mirrors
         ''' Mirrors the VB6 conversion functions. Each target name carries the actual mapping, which
         ''' may differ from the member name.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.Conversion")>
         Public Class Conversion
             <VB6TranslateAttribute("Array6")>

@@ -6,6 +6,7 @@ Namespace Mirrors
         ''' The whole class maps to DateAndTime. Date-returning members here return the OLE
         ''' Automation zero date.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.DateTime")>
         <VB6TranslateAttribute("DateAndTime")>
         Public Class DateTime

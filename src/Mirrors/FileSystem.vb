@@ -6,6 +6,7 @@ Namespace Mirrors
         ''' Mirrors the VB6 file and directory statements. File numbers are those handed out by
         ''' FreeFile.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.FileSystem")>
         Public Class FileSystem
             <VB6TranslateAttribute("ChDir")>

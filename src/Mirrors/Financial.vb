@@ -7,6 +7,7 @@ Namespace Mirrors
         ''' 0.005 and NPer 12 times the years. Cash paid out is negative and cash received is
         ''' positive.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.Financial")>
         Public Class Financial
             <VB6TranslateAttribute("DDB")>

@@ -5,6 +5,7 @@ Namespace Mirrors
         ''' <summary>
         ''' Mirrors the type tests and helpers of VBA.Information.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.Information")>
         Public Class Information
             <VB6TranslateAttribute("IMEStatus6")>

@@ -6,6 +6,7 @@ Namespace Mirrors
         ''' Choose, IIf and Switch here are the Object versions. Single overloads are in
         ''' _ScalarFunctions, and typed IIf overloads are in _SpecialCases.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.Interaction")>
         Public Class Interaction
             <VB6TranslateAttribute("AppActivate6")>

@@ -5,6 +5,7 @@ Namespace Mirrors
         ''' <summary>
         ''' The trigonometric functions work in radians.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.Math")>
         Public Class Math
             <VB6TranslateAttribute("Abs6")>

@@ -2,6 +2,7 @@ Imports VBLibrary
 
 Namespace Mirrors
     Partial Friend Class Mirror_VBA
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.Globals")>
         Public Class GlobalObject
             ''' <summary>

@@ -5,6 +5,7 @@ Namespace Mirrors
         ''' <summary>
         ''' VB6 string functions. Positions are 1-based throughout, unlike the .NET String methods.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA.Strings")>
         Public Class Strings
             <VB6TranslateAttribute("Asc")>

@@ -6,6 +6,7 @@ Namespace Mirrors
         ''' Mirrors VBA._HiddenModule. The migration tool reads only the attributes and signatures;
         ''' every body here returns a default value.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA._HiddenModule")>
         Public Class _HiddenModule
             ''' <summary>

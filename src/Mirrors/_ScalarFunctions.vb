@@ -6,6 +6,7 @@ Namespace Mirrors
         ''' Single-typed counterparts of the Object versions of Choose, IIf and Switch in
         ''' Interaction.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA._ScalarFunctions")>
         Public Class _ScalarFunctions
             ''' <summary>

@@ -6,6 +6,7 @@ Namespace Mirrors
         ''' Overloads whose argument types need their own mapping, apart from the general versions
         ''' in Interaction, Strings and FileSystem.
         ''' </summary>
+        <CompilerServices.StandardModule>
         <VB6ObjectAttribute("VBA._SpecialCases")>
         Public Class _SpecialCases
             <VB6TranslateAttribute("AppActivate6")>

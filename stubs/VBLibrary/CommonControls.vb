@@ -189,7 +189,6 @@ Namespace VBLibrary
         Inherits ProgressBar
 
         Public Shadows Event Click() : Public Event DblClick()
-        Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
         Public Property Scrolling As ScrollingConstants
         Public Property Orientation As OrientationConstants
@@ -384,7 +383,6 @@ Namespace VBLibrary
         Inherits Control
 
         Public Event Change() : Public Event UpClick() : Public Event DownClick()
-        Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
         Public Property Value As Integer
         Public Property Min As Integer
@@ -449,22 +447,6 @@ Namespace VBLibrary
         Public Property AutoPlay As Boolean
         Public Property Center As Boolean
         Public Property BackStyle As MSComCtl2.BackStyleConstants
-
-        Public Sub Open(File As String)
-            Throw NotInStandIn()
-        End Sub
-
-        Public Sub Play(Optional RepeatCount As Object = Nothing, Optional Start As Object = Nothing, Optional [End] As Object = Nothing)
-            Throw NotInStandIn()
-        End Sub
-
-        Public Sub [Stop]()
-            Throw NotInStandIn()
-        End Sub
-
-        Public Sub Close()
-            Throw NotInStandIn()
-        End Sub
     End Class
 
     <VB6Object("MSComCtl2.FlatScrollBar", DefaultMember:="Value", IgnoreMembers:=Ignored)>
@@ -507,7 +489,6 @@ Namespace VBLibrary
         Public Event Change() : Public Event SelChange() : Public Shadows Event Click() : Public Event DblClick()
         Public Shadows Event GotFocus() : Public Shadows Event LostFocus() : Public Event Validate As VB6CancelEventHandler
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
-        Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
         Public Property FileName As String = ""
     End Class
@@ -517,30 +498,23 @@ Namespace VBLibrary
         Inherits Panel
 
         Public Shadows Event Click() : Public Event DblClick()
-        Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
         Public Property Alignment As Short
         Public Property BevelInner As Short
         Public Property BevelOuter As Short = 2
         Public Property BevelWidth As Short = 1
-        Public Property BorderWidth As Short = 3
-        Public Property Font3D As Short
-        Public Property FloodPercent As Short
     End Class
 
-    <VB6Object("TabDlg.SSTab", IgnoreMembers:=Ignored & "|Tab(Caption)?\(.*|Control\(.*", TranslateMembers:="Tab=SelectedIndex,Caption=Text")>
+    <VB6Object("TabDlg.SSTab", IgnoreMembers:=Ignored & "|Tabs|Style|TabOrientation|TabMaxWidth|WordWrap|ShowFocusRect|Tab(Caption)?\(.*",
+        TranslateMembers:="Tab=SelectedIndex,Caption=Text", TranslateProperties:="Tab=SelectedIndex")>
     Public Class VB6SSTab
         Inherits TabControl
 
         Public Shadows Event Click(ByRef PreviousTab As Short) : Public Shadows Event DblClick()
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
-        Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        Public Property Tabs As Short
         Public Property TabsPerRow As Short
         Public Property TabHeight As Single
-        Public Property TabOrientation As Short
-        Public Property Style As Short
 
         Public Property TabCaption(Index As Short) As String
             Get
@@ -563,7 +537,6 @@ Namespace VBLibrary
 
         Public Shadows Event Click() : Public Event DblClick() : Public Event EnterCell() : Public Event LeaveCell() : Public Event RowColChange() : Public Event SelChange()
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
-        Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
         Public Shadows Property Rows As Integer
         Public Property Cols As Integer
@@ -573,8 +546,6 @@ Namespace VBLibrary
         Public Property Col As Integer
         Public Shadows Property Text As String = ""
         Public Property FillStyle As MSFlexGridLib.FillStyleSettings
-        Public Shadows Property BorderStyle As MSFlexGridLib.BorderStyleSettings
-        Public Shadows Property ScrollBars As MSFlexGridLib.ScrollBarsSettings
 
         Public Property TextMatrix(Row As Integer, Col As Integer) As String
             Get
@@ -598,12 +569,7 @@ Namespace VBLibrary
         Public Property Input As Object
         Public Property Output As Object
         Public Property InputLen As Short
-        Public Property InBufferCount As Short
         Public Property RThreshold As Short
-        Public Property SThreshold As Short
-        Public Property Handshaking As Short
-        Public Property DTREnable As Boolean
-        Public Property RTSEnable As Boolean
         Public Property CommEvent As Short
     End Class
 

@@ -94,10 +94,6 @@ Namespace VBLibrary
         Public Sub Cls()
             Invalidate()
         End Sub
-
-        Public Sub PrintForm()
-            Throw NotInStandIn()
-        End Sub
     End Class
 
     <VB6Object("VB.MDIForm", IgnoreMembers:=Ignored, TranslateMembers:="Caption=Text,Picture=BackgroundImage", TranslateProperties:="Picture=BackgroundImage")>
@@ -149,8 +145,9 @@ Namespace VBLibrary
         End Sub
     End Class
 
-    ' Menus are tool strip items, not controls.
-    Public Class VB6MainMenu : Inherits MenuStrip : End Class
+    ' Menus are tool strip items, not controls. The engine's parser gathers a form's top-level menus
+    ' under one "VB.MainMenu" component.
+    <VB6Object("VB.MainMenu")> Public Class VB6MainMenu : Inherits MenuStrip : End Class
 
     <VB6Object("VB.Menu", DefaultMember:="Text", IgnoreMembers:="HelpContextID|NegotiatePosition", TranslateMembers:="Caption=Text",
         TranslateProperties:="Caption=Text,Shortcut=ShortcutKeys")>

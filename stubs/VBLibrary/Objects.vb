@@ -18,9 +18,6 @@ Namespace VBLibrary
         Public Property Title As String = ""
         Public Property HelpFile As String = ""
         Public Property TaskVisible As Boolean = True
-        Public Property Comments As String = ""
-        Public Property FileDescription As String = ""
-        Public Property LegalCopyright As String = ""
 
         Public ReadOnly Property Path As String
             Get
@@ -31,18 +28,6 @@ Namespace VBLibrary
         Public ReadOnly Property EXEName As String
             Get
                 Return IO.Path.GetFileNameWithoutExtension(Application.ExecutablePath)
-            End Get
-        End Property
-
-        Public ReadOnly Property CompanyName As String
-            Get
-                Return Application.CompanyName
-            End Get
-        End Property
-
-        Public ReadOnly Property ProductName As String
-            Get
-                Return Application.ProductName
             End Get
         End Property
 
@@ -61,12 +46,6 @@ Namespace VBLibrary
         Public ReadOnly Property Revision As Short
             Get
                 Return CShort(Version.Build)
-            End Get
-        End Property
-
-        Public ReadOnly Property PrevInstance As Boolean
-            Get
-                Return Process.GetProcessesByName(Process.GetCurrentProcess().ProcessName).Length > 1
             End Get
         End Property
 
@@ -106,17 +85,6 @@ Namespace VBLibrary
             End Get
         End Property
 
-        Public ReadOnly Property Width As Single
-            Get
-                Return Screen.PrimaryScreen.Bounds.Width * TwipsPerPixelX
-            End Get
-        End Property
-
-        Public ReadOnly Property Height As Single
-            Get
-                Return Screen.PrimaryScreen.Bounds.Height * TwipsPerPixelY
-            End Get
-        End Property
     End Class
 
     <VB6Object("VB.Clipboard")>
@@ -131,14 +99,6 @@ Namespace VBLibrary
 
         Public Sub SetText(Str As String, Optional Format As ClipBoardConstants = ClipBoardConstants.vbCFText)
             Clipboard.SetText(Str)
-        End Sub
-
-        Public Function GetData(Optional Format As ClipBoardConstants = ClipBoardConstants.vbCFBitmap) As Image
-            Return Clipboard.GetImage()
-        End Function
-
-        Public Sub SetData(Picture As Image, Optional Format As ClipBoardConstants = ClipBoardConstants.vbCFBitmap)
-            Clipboard.SetImage(Picture)
         End Sub
 
         Public Function GetFormat(Format As ClipBoardConstants) As Boolean
@@ -163,22 +123,6 @@ Namespace VBLibrary
 
     <VB6Object("VB.Licenses")>
     Public Class VB6Licenses
-        Private ReadOnly _keys As New Dictionary(Of String, String)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _keys.Count
-            End Get
-        End Property
-
-        Public Function Add(ProgId As String, Optional LicenseKey As String = "") As String
-            _keys(ProgId) = LicenseKey
-            Return LicenseKey
-        End Function
-
-        Public Sub Remove(ProgId As String)
-            _keys.Remove(ProgId)
-        End Sub
     End Class
 
     <VB6Object("VB.Printer")>
@@ -189,33 +133,10 @@ Namespace VBLibrary
         Public Property ScaleMode As ScaleModeConstants = ScaleModeConstants.vbTwips
         Public Property CurrentX As Single
         Public Property CurrentY As Single
-
-        Public Sub NewPage()
-            Throw NotInStandIn()
-        End Sub
-
-        Public Sub EndDoc()
-            Throw NotInStandIn()
-        End Sub
-
-        Public Sub KillDoc()
-            Throw NotInStandIn()
-        End Sub
     End Class
 
-    <VB6Object("VB.Printers", DefaultMember:="Item")>
+    <VB6Object("VB.Printers")>
     Public Class VB6Printers
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Drawing.Printing.PrinterSettings.InstalledPrinters.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As VB6Printer
-            Get
-                Return New VB6Printer With {.DeviceName = Drawing.Printing.PrinterSettings.InstalledPrinters(Index)}
-            End Get
-        End Property
     End Class
 
     ' OLE drag-and-drop data.
@@ -223,11 +144,11 @@ Namespace VBLibrary
     Public Class VB6DataObject
         Private ReadOnly _data As New DataObject()
 
-        Public ReadOnly Property Files As New VB6DataObjectFiles
-
-        Public Sub Clear()
-            Throw NotInStandIn()
-        End Sub
+        Public ReadOnly Property Files As VB6DataObjectFiles
+            Get
+                Return New VB6DataObjectFiles(_data.GetFileDropList())
+            End Get
+        End Property
 
         Public Function GetData(Format As Short) As Object
             Return _data.GetData(DataFormats.GetFormat(Format).Name)
@@ -244,11 +165,15 @@ Namespace VBLibrary
 
     <VB6Object("VBRUN.DataObjectFiles", DefaultMember:="Item")>
     Public Class VB6DataObjectFiles
-        Private ReadOnly _files As New List(Of String)
+        Private ReadOnly _files As Collections.Specialized.StringCollection
+
+        Friend Sub New(files As Collections.Specialized.StringCollection)
+            _files = files
+        End Sub
 
         Default Public ReadOnly Property Item(Index As Integer) As String
             Get
-                Return _files(Index)
+                Return _files(Index - 1)
             End Get
         End Property
 
@@ -257,18 +182,6 @@ Namespace VBLibrary
                 Return _files.Count
             End Get
         End Property
-
-        Public Sub Add(Filename As String, Optional Index As Object = Nothing)
-            _files.Insert(If(Index Is Nothing, _files.Count, CInt(Index)), Filename)
-        End Sub
-
-        Public Sub Clear()
-            _files.Clear()
-        End Sub
-
-        Public Sub Remove(Index As Integer)
-            _files.RemoveAt(Index)
-        End Sub
     End Class
 
     ' VBScript regular expressions over .NET's Regex.
