@@ -505,11 +505,11 @@ Partial Public Class CodeGenerator
                 If Not text.EndsWithChar(">"c) Then text = text + ">"
                 builder.Append(text)
                 If sameLine Then Exit For
-                builder.AppendLine()
+                builder.Append(vbCrLf)
 
             ElseIf pragma.Name = "netname" Then
                 builder.Append(FormatCode("<§0(""§1"")>", Types.VB6NameAttributeName, symbol.Name))
-                builder.AppendLine()
+                builder.Append(vbCrLf)
             End If
         Next
 

@@ -580,7 +580,7 @@ Public Class FormGenerator
         Dim sortedCode As List(Of String) = logCode.ToString().Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries).ToList()
         sortedCode.Sort(StringComparer.Ordinal)
         For Each line As String In sortedCode
-            code.AppendLine(line)
+            code.Append(line & vbCrLf)
         Next
     End Sub
 
@@ -686,7 +686,7 @@ Public Class FormGenerator
         GeneratePropertyInitialization(code, _component)
 
         ' Add items to collections (Controls, MenuItems, ...)
-        code.AppendLine()
+        code.Append(vbCrLf)
         GenerateAddChildControls(code, _component)
 
         ' Allow classes to add presentation epilogue code

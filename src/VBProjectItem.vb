@@ -940,13 +940,13 @@ Public Class VBProjectItem
                 index = mt.Index + mt.Length
                 startExclude = False
             ElseIf Not startExclude AndAlso mt.Groups("end").Success Then
-                builder.AppendLine("' EXCLUIDO: ...")
+                builder.Append("' EXCLUIDO: ..." & vbCrLf)
                 builder.Append(mt.Value)
                 index = mt.Index + mt.Length
                 startExclude = True
             Else
                 ' Would need a better parser here
-                builder.AppendLine("' NÃO É POSSÍVEL EXCLUIR INSTRUÇÕES A PARTIR DESTE PONTO")
+                builder.Append("' NÃO É POSSÍVEL EXCLUIR INSTRUÇÕES A PARTIR DESTE PONTO" & vbCrLf)
                 builder.Append(text.Substring(index))
                 Exit For
             End If

@@ -441,7 +441,9 @@ Public Class VBSymbol
                         Dim prj As VBProject = TryCast(Me.Parent.Value, VBProject)
                         If prj Is Nothing Then prj = CType(Me.Parent.Value, VBProjectReference).Project
                         ' aggiunge il simbolo e il warning alla tabella
-                        prj.SymbolWithWarnings.Add(symb, warning)
+                        SyncLock prj.Solution.Locker
+                            prj.SymbolWithWarnings.Add(symb, warning)
+                        End SyncLock
                     End If
 
                     '' se il simbolo è il default member, crea un membro aggiuntivo

@@ -25,7 +25,7 @@ Friend Module OutputCode
             Else
                 AppendCodeLine(sb, indentText, line)
             End If
-            sb.AppendLine()
+            sb.Append(vbCrLf)
         Next
         If lines(lines.Length - 1).Length > 0 Then
             AppendCodeLine(sb, indentText, lines(lines.Length - 1))

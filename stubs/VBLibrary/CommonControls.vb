@@ -171,7 +171,6 @@ Namespace VBLibrary
         Inherits TabControl
 
         Public Shadows Event Click() : Public Event BeforeClick(ByRef Cancel As Short)
-        Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
         Public ReadOnly Property Tabs As New VB6Tabs
@@ -222,10 +221,8 @@ Namespace VBLibrary
         Public Property SmallIcon As Object
         Public Property Selected As Boolean
         Public Property Checked As Boolean
-        Public Property Ghosted As Boolean
         Public Property Bold As Boolean
         Public Property ForeColor As Color
-        Public Property ToolTipText As String = ""
 
         Public Property SubItems(Index As Short) As String
             Get
@@ -274,13 +271,11 @@ Namespace VBLibrary
         Public Property Index As Integer
         Public Property Image As Object
         Public Property SelectedImage As Object
-        Public Property ExpandedImage As Object
         Public Property Expanded As Boolean
         Public Property Checked As Boolean
         Public Property Selected As Boolean
         Public Property Bold As Boolean
         Public Property ForeColor As Color
-        Public Property BackColor As Color
         Public Property Parent As VB6Node
         Public Property Children As Short
         Public Property Sorted As Boolean
@@ -471,7 +466,6 @@ Namespace VBLibrary
 
         Public Event Change() : Public Event ValidationError(ByRef InvalidText As String, ByRef StartPosition As Short)
         Public Shadows Event GotFocus() : Public Shadows Event LostFocus() : Public Event Validate As VB6CancelEventHandler
-        Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
 
         Public Property PromptInclude As Boolean = True
         Public Property AllowPrompt As Boolean
@@ -488,7 +482,6 @@ Namespace VBLibrary
 
         Public Event Change() : Public Event SelChange() : Public Shadows Event Click() : Public Event DblClick()
         Public Shadows Event GotFocus() : Public Shadows Event LostFocus() : Public Event Validate As VB6CancelEventHandler
-        Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
 
         Public Property FileName As String = ""
     End Class
@@ -500,9 +493,6 @@ Namespace VBLibrary
         Public Shadows Event Click() : Public Event DblClick()
 
         Public Property Alignment As Short
-        Public Property BevelInner As Short
-        Public Property BevelOuter As Short = 2
-        Public Property BevelWidth As Short = 1
     End Class
 
     <VB6Object("TabDlg.SSTab", IgnoreMembers:=Ignored & "|Tabs|Style|TabOrientation|TabMaxWidth|WordWrap|ShowFocusRect|Tab(Caption)?\(.*",
@@ -511,7 +501,6 @@ Namespace VBLibrary
         Inherits TabControl
 
         Public Shadows Event Click(ByRef PreviousTab As Short) : Public Shadows Event DblClick()
-        Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
 
         Public Property TabsPerRow As Short
         Public Property TabHeight As Single
@@ -536,16 +525,14 @@ Namespace VBLibrary
         Inherits DataGridView
 
         Public Shadows Event Click() : Public Event DblClick() : Public Event EnterCell() : Public Event LeaveCell() : Public Event RowColChange() : Public Event SelChange()
-        Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
 
         Public Shadows Property Rows As Integer
         Public Property Cols As Integer
-        Public Property FixedRows As Integer
-        Public Property FixedCols As Integer
+        Public Property FixedRows As Integer = 1
+        Public Property FixedCols As Integer = 1
         Public Property Row As Integer
         Public Property Col As Integer
         Public Shadows Property Text As String = ""
-        Public Property FillStyle As MSFlexGridLib.FillStyleSettings
 
         Public Property TextMatrix(Row As Integer, Col As Integer) As String
             Get

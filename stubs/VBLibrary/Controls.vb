@@ -8,6 +8,7 @@
 Option Strict On
 
 Imports System.ComponentModel
+Imports System.ComponentModel.DesignerSerializationVisibility
 Imports VBLibrary.VBRUN
 
 Namespace VBLibrary
@@ -32,7 +33,7 @@ Namespace VBLibrary
 
     ' Forms and user controls. VB6Form must inherit Form directly: the engine takes the fourth base
     ' type of the "VB.Form" class as the common control type.
-    <VB6Object("VB.Form", DefaultMember:="Controls", IgnoreMembers:=Ignored & "|ClipControls|HasDC|Palette(Mode)?|NegotiateMenus|WhatsThis(Button|Help)|FontTransparent",
+    <VB6Object("VB.Form", IgnoreMembers:=Ignored & "|ClipControls|HasDC|Palette(Mode)?|NegotiateMenus|WhatsThis(Button|Help)|FontTransparent",
         TranslateMembers:=Common & ",Caption=Text,MaxButton=MaximizeBox,MinButton=MinimizeBox,Picture=BackgroundImage",
         TranslateProperties:="MaxButton=MaximizeBox,MinButton=MinimizeBox,Picture=BackgroundImage")>
     Public Class VB6Form
@@ -170,7 +171,7 @@ Namespace VBLibrary
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
     End Class
 
     <VB6Object("VB.Label", DefaultMember:="Text", IgnoreMembers:=Ignored, TranslateMembers:="Caption=Text")>
@@ -180,7 +181,7 @@ Namespace VBLibrary
         Public Event Change() : Public Shadows Event Click() : Public Event DblClick()
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
         Public Property Alignment As AlignmentConstants
         Public Property BackStyle As BackFillStyleConstants = BackFillStyleConstants.vbOpaque
         Public Property WordWrap As Boolean
@@ -195,7 +196,7 @@ Namespace VBLibrary
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
         ''' <summary>Setting it to True in VB6 clicks the button.</summary>
         Public Property Value As Boolean
         Public Property Style As ButtonConstants
@@ -212,7 +213,7 @@ Namespace VBLibrary
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
         Public Property Alignment As AlignmentConstants
         Public Property Style As ButtonConstants
 
@@ -236,7 +237,7 @@ Namespace VBLibrary
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
         Public Property Alignment As AlignmentConstants
         Public Property Style As ButtonConstants
     End Class
@@ -249,7 +250,7 @@ Namespace VBLibrary
         Public Shadows Event Click() : Public Event DblClick()
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
     End Class
 
     ''' <summary>A Frame with BorderStyle = 0; the engine picks it by name from VB6Frame.</summary>
@@ -268,7 +269,7 @@ Namespace VBLibrary
 
         Private ReadOnly _itemData As New Dictionary(Of Integer, Integer)
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
         Public Property Columns As Short
         Public Property MultiSelect As MultiSelectConstants
         Public Property Style As ListBoxConstants
@@ -342,7 +343,7 @@ Namespace VBLibrary
 
         Private ReadOnly _itemData As New Dictionary(Of Integer, Integer)
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
         Public Property Style As ComboBoxConstants
         Public Property Locked As Boolean
         Public Property ItemDataValues As String
@@ -396,7 +397,7 @@ Namespace VBLibrary
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
         Public Property AutoRedraw As Boolean
         Public Property ScaleMode As ScaleModeConstants = ScaleModeConstants.vbTwips
         Public Property ScaleLeft As Single
@@ -423,7 +424,7 @@ Namespace VBLibrary
         Public Shadows Event Click() : Public Event DblClick()
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> Public Property ToolTipText As String = ""
+        <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
 
         Public Property Stretch As Boolean
             Get

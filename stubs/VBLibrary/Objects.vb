@@ -165,23 +165,11 @@ Namespace VBLibrary
 
     <VB6Object("VBRUN.DataObjectFiles", DefaultMember:="Item")>
     Public Class VB6DataObjectFiles
-        Private ReadOnly _files As Collections.Specialized.StringCollection
+        Inherits VB6ReadOnlyList(Of String)
 
         Friend Sub New(files As Collections.Specialized.StringCollection)
-            _files = files
+            MyBase.New(files.Cast(Of String)(), 1)
         End Sub
-
-        Default Public ReadOnly Property Item(Index As Integer) As String
-            Get
-                Return _files(Index - 1)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _files.Count
-            End Get
-        End Property
     End Class
 
     ' VBScript regular expressions over .NET's Regex.
@@ -212,85 +200,70 @@ Namespace VBLibrary
 
     <VB6Object("VBScript_RegExp_55.Match", DefaultMember:="Value")>
     Public Class VB6Match
-        Private ReadOnly _match As Match
-
         Friend Sub New(match As Match)
-            _match = match
+            Value = match.Value
+            FirstIndex = match.Index
+            Length = match.Length
+            SubMatches = New VB6SubMatches(match.Groups.Cast(Of Group)().Skip(1).Select(Function(g) g.Value))
         End Sub
 
         Public ReadOnly Property Value As String
-            Get
-                Return _match.Value
-            End Get
-        End Property
-
         Public ReadOnly Property FirstIndex As Integer
-            Get
-                Return _match.Index
-            End Get
-        End Property
-
         Public ReadOnly Property Length As Integer
-            Get
-                Return _match.Length
-            End Get
-        End Property
-
         Public ReadOnly Property SubMatches As VB6SubMatches
-            Get
-                Return New VB6SubMatches(_match.Groups)
-            End Get
-        End Property
     End Class
 
     <VB6Object("VBScript_RegExp_55.MatchCollection", DefaultMember:="Item")>
     Public Class VB6MatchCollection
-        Implements IEnumerable
-
-        Private ReadOnly _matches As List(Of VB6Match)
+        Inherits VB6ReadOnlyList(Of VB6Match)
 
         Friend Sub New(matches As IEnumerable(Of Match))
-            _matches = matches.Select(Function(m) New VB6Match(m)).ToList()
+            MyBase.New(matches.Select(Function(m) New VB6Match(m)), 0)
+        End Sub
+    End Class
+
+    ''' <summary>The capture groups after the whole match, from 0.</summary>
+    <VB6Object("VBScript_RegExp_55.SubMatches", DefaultMember:="Item")>
+    Public Class VB6SubMatches
+        Inherits VB6ReadOnlyList(Of String)
+
+        Friend Sub New(values As IEnumerable(Of String))
+            MyBase.New(values, 0)
+        End Sub
+    End Class
+
+    ''' <summary>Base of the read-only collections above, indexed from a first index.</summary>
+    Public Class VB6ReadOnlyList(Of T)
+        Implements IEnumerable(Of T)
+
+        Private ReadOnly _items As List(Of T)
+        Private ReadOnly _first As Integer
+
+        Friend Sub New(items As IEnumerable(Of T), first As Integer)
+            _items = items.ToList()
+            _first = first
         End Sub
 
-        Default Public ReadOnly Property Item(Index As Integer) As VB6Match
+        Default Public ReadOnly Property Item(Index As Integer) As T
             Get
-                Return _matches(Index)
+                Return _items(Index - _first)
             End Get
         End Property
 
         Public ReadOnly Property Count As Integer
             Get
-                Return _matches.Count
+                Return _items.Count
             End Get
         End Property
 
         <Runtime.InteropServices.DispId(-4)>
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _matches.GetEnumerator()
+        Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+            Return _items.GetEnumerator()
         End Function
-    End Class
 
-    <VB6Object("VBScript_RegExp_55.SubMatches", DefaultMember:="Item")>
-    Public Class VB6SubMatches
-        Private ReadOnly _groups As GroupCollection
-
-        Friend Sub New(groups As GroupCollection)
-            _groups = groups
-        End Sub
-
-        ''' <summary>The capture groups after the whole match, from 0.</summary>
-        Default Public ReadOnly Property Item(Index As Integer) As String
-            Get
-                Return _groups(Index + 1).Value
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _groups.Count - 1
-            End Get
-        End Property
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _items.GetEnumerator()
+        End Function
     End Class
 
     ' DAO objects returned by the engine's mirrors; untagged, so the DAO library itself still

@@ -16,3 +16,6 @@ End Sub
 Public Function Twice(ByVal n As Integer) As Integer
     Twice = n * 2
 End Function
+
+Private Sub Report(ByVal note As String)
+End Sub
