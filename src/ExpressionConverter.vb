@@ -1019,12 +1019,12 @@ Public Class ExpressionConverter
                 ' Choose is 1-based, so "0" maps to bmp, "1" to ico and "2" to cur. Other values
                 ' leave the suffix empty and raise the warning below.
                 If IsAnyOfChar(resType, "0"c, "1"c, "2"c) Then
-                    resSuffix = Choose(CInt(resType) + 1, "bmp", "ico", "cur").ToString()
+                    resSuffix = Interaction.Choose(CInt(resType) + 1, "bmp", "ico", "cur").ToString()
                 End If
                 warningID = VB6WarningID.ResourcePictureConverted
             Case "LoadResData"
                 If IsAnyOfChar(resType, "1"c, "2"c, "3"c, "6"c) Then _
-                    resSuffix = Choose(CInt(resType), "cur", "bmp", "ico", Nothing, Nothing, "str").ToString()
+                    resSuffix = Interaction.Choose(CInt(resType), "cur", "bmp", "ico", Nothing, Nothing, "str").ToString()
                 warningID = VB6WarningID.ResourceDataConverted
         End Select
 

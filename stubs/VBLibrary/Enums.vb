@@ -287,6 +287,13 @@ Namespace VBLibrary.VBRUN
         vbFormOwner = 5
     End Enum
 
+    <VB6Object("VBRUN.LoadResConstants")>
+    Public Enum LoadResConstants
+        vbResBitmap = 0
+        vbResIcon = 1
+        vbResCursor = 2
+    End Enum
+
     <VB6Object("VBRUN.ScaleModeConstants")>
     Public Enum ScaleModeConstants
         vbUser = 0
