@@ -79,3 +79,54 @@ Public Class JobTests
         Assert.NotEqual(0, VBMigrationTool.Program.Main({"convert", "/no/such/file.vbp"}))
     End Sub
 End Class
+
+''' <summary>Warnings, rename rules and pragmas, as convert applies them.</summary>
+Public Class ConversionRulesTests
+    <Fact>
+    Public Sub WarningsAreGroupedById()
+        Dim sol = Sample.Open("Sample", convert:=True)
+        Dim group = sol.GetWarningGroups(WarningKind.Info).Single()
+        Assert.Equal("The method 'Report' is never used.", group.Value.Single().Message)
+        Assert.Empty(sol.GetWarnings(WarningKind.Warning))
+    End Sub
+
+    <Fact>
+    Public Sub RenameRulesFromPragmaRenameMethodsAndTheirCalls()
+        Dim sol = Sample.Open("Sample", convert:=True, prepare:=
+            Sub(folder)
+                Dim rules = Path.Combine(folder, "rules.xml")
+                File.WriteAllText(rules, "<rules><symbol kind=""Method""><rule pattern=""^Twice$"" replace=""DoubleIt"" /></symbol></rules>")
+                File.WriteAllText(Path.Combine(folder, "Sample.vbp.pragmas"), "'## ApplyRenameRules " & rules & vbCrLf)
+            End Sub)
+        Dim folderOut = Path.GetDirectoryName(sol.Projects.Single().OutputProjectFile)
+        Assert.Contains("Function DoubleIt(", File.ReadAllText(Path.Combine(folderOut, "Main.vb")))
+        Assert.Contains("DoubleIt(21)", File.ReadAllText(Path.Combine(folderOut, "Form1.vb")))
+    End Sub
+
+    <Fact>
+    Public Sub MissingRulesFileIsLogged()
+        Dim sol = Sample.Open("Sample", prepare:=Sub(folder) File.WriteAllText(Path.Combine(folder, "Sample.vbp.pragmas"), "'## ApplyRenameRules /no/such/rules.xml" & vbCrLf))
+        Assert.Null(VBSolution.RenameEngine)
+        Assert.Contains("/no/such/rules.xml", sol.GetActivityLogText())
+    End Sub
+
+    <Fact>
+    Public Sub CatalogueHoldsEveryPragmaTheCodeNames()
+        Dim names = VBPragmaInfo.AllPragmas.Select(Function(p) p.Name).ToList()
+        For Each field In GetType(VBPragmas).GetFields().Where(Function(f) f.IsLiteral AndAlso f.Name <> "DefaultPrefix" AndAlso Not f.Name.StartsWith("Option_"))
+            Assert.Contains(CStr(field.GetValue(Nothing)), names)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub UnknownPragmaIsLoggedAndValidOneApplies()
+        Dim sol = Sample.Open("Sample", convert:=True, prepare:=
+            Sub(folder)
+                Dim main = Path.Combine(folder, "Main.bas")
+                File.WriteAllText(main, File.ReadAllText(main).Replace("Public Sub Main()", "'## frobnicate 1" & vbCrLf & "'## m_total.SetName grandTotal" & vbCrLf & "Public Sub Main()"))
+            End Sub)
+        Assert.Contains("frobnicate", sol.GetActivityLogText())
+        Dim code = File.ReadAllText(Path.Combine(Path.GetDirectoryName(sol.Projects.Single().OutputProjectFile), "Main.vb"))
+        Assert.Contains("grandTotal = c.Total", code)
+    End Sub
+End Class

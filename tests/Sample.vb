@@ -12,9 +12,10 @@ Friend Module Sample
     End Function
 
     ''' <summary>Parses the copied project; when convert is set, also Process, Convert and Write.</summary>
-    Function Open(name As String, Optional convert As Boolean = False) As VBSolution
+    Function Open(name As String, Optional convert As Boolean = False, Optional prepare As Action(Of String) = Nothing) As VBSolution
         TranslateHelpers.ApplyApplicationSettings()
         Dim folder = CopyProject(name)
+        If prepare IsNot Nothing Then prepare(folder)
         Dim sol As New VBSolution(Directory.GetFiles(folder, "*.vb?").First())
         sol.Parse()
         If convert Then
