@@ -113,7 +113,10 @@ Public Class ConversionRulesTests
     <Fact>
     Public Sub CatalogueHoldsEveryPragmaTheCodeNames()
         Dim names = VBPragmaInfo.AllPragmas.Select(Function(p) p.Name).ToList()
-        For Each field In GetType(VBPragmas).GetFields().Where(Function(f) f.IsLiteral AndAlso f.Name <> "DefaultPrefix" AndAlso Not f.Name.StartsWith("Option_"))
+        ' The pragma constants are named after their value, e.g. AddAttribute = "addattribute".
+        Dim constants = GetType(VBPragmas).GetFields().Where(Function(f) f.IsLiteral AndAlso CStr(f.GetValue(Nothing)) = f.Name.ToLowerInvariant()).ToList()
+        Assert.True(constants.Count > 50)
+        For Each field In constants
             Assert.Contains(CStr(field.GetValue(Nothing)), names)
         Next
     End Sub
