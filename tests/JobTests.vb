@@ -6,7 +6,9 @@ Public Class JobTests
         Dim sln = File.ReadAllText(sol.OutputFile)
         Assert.Equal(1, Text.RegularExpressions.Regex.Matches(sln, "^Project\(", Text.RegularExpressions.RegexOptions.Multiline).Count)
         Dim prj = sol.Projects.Single()
-        Xml.Linq.XDocument.Load(prj.OutputProjectFile)
+        Dim vbproj = Xml.Linq.XDocument.Load(prj.OutputProjectFile)
+        Assert.Equal("Sample", vbproj.Descendants().First(Function(e) e.Name.LocalName = "AssemblyName").Value)
+        Assert.Contains("""Sample\Sample.vbproj""", sln)
         Dim folder = Path.GetDirectoryName(prj.OutputProjectFile)
         Assert.Contains("Function Twice(n As Short) As Short", File.ReadAllText(Path.Combine(folder, "Main.vb")))
         Assert.Contains("Text1", File.ReadAllText(Path.Combine(folder, "Form1.Designer.vb")))
@@ -29,9 +31,11 @@ Public Class JobTests
         Dim sol = Sample.Open("Sample")
         sol.Process()
         Dim table = VBCodeMetrics.LoadMetricsData(sol)
-        Dim names = table.Rows.Cast(Of Data.DataRow).Select(Function(r) CStr(r("Item Name"))).ToList()
-        Assert.Contains("Twice", names)
-        Assert.Contains("Counter", names)
+        Dim main = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Item Name")) = "Main" AndAlso CStr(r("Type")) = "Module")
+        Assert.Equal(3.0, main("Methods"))
+        Assert.Equal(2.0, main("Public Methods"))
+        Dim form = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Item Name")) = "Form1")
+        Assert.Equal(2.0, form("Controls"))
     End Sub
 
     <Fact>
