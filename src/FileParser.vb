@@ -242,6 +242,8 @@ Public Class FileParser
         _item.Component.Symbol = _item.Symbol
         ' Form_Load and the like are handled through the item's own symbol.
         If kind <> SymbolKind.Module AndAlso kind <> SymbolKind.Class Then _item.WithEventsSymbols(_item.Kind.ToString()) = _item.Symbol
+        ' Me is a private member typed with the item itself.
+        If kind <> SymbolKind.Module Then RegisterMember(New VBSymbol("Me", Nothing, _item.Symbol, SymbolKind.ClassVar, SymbolScope.Private) With {.TypeName = _item.Name, .TypeSymbol = _item.Symbol})
     End Sub
 
     ''' <summary>
@@ -403,6 +405,8 @@ Public Class FileParser
                 Dim symb As VBSymbol = CreateMethod(stat, If(keyword = "sub", SymbolKind.Sub, SymbolKind.Function), stat.Modifiers, _item.Symbol)
                 RegisterMember(symb)
                 If keyword = "sub" AndAlso EqualStrings(symb.Name, _item.Kind.ToString() & "_Terminate") Then _item.SubTerminateName = symb.Name
+                ' A Sub Main of a standard module is the project's own; no empty one is added.
+                If keyword = "sub" AndAlso _item.Kind = ProjectItemKind.Module AndAlso EqualStrings(symb.Name, "Main") Then _project.SubMainModule = _item.Name
                 _item.PushSymbol(symb)
             Case "property get", "property let", "property set"
                 Dim kind As SymbolKind = If(keyword = "property get", SymbolKind.PropertyGet, If(keyword = "property let", SymbolKind.PropertyLet, SymbolKind.PropertySet))

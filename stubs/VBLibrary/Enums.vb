@@ -8,7 +8,7 @@ Namespace VBLibrary
     ''' <summary>How a binary (.frx) property value is stored.</summary>
     Public Enum VB6BinaryFormat
         None = 0
-        Invalid
+        Invalid = None ' one value: the engine passes None where Invalid means "format not known"
         Text
         ShortString
         LongString
