@@ -764,11 +764,11 @@ ByRef lpBuffer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFilePart
                                  Optional ByVal throwIfError As Boolean = False) _
         As String
         Try
-            ' Encoding.Default is the system ANSI code page. A missing file gives an empty string
+            ' Read with the system ANSI code page, as Encoding.Default gives on Windows. A missing file gives an empty string
             ' unless throwIfError is set; then the read is attempted so its exception reaches the
             ' caller.
             If IO.File.Exists(fileName) OrElse throwIfError _
-                Then Return IO.File.ReadAllText(fileName, Encoding.Default)
+                Then Return IO.File.ReadAllText(fileName, Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
         Catch ex As Exception
             ' swallow exceptions
             If throwIfError Then Throw
@@ -917,7 +917,7 @@ ByRef lpBuffer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFilePart
         Try
             ' Written with the same ANSI encoding ReadTextFile uses; any failure returns False
             ' instead of throwing.
-            IO.File.WriteAllText(fileName, text, Encoding.Default)
+            IO.File.WriteAllText(fileName, text, Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
             Return True
         Catch
             Return False

@@ -1054,8 +1054,8 @@ Public Class VBProjectItem
 
     Public Sub SaveSourceFile()
         If Me.UsesPositionalPragmas Then Exit Sub
-        ' Encoding.Default is the system ANSI code page.
-        File.WriteAllText(Me.FileName, Me.FileText, Encoding.Default)
+        ' Written with the system ANSI code page, as Encoding.Default gives on Windows.
+        File.WriteAllText(Me.FileName, Me.FileText, Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
         Me.IsModified = False
     End Sub
 

@@ -42,15 +42,15 @@ Public Class JobTests
     Public Sub TraceInsertThenRemoveRestoresSources()
         Dim sol = Sample.Open("Sample")
         Dim file = sol.Projects.Single().ProjectItems.Single(Function(i) i.Name = "Main").FileName
-        Dim before = IO.File.ReadAllText(file)
+        Dim before = IO.File.ReadAllBytes(file)
         sol.InsertTraceCode()
         Save(sol)
-        Assert.NotEqual(before, IO.File.ReadAllText(file))
+        Assert.Contains("AppTrace", IO.File.ReadAllText(file))
         sol = New VBSolution(sol.FileName)
         sol.Parse()
         sol.RemoveTraceCode()
         Save(sol)
-        Assert.Equal(before, IO.File.ReadAllText(file))
+        Assert.Equal(before, IO.File.ReadAllBytes(file))
     End Sub
 
     Private Shared Sub Save(sol As VBSolution)
