@@ -97,7 +97,8 @@ Module Program
     End Function
 
     Private Sub PrintSymbols(owner As VBSymbol, indent As String)
-        For Each symb In owner.Symbols
+        ' Members inherited from the VB6 base class (a form's Caption...) have no statement.
+        For Each symb In owner.Symbols.Cast(Of VBSymbol).Where(Function(s) s.Statement IsNot Nothing OrElse s.Kind = SymbolKind.Component)
             Console.WriteLine("{0}{1} {2} {3} As {4}", indent, symb.Name, symb.Kind, symb.Scope, symb.TypeName)
             If symb.HasSymbols AndAlso indent.Length < 12 Then PrintSymbols(symb, indent & "    ")
         Next

@@ -326,8 +326,8 @@ Partial Public Class CodeGenerator
             If _projectItem.RendersAsUserControl Then
                 ' These are added only when the user control defines members named Locked or Size,
                 ' and they map them to Locked6 and Size6.
-                If _projectItem.Symbol.Symbols("Locked") IsNot Nothing Then translateProperties &= ",Locked=Locked6"
-                If _projectItem.Symbol.Symbols("Size") IsNot Nothing Then translateProperties &= ",Size=Size6"
+                If _projectItem.Symbol.Symbols("Locked")?.Statement IsNot Nothing Then translateProperties &= ",Locked=Locked6"
+                If _projectItem.Symbol.Symbols("Size")?.Statement IsNot Nothing Then translateProperties &= ",Size=Size6"
             End If
 
             If translateProperties.Length > 0 Then

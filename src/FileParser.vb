@@ -244,6 +244,17 @@ Public Class FileParser
         If kind <> SymbolKind.Module AndAlso kind <> SymbolKind.Class Then _item.WithEventsSymbols(_item.Kind.ToString()) = _item.Symbol
         ' Me is a private member typed with the item itself.
         If kind <> SymbolKind.Module Then RegisterMember(New VBSymbol("Me", Nothing, _item.Symbol, SymbolKind.ClassVar, SymbolScope.Private) With {.TypeName = _item.Name, .TypeSymbol = _item.Symbol})
+        ' A form, user control... has the members of its VB6 base type (VB.Form is VB6Form), read
+        ' from the .NET class; the code's own declarations come later and shadow them.
+        Dim baseType As Type = TranslateHelpers.GetNetBaseClass(_item.Kind)
+        If baseType Is Nothing Then Return
+        Dim first As Integer = _item.Symbol.Symbols.Count
+        _item.Symbol.CreateChildSymbols(baseType)
+        For index As Integer = first To _item.Symbol.Symbols.Count - 1
+            RegisterMember(_item.Symbol.Symbols(index))
+        Next
+        ' UserControl (UserDocument, PropertyPage) in the code names the base class.
+        If _item.RendersAsUserControl Then RegisterMember(New VBSymbol(_item.Kind.ToString(), Nothing, _item.Symbol, SymbolKind.ClassVar, SymbolScope.Private) With {.TypeName = _item.Component.TypeName, .NetType = baseType})
     End Sub
 
     ''' <summary>
@@ -648,6 +659,7 @@ Public Class FileParser
     ''' <summary>
     ''' Member attributes: VB_UserMemId 0 marks the default member, -4 the enumerator;
     ''' VB_MemberFlags &amp;H4 marks a bindable property and &amp;H20 the one bound to DataField.
+    ''' Only members declared in the code are marked, not the inherited ones.
     ''' </summary>
     Private Sub ApplyMemberAttributes()
         For Each pair As KeyValuePair(Of String, String) In _item.Attributes
@@ -670,7 +682,7 @@ Public Class FileParser
             End If
             If bits = SymbolModifiers.None Then Continue For
             For Each symb As VBSymbol In _item.Symbol.Symbols
-                If EqualStrings(symb.Name, member) Then symb.SetModifiers(bits)
+                If EqualStrings(symb.Name, member) AndAlso symb.Statement IsNot Nothing Then symb.SetModifiers(bits)
             Next
             Dim propData As VBPropertyData = _item.GetProperty(member)
             If propData Is Nothing Then Continue For

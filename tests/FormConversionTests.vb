@@ -31,7 +31,8 @@ Public Class FormConversionTests
                 "Private Sub Text1_Change()", "    Text1.SelStart = 0", "    List1.AddItem ""x""", "    Option1.Value = True", "    Label1.Caption = List1.ListCount", "End Sub",
                 "Private Sub Text1_KeyPress(KeyAscii As Integer)", "    KeyAscii = 0", "End Sub",
                 "Private Sub Command1_Click()", "End Sub",
-                "Private Sub Command1_Tick()", "End Sub", ""))
+                "Private Sub Command1_Tick()", "End Sub",
+                "Private Sub Form_Load()", "    Me.Caption = ""T""", "End Sub", ""))
             TranslateHelpers.ApplyApplicationSettings()
             Dim sol As New VBSolution(Path.Combine(_dir, "P.vbp")) With {.OutputPath = Path.Combine(_dir, "out")}
             sol.Parse()
@@ -82,6 +83,12 @@ Public Class FormConversionTests
         Assert.Contains("Private Sub Text1_KeyPress(ByRef KeyAscii As Short) Handles Text1.KeyPress", _form.Code)
         Assert.Contains("Private Sub Command1_Click() Handles Command1.Click", _form.Code)
         Assert.Contains("Private Sub Command1_Tick()", _form.Code)
+    End Sub
+
+    <Fact>
+    Public Sub FormEventsAndMembersComeFromTheFormClass()
+        Assert.Contains("Private Sub Form_Load() Handles MyBase.Load", _form.Code)
+        Assert.Contains("Me.Text = ""T""", _form.Code)
     End Sub
 
     <Fact>
