@@ -287,6 +287,51 @@ Namespace VBLibrary.VBRUN
         vbFormOwner = 5
     End Enum
 
+    <VB6Object("VBRUN.ColorConstants")>
+    Public Enum ColorConstants
+        vbBlack = &H0
+        vbRed = &HFF
+        vbGreen = &HFF00
+        vbYellow = &HFFFF
+        vbBlue = &HFF0000
+        vbMagenta = &HFF00FF
+        vbCyan = &HFFFF00
+        vbWhite = &HFFFFFF
+    End Enum
+
+    <VB6Object("VBRUN.SystemColorConstants")>
+    Public Enum SystemColorConstants
+        vbScrollBars = &H80000000
+        vbDesktop = &H80000001
+        vbActiveTitleBar = &H80000002
+        vbInactiveTitleBar = &H80000003
+        vbMenuBar = &H80000004
+        vbWindowBackground = &H80000005
+        vbWindowFrame = &H80000006
+        vbMenuText = &H80000007
+        vbWindowText = &H80000008
+        vbTitleBarText = &H80000009
+        vbActiveTitleBarText = &H80000009
+        vbActiveBorder = &H8000000A
+        vbInactiveBorder = &H8000000B
+        vbApplicationWorkspace = &H8000000C
+        vbHighlight = &H8000000D
+        vbHighlightText = &H8000000E
+        vbButtonFace = &H8000000F
+        vb3DFace = &H8000000F
+        vbButtonShadow = &H80000010
+        vb3DShadow = &H80000010
+        vbGrayText = &H80000011
+        vbButtonText = &H80000012
+        vbInactiveTitleBarText = &H80000013
+        vbInactiveCaptionText = &H80000013
+        vb3DHighlight = &H80000014
+        vb3DDKShadow = &H80000015
+        vb3DLight = &H80000016
+        vbInfoText = &H80000017
+        vbInfoBackground = &H80000018
+    End Enum
+
     <VB6Object("VBRUN.LoadResConstants")>
     Public Enum LoadResConstants
         vbResBitmap = 0
