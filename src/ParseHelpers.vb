@@ -25,13 +25,6 @@ Friend Module ParseHelpers
     Private Function GetForegroundWindow() As Integer
     End Function
 
-    <DllImport("kernel32", EntryPoint:="GetFullPathNameW", _
-        ExactSpelling:=True, CharSet:=CharSet.Unicode, SetLastError:=True)> _
-    Private Function GetFullPathName(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFileName As String, _
-                                     ByVal nBufferLength As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> _
-ByRef lpBuffer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFilePart As String) As Integer
-    End Function
-
     <DllImport("user32", EntryPoint:="GetWindowTextA", _
         ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Private Function GetWindowText(ByVal hWnd As Integer, _
@@ -760,15 +753,22 @@ ByRef lpBuffer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFilePart
             Else Return defaultValue
     End Function
 
+    ''' <summary>
+    ''' The system ANSI code page, which Encoding.Default gives on Windows; VB6 sources use it.
+    ''' </summary>
+    Public Function AnsiEncoding() As Encoding
+        Return Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage)
+    End Function
+
     Public Function ReadTextFile(ByVal fileName As String, _
                                  Optional ByVal throwIfError As Boolean = False) _
         As String
         Try
-            ' Read with the system ANSI code page, as Encoding.Default gives on Windows. A missing file gives an empty string
+            ' Read with the system ANSI code page. A missing file gives an empty string
             ' unless throwIfError is set; then the read is attempted so its exception reaches the
             ' caller.
             If IO.File.Exists(fileName) OrElse throwIfError _
-                Then Return IO.File.ReadAllText(fileName, Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
+                Then Return IO.File.ReadAllText(fileName, AnsiEncoding())
         Catch ex As Exception
             ' swallow exceptions
             If throwIfError Then Throw
@@ -917,7 +917,7 @@ ByRef lpBuffer As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFilePart
         Try
             ' Written with the same ANSI encoding ReadTextFile uses; any failure returns False
             ' instead of throwing.
-            IO.File.WriteAllText(fileName, text, Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
+            IO.File.WriteAllText(fileName, text, AnsiEncoding())
             Return True
         Catch
             Return False

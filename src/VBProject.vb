@@ -2306,7 +2306,7 @@ Public Class VBProject
     Public Sub SaveSourceFile()
         ' Writes the edited text back to the source project file, using the system's default ANSI
         ' code page.
-        File.WriteAllText(Me.FileName, Me.FileText, System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
+        File.WriteAllText(Me.FileName, Me.FileText, ParseHelpers.AnsiEncoding())
     End Sub
 
     Public Sub Write(Optional ByVal outDir As String = Nothing)

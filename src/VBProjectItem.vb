@@ -1054,8 +1054,8 @@ Public Class VBProjectItem
 
     Public Sub SaveSourceFile()
         If Me.UsesPositionalPragmas Then Exit Sub
-        ' Written with the system ANSI code page, as Encoding.Default gives on Windows.
-        File.WriteAllText(Me.FileName, Me.FileText, Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage))
+        ' Written with the system ANSI code page.
+        File.WriteAllText(Me.FileName, Me.FileText, ParseHelpers.AnsiEncoding())
         Me.IsModified = False
     End Sub
 
