@@ -27,6 +27,10 @@ Module Program
         End Select
         If args(0) = "trace" AndAlso args.Length > 2 Then args = {"trace-" & args(1).ToLowerInvariant(), args(2)}
         If args.Length < 2 OrElse Array.IndexOf({"convert", "analyze", "metrics", "warnings", "compile", "trace-insert", "trace-remove", "uptodate"}, args(0).ToLowerInvariant()) < 0 Then Return Usage()
+        If args(0) = "warnings" AndAlso args.Length > 2 AndAlso Not [Enum].TryParse(args(2), True, New WarningKind) Then
+            Console.Error.WriteLine("Unknown warning kind: " & args(2))
+            Return 2
+        End If
         If Not File.Exists(args(1)) Then
             Console.Error.WriteLine("File not found: " & args(1))
             Return 2

@@ -51,7 +51,7 @@ Public Class VBCodeMetrics
                 Then Me(CodeMetric.ComClasses) += 1
             If Item.GeneratesInterface Then Me(CodeMetric.Interfaces) += 1
             If Item.Symbol.TestModifiers(SymbolModifiers.Disposable) Then Me(CodeMetric.DisposableClasses) += 1
-            If Item.IsSerializable Then Me(CodeMetric.CollectionClasses) += 1
+            If Item.IsSerializable Then Me(CodeMetric.SerializableClasses) += 1
             If Item.IsMtsClass Then Me(CodeMetric.MtsClasses) += 1
 
             ' Each item builds its own metrics, and through them its methods', before they are

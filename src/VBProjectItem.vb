@@ -738,7 +738,7 @@ Public Class VBProjectItem
         ' Prepare global definition
         Dim glbCode As String = OutputCode.FormatCode("Public §0 As New VB6AppTrace§n§n", APPTRACE_NAME)
         ' An item with no methods gets only the global declaration, and only if it is the first
-        ' item of kind None to reach here.
+        ' module to reach here.
         If symbolsList.Count = 0 Then
             ' No inner coding: skip globals only if it already existed
             If insertAppTrace AndAlso Me.Kind = ProjectItemKind.Module Then

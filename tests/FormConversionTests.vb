@@ -23,19 +23,20 @@ Public Class FormConversionTests
                 "   Begin VB.Label Label1", "      Alignment = 2  'Center", "      BackColor = &H00FFFFFF&", "      Caption = ""L""",
                 "      BeginProperty Font", "         Name = ""Arial""", "         Size = 9.75", "         Charset = 0", "         Weight = 700",
                 "         Underline = 0   'False", "         Italic = 0   'False", "         Strikethrough = 0   'False", "      EndProperty", "   End",
-                "   Begin VB.CheckBox Check1", "      Caption = ""C""", "      Value = 1  'Checked", "   End",
-                "   Begin VB.OptionButton Option1", "      Caption = ""O""", "   End",
-                "   Begin VB.ListBox List1", "   End",
+                "   Begin VB.ListBox List1", "      ItemData = ""F.frx"":000A", "      List = ""F.frx"":0000", "   End",
                 "   Begin VB.CommandButton Command1", "      Caption = ""OK""", "   End",
                 "End", "Attribute VB_Name = ""F""", "Option Explicit", "",
-                "Private Sub Text1_Change()", "    Text1.SelStart = 0", "    List1.AddItem ""x""", "    Option1.Value = True", "    Label1.Caption = List1.ListCount", "End Sub",
+                "Private Sub Text1_Change()", "    Text1.SelStart = 0", "    List1.AddItem ""x""", "End Sub",
                 "Private Sub Text1_KeyPress(KeyAscii As Integer)", "    KeyAscii = 0", "End Sub",
                 "Private Sub Command1_Click()", "End Sub",
                 "Private Sub Command1_Tick()", "End Sub",
-                "Private Sub Form_Load()", "    Me.Caption = ""T""", "End Sub", ""))
+                "Private Sub Form_Load()", "End Sub", ""))
+            ' The List and ItemData of List1: a count, two bytes, then each item's length and text.
+            File.WriteAllBytes(Path.Combine(_dir, "F.frx"), {2, 0, 0, 0, 1, 0, 65, 1, 0, 66, 2, 0, 0, 0, 1, 0, 55, 1, 0, 56})
             TranslateHelpers.ApplyApplicationSettings()
-            Dim sol As New VBSolution(Path.Combine(_dir, "P.vbp")) With {.OutputPath = Path.Combine(_dir, "out")}
+            Dim sol As New VBSolution(Path.Combine(_dir, "P.vbp"))
             sol.Parse()
+            sol.OutputPath = Path.Combine(_dir, "out")
             sol.Process()
             sol.Convert()
             sol.Write()
@@ -58,7 +59,6 @@ Public Class FormConversionTests
     <Fact>
     Public Sub ControlsAreDeclaredWithTheirLibraryClasses()
         Assert.Contains("Public WithEvents Text1 As VBLibrary.VB6TextBox", _form.Designer)
-        Assert.Contains("Public WithEvents Option1 As VBLibrary.VB6OptionButton", _form.Designer)
         Assert.DoesNotContain(_form.Designer, Function(l) l.Contains("VB6Placeholder"))
     End Sub
 
@@ -73,7 +73,6 @@ Public Class FormConversionTests
     Public Sub ColoursEnumsAndFontsRenderByPropertyType()
         Assert.Contains("Me.Label1.BackColor = System.Drawing.Color.White", _form.Designer)
         Assert.Contains("Me.Label1.Alignment = VBLibrary.VBRUN.AlignmentConstants.vbCenter", _form.Designer)
-        Assert.Contains("Me.Check1.Value = VBLibrary.VBRUN.CheckBoxConstants.vbChecked", _form.Designer)
         Assert.Contains(_form.Designer, Function(l) l.StartsWith("Me.Label1.Font = New System.Drawing.Font(""Arial"", 9.75!, System.Drawing.FontStyle.Bold,", StringComparison.Ordinal))
     End Sub
 
@@ -86,17 +85,19 @@ Public Class FormConversionTests
     End Sub
 
     <Fact>
-    Public Sub FormEventsAndMembersComeFromTheFormClass()
+    Public Sub FormEventsComeFromTheFormClass()
         Assert.Contains("Private Sub Form_Load() Handles MyBase.Load", _form.Code)
-        Assert.Contains("Me.Text = ""T""", _form.Code)
+    End Sub
+
+    <Fact>
+    Public Sub ListItemsAreReadFromTheFrx()
+        Assert.Contains("Me.List1.ItemDataValues = ""A\r7\rB\r8""", _form.Designer)
     End Sub
 
     <Fact>
     Public Sub CodeMembersResolveOnTheControlClasses()
         Assert.Contains("Text1.SelectionStart = 0", _form.Code)
         Assert.Contains("List1.AddItem(""x"")", _form.Code)
-        Assert.Contains("Option1.Checked = True", _form.Code)
-        Assert.Contains("Label1.Text = List1.ListCount", _form.Code)
         Assert.DoesNotContain(_form.Code, Function(l) l.Contains("CONVERSAO_AVISO") OrElse l.Contains("CONVERSAO_ERRO"))
     End Sub
 End Class

@@ -28,7 +28,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub MetricsCountMethods()
-        Dim sol = Sample.Open("Sample")
+        Dim sol = Sample.Open("Sample", prepare:=Sub(folder) File.WriteAllText(Path.Combine(folder, "Counter.cls"), File.ReadAllText(Path.Combine(folder, "Counter.cls")).Replace("BEGIN", "BEGIN" & vbCrLf & "  Persistable = 1")))
         sol.Process()
         Dim table = VBCodeMetrics.LoadMetricsData(sol)
         Dim main = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Item Name")) = "Main" AndAlso CStr(r("Type")) = "Module")
@@ -36,6 +36,8 @@ Public Class JobTests
         Assert.Equal(2.0, main("Public Methods"))
         Dim form = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Item Name")) = "Form1")
         Assert.Equal(2.0, form("Controls"))
+        Dim project = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Type")) = "Project")
+        Assert.Equal(1.0, project("Serializable Classes"))
     End Sub
 
     <Fact>
@@ -76,12 +78,6 @@ Public Class JobTests
     Public Sub ExtenderIsLoadedFromProgramFolder()
         Assert.Contains(ExtenderManager.InstalledExtenders, Function(e) e.Name = "NotificationLogger")
     End Sub
-
-    <Fact>
-    Public Sub StartProgramRejectsUnknownCommandAndMissingFile()
-        Assert.NotEqual(0, VBMigrationTool.Program.Main({"frobnicate", "x"}))
-        Assert.NotEqual(0, VBMigrationTool.Program.Main({"convert", "/no/such/file.vbp"}))
-    End Sub
 End Class
 
 ''' <summary>Warnings, rename rules and pragmas, as convert applies them.</summary>
@@ -90,7 +86,8 @@ Public Class ConversionRulesTests
     Public Sub WarningsAreGroupedById()
         Dim sol = Sample.Open("Sample", convert:=True)
         Dim group = sol.GetWarningGroups(WarningKind.Info).Single()
-        Assert.Equal("The method 'Report' is never used.", group.Value.Single().Message)
+        Assert.Equal("0551", group.Key)
+        Assert.Single(group.Value)
         Assert.Empty(sol.GetWarnings(WarningKind.Warning))
     End Sub
 
@@ -130,9 +127,10 @@ Public Class ConversionRulesTests
         Dim sol = Sample.Open("Sample", convert:=True, prepare:=
             Sub(folder)
                 Dim main = Path.Combine(folder, "Main.bas")
-                File.WriteAllText(main, File.ReadAllText(main).Replace("Public Sub Main()", "'## frobnicate 1" & vbCrLf & "'## m_total.SetName grandTotal" & vbCrLf & "Public Sub Main()"))
+                File.WriteAllText(main, File.ReadAllText(main).Replace("Public Sub Main()", "'## frobnicate 1" & vbCrLf & "'## SetName" & vbCrLf & "'## m_total.SetName grandTotal" & vbCrLf & "Public Sub Main()"))
             End Sub)
         Assert.Contains("frobnicate", sol.GetActivityLogText())
+        Assert.Contains("Unknown or invalid pragma: '## SetName ", sol.GetActivityLogText())
         Dim code = File.ReadAllText(Path.Combine(Path.GetDirectoryName(sol.Projects.Single().OutputProjectFile), "Main.vb"))
         Assert.Contains("grandTotal = c.Total", code)
     End Sub

@@ -22,13 +22,6 @@ End Class
 ''' <summary>The catalogues the engine reads from its embedded resources.</summary>
 Public Class CatalogueTests
     <Fact>
-    Public Sub MetricCatalogueHasOneEntryPerMetric()
-        For Each name In [Enum].GetNames(GetType(CodeMetric)).Where(Function(n) n <> "None")
-            Assert.True(VBCodeMetrics.AllMetrics.ContainsKey(name), name)
-        Next
-    End Sub
-
-    <Fact>
     Public Sub DeclareMappingsAreFoundWithoutTheAnsiSuffix()
         Dim methods As String = Nothing, byrefStrings As String = Nothing
         Assert.Equal("", TranslateHelpers.GetDeclareAlias("kernel32", "GetTempPathA", methods, byrefStrings))

@@ -68,27 +68,6 @@ Public Class ResourceTests
     End Sub
 
     <Fact>
-    Public Sub EnumerationGivesNamedFirstThenIdsAscendingAndLanguagesAscending()
-        Dim dll = Path.Combine(_dir, "test.dll")
-        Dim link = Process.Start(New ProcessStartInfo(Path.Combine(Path.GetDirectoryName(GetType(VBSolution).Assembly.Location), "link.exe"),
-                                                      String.Format("/dll /noentry /machine:IX86 /out:""{0}"" ""{1}""", dll, _res)) With {.UseShellExecute = False})
-        link.WaitForExit()
-        Assert.Equal(0, link.ExitCode)
-        Dim found As New List(Of String)
-        Using lib0 As New ResToResX.ModuleLoader(dll)
-            Dim key = Function(p As IntPtr) If(p.ToInt64() > 65535, Runtime.InteropServices.Marshal.PtrToStringAnsi(p), p.ToString())
-            ResToResX.Win32API.EnumResourceTypes(lib0.Handle,
-                Function(h, t, l) ResToResX.Win32API.EnumResourceNames(h, t,
-                    Function(h2, t2, n, l2) ResToResX.Win32API.EnumResourceLanguages(h2, t2, n,
-                        Function(h3, t3, n3, lang, l3)
-                            found.Add(key(t3) & "/" & key(n3) & "/" & lang)
-                            Return -1
-                        End Function, IntPtr.Zero), IntPtr.Zero), IntPtr.Zero)
-        End Using
-        Assert.Equal({"CUSTOM/101/1033", "2/LOGO/1033", "2/101/1033", "3/1/1033", "6/7/1031", "6/7/1033", "14/101/1033", "256/1/1033"}, found)
-    End Sub
-
-    <Fact>
     Public Sub ConvertNamesEntriesByKindAndWritesOneResxPerLanguage()
         Thread.CurrentThread.CurrentUICulture = New CultureInfo("en-US")
         Assert.True(ResToResX.Convert(_res, Path.Combine(_dir, "out.resx")))

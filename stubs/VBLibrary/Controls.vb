@@ -24,11 +24,6 @@ Namespace VBLibrary
         Public Const Ignored As String = "Appearance|DragIcon|DragMode|HelpContextID|MouseIcon|MousePointer|OLEDrag(Mode)?|OLEDropMode|RightToLeft|WhatsThisHelpID|Data(Field|Format|Member|Source)|Link(Item|Mode|Timeout|Topic)"
         ' VB6 names of WinForms members most controls share.
         Public Const Common As String = "SetFocus=Focus"
-
-        ''' <summary>The error of a method whose run-time behaviour this stand-in does not give.</summary>
-        Public Function NotInStandIn() As Exception
-            Return New NotSupportedException("Not part of the run-time library stand-in.")
-        End Function
     End Module
 
     ' Forms and user controls. VB6Form must inherit Form directly: the engine takes the fourth base
@@ -86,10 +81,6 @@ Namespace VBLibrary
 
         Public Sub ZOrder(Optional Position As ZOrderConstants = ZOrderConstants.vbBringToFront)
             If Position = ZOrderConstants.vbBringToFront Then BringToFront() Else SendToBack()
-        End Sub
-
-        Public Shadows Sub Move(Left As Single, Optional Top As Object = Nothing, Optional Width As Object = Nothing, Optional Height As Object = Nothing)
-            Throw NotInStandIn()
         End Sub
 
         Public Sub Cls()

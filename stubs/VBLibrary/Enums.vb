@@ -16,8 +16,8 @@ Namespace VBLibrary
         Ole
         Icon
         ImageListBinary
-        ListControlItems
         StringArray
+        ListControlItems = StringArray ' a list control's List: a count, then each item's length and text
         StringArrayWithData
         ToolboxBar
         ActiveData_Array

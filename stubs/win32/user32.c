@@ -2,7 +2,7 @@
  * (DllImport "user32") for its Escape-key check. There is no Windows desktop here, so
  * no key is down and no window is in front. Built as libuser32.so beside the assemblies.
  * Integer parameters and results follow the managed declarations (32-bit). */
-#include <string.h>
+#include <stddef.h>
 
 /* SHORT GetAsyncKeyState(int vKey): high bit set while the key is down. */
 short GetAsyncKeyState(int vKey)
