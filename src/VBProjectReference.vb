@@ -833,10 +833,10 @@ Public Class VBProjectReference
             registryKey.Close()
 
             If Not String.IsNullOrEmpty(ret) Then
-                ' The path is lowercased so the lowercase patterns in the Replace calls below can
-                ' match. "C:\Windows\System32\a.ocx" becomes "c:\windows\SysWOW64\a.ocx".
+                ' The path is tested as registered, then lowercased so the lowercase patterns in the
+                ' Replace calls below can match. "C:\Windows\System32\a.ocx" becomes "c:\windows\SysWOW64\a.ocx".
                 Dim ret1 = DropTypelibNumber(ret).ToLower()
-                If File.Exists(ret1) Then
+                If File.Exists(DropTypelibNumber(ret)) Then
                     DebugHelpers.Trace(2, "  Retornando ""{0}"" (arquivo existe)", ret)
                     Return ret
                 Else
@@ -863,7 +863,7 @@ Public Class VBProjectReference
         ' if Typelib not registered, but is full path ...(File.Exists(fileName))
         If Path.IsPathRooted(fileName) Then
             Dim ret1 = DropTypelibNumber(fileName).ToLower()
-            If File.Exists(ret1) Then
+            If File.Exists(DropTypelibNumber(fileName)) Then
                 Return fileName
             End If
 
@@ -875,9 +875,8 @@ Public Class VBProjectReference
             End If
 
         ElseIf fileName IsNot Nothing AndAlso fileName.StartsWithChar("."c) Then
-            ' Relative paths starting with '.' are resolved against the project folder. The
-            ' unlowered combined path is returned.
-            Dim ret1 = Path.Combine(projectPath, DropTypelibNumber(fileName).ToLower())
+            ' Relative paths starting with '.' are resolved against the project folder.
+            Dim ret1 = Path.Combine(projectPath, DropTypelibNumber(fileName))
             If File.Exists(ret1) Then
                 DebugHelpers.Trace(2, "  Retornando ""{0}"" (arquivo '{1}' existe)", Path.Combine(projectPath, fileName), ret1)
                 Return Path.Combine(projectPath, fileName)
