@@ -365,7 +365,9 @@ Partial Public Class CodeGenerator
         AppendCode(events, "Public Class §0§n" &
                            "§tInherits §1§n§n", delegateName.Replace("EventHandler", "EventDispatcher"), Types.VB6EventDispatcherBase.Name)
 
-        AppendCode(events, "§tDelegate Sub ArrayEventHandler(ByRef index_ As Short, §0)§n§n", delegateParams)
+        ' An event with no parameters leaves no ", " after the leading parameter.
+        Dim moreParams As String = If(delegateParams.Length > 0, ", " & delegateParams, String.Empty)
+        AppendCode(events, "§tDelegate Sub ArrayEventHandler(ByRef index_ As Short§0)§n§n", moreParams)
         AppendCode(events, "§tPublic Overrides Sub Dispatch(handler_ As [Delegate], index_ As Short, ParamArray args_ As Object())§n")
         AppendCode(events, argsAsDim)
         ' A negative index_ selects the plain delegate. Any other value selects the control-array
@@ -373,8 +375,8 @@ Partial Public Class CodeGenerator
         AppendCode(events, "§t§tIf index_ < 0 Then§n")
         AppendCode(events, "§t§t§tDirectCast(handler_, §0).Invoke(§1)§n" &
                            "§t§tElse§n", delegateName, declParams)
-        AppendCode(events, "§t§t§tDirectCast(handler_, ArrayEventHandler).Invoke(index_, §0)§n" &
-                           "§t§tEnd If§n", declParams)
+        AppendCode(events, "§t§t§tDirectCast(handler_, ArrayEventHandler).Invoke(index_§0)§n" &
+                           "§t§tEnd If§n", If(declParams.Length > 0, ", " & declParams, String.Empty))
         AppendCode(events, byRefAfter)
 
         AppendCode(events, "§tEnd Sub§n§n")
@@ -386,7 +388,7 @@ Partial Public Class CodeGenerator
         AppendCode(events, argsAfter)
         AppendCode(events, "§tEnd Sub§n§n")
 
-        AppendCode(events, "§tPublic Shared Sub Raise(sender As §0, eventName As String, §1)§n", Types.IVB6Component.Name, delegateParams)
+        AppendCode(events, "§tPublic Shared Sub Raise(sender As §0, eventName As String§1)§n", Types.IVB6Component.Name, moreParams)
         AppendCode(events, "§t§tDim args_ = New Object() {§0}§n", declParams)
         AppendCode(events, "§t§t§0.DispatchEvent(sender, eventName, args_)§n", Types.VB6Utils.Name)
         AppendCode(events, argsAfter)

@@ -41,6 +41,18 @@ Public Class CompileSolutionTests
                      errors.Select(Function(e) String.Join(" ", e.Project, e.Location, e.Line, e.Type, e.Description.Substring(0, 6))).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray())
     End Sub
 
+    ' tests/Data/Runtime converts to code that calls the run-time library: string, array, date, file and
+    ' message functions, a fixed-length string, a control array and a user control's parameterless event.
+    <Fact>
+    Public Sub ConvertedProjectBuildsAgainstTheRuntimeLibrary()
+        Dim sol = Sample.Open("Runtime", convert:=True)
+        TranslateHelpers.ApplyApplicationSettings(Path.Combine(Path.GetDirectoryName(GetType(VBSolution).Assembly.Location), "devenv.exe"), Nothing, Nothing)
+        Dim compiled, failed, errorCount, warningCount As Integer
+        Dim errors = sol.CompileSolution("", compiled, failed, errorCount, warningCount)
+        Assert.Equal(Array.Empty(Of String)(), errors.Select(Function(e) e.Location & ": " & e.Description).ToArray())
+        Assert.Equal({1, 0}, {compiled, failed})
+    End Sub
+
     <Fact>
     Public Sub ProjectBuildCountsOnlyThatProject()
         Dim compiled, failed, errorCount, warningCount As Integer

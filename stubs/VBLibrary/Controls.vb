@@ -111,18 +111,33 @@ Namespace VBLibrary
     <VB6Object("VB.UserControl")>
     Public Class VB6UserControl
         Inherits UserControl
-        Implements IVB6ComponentContainer
+        Implements IVB6ComponentContainer, IVB6Component
 
         Public Event Initialize() : Public Event Terminate() : Public Event InitProperties() : Public Shadows Event Resize() : Public Shadows Event Paint()
         Public Event ReadProperties(PropBag As VB6PropertyBag) : Public Event WriteProperties(PropBag As VB6PropertyBag)
 
         Protected Property ObjectIsInitializing As Boolean
+        Public Property ScaleMode As ScaleModeConstants = ScaleModeConstants.vbTwips
+        Public Property ScaleLeft As Single
+        Public Property ScaleTop As Single
+        Public Property ScaleWidth As Single
+        Public Property ScaleHeight As Single
 
         Protected Overridable Sub InitializeComponents()
         End Sub
 
         ''' <summary>Tells the container that a property changed; no container keeps values here.</summary>
         Public Sub PropertyChanged(Optional PropertyName As String = "")
+        End Sub
+
+        ' The converted UserControl_InitProperties, _ReadProperties and _WriteProperties override these.
+        Protected Overridable Sub UserControl_InitProperties()
+        End Sub
+
+        Protected Overridable Sub UserControl_ReadProperties(ByRef PropBag As Object)
+        End Sub
+
+        Protected Overridable Sub UserControl_WriteProperties(ByRef PropBag As Object)
         End Sub
     End Class
 

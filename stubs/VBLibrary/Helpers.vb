@@ -236,6 +236,26 @@ Namespace VBLibrary
             End Select
         End Function
 
+        ''' <summary>
+        ''' Raises an event that a converted user control declares with a generated delegate: each
+        ''' handler of the event goes through the dispatcher generated for that delegate (the
+        ''' delegate's name with EventDispatcher for EventHandler), which writes ByRef arguments back.
+        ''' </summary>
+        Public Sub DispatchEvent(sender As Object, eventName As String, args As Object())
+            Dim field As FieldInfo = Nothing
+            Dim type As Type = sender.GetType()
+            While field Is Nothing AndAlso type IsNot Nothing
+                field = type.GetField(eventName & "Event", BindingFlags.Instance Or BindingFlags.NonPublic)
+                type = type.BaseType
+            End While
+            Dim handlers = TryCast(field?.GetValue(sender), [Delegate])
+            If handlers Is Nothing Then Return
+            For Each handler As [Delegate] In handlers.GetInvocationList()
+                Dim dispatcher As Type = handler.GetType().Assembly.GetType(handler.GetType().FullName.Replace("EventHandler", "EventDispatcher"))
+                DirectCast(Activator.CreateInstance(dispatcher), Events.VB6EventDispatcherBase).Dispatch(handler, -1, args)
+            Next
+        End Sub
+
         ''' <summary>The designer field name of a VB6 control reference: "Text1(3)" gives "Text1_003".</summary>
         Public Function GetNetControlName(ctrlRef As String) As String
             Dim m As Match = Regex.Match(ctrlRef, "^(?<n>.+?)\((?<i>\d+)\)$")
@@ -244,27 +264,25 @@ Namespace VBLibrary
         End Function
     End Module
 
-    Public NotInheritable Class VB6Support
-        Private Sub New()
-        End Sub
-
+    ''' <summary>A module, so converted code calls its members unqualified.</summary>
+    Public Module VB6Support
         ''' <summary>A VB6 date serial to a Date (OLE automation semantics).</summary>
-        Public Shared Function DoubleToDate6(value As Double) As Date
+        Public Function DoubleToDate6(value As Double) As Date
             Return Date.FromOADate(value)
         End Function
 
         ''' <summary>An OLE_COLOR (RGB or system color index) to a Color.</summary>
-        Public Shared Function FromOleColor6(value As Integer) As Color
+        Public Function FromOleColor6(value As Integer) As Color
             Return ColorTranslator.FromOle(value)
         End Function
 
         ''' <summary>VB6 "String = ByteArray": the bytes taken as UTF-16LE.</summary>
-        Public Shared Function ByteArrayToString6(bytes As Byte()) As String
+        Public Function ByteArrayToString6(bytes As Byte()) As String
             Dim text As String = Encoding.Unicode.GetString(bytes)
             If bytes.Length Mod 2 = 1 Then text &= ChrW(bytes(bytes.Length - 1))
             Return text
         End Function
-    End Class
+    End Module
 
     Public NotInheritable Class SupportMethods
         Private Sub New()
@@ -296,9 +314,39 @@ Namespace VBLibrary
         End Function
     End Class
 
+    ''' <summary>A VB6 fixed-length string: it starts as null chars, and a value is padded with spaces or cut to its length.</summary>
     Public Class VB6FixedString
+        Implements ICloneable
+
+        Private _value As String
+
+        Public Sub New(length As Integer)
+            _value = GetEmptyBuffer(length)
+        End Sub
+
+        Public Property Value As String
+            Get
+                Return _value
+            End Get
+            Set(value As String)
+                _value = Truncate(value, _value.Length)
+            End Set
+        End Property
+
+        Public Function Clone() As VB6FixedString
+            Return DirectCast(MemberwiseClone(), VB6FixedString)
+        End Function
+
+        Private Function Clone_() As Object Implements ICloneable.Clone
+            Return Clone()
+        End Function
+
+        Public Shared Function GetEmptyBuffer(length As Integer) As String
+            Return New String(ControlChars.NullChar, length)
+        End Function
+
         ''' <summary>Pads with padChar or cuts to exactly length chars; Nothing counts as "".</summary>
-        Public Shared Function Truncate(value As String, length As Integer, Optional padChar As Char = ControlChars.NullChar) As String
+        Public Shared Function Truncate(value As String, length As Integer, Optional padChar As Char = " "c) As String
             If value Is Nothing Then value = ""
             If value.Length >= length Then Return value.Substring(0, length)
             Return value.PadRight(length, padChar)
