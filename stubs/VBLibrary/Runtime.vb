@@ -111,10 +111,13 @@ Namespace VBLibrary
             Return Split(Expression, Delimiter, Limit, Compare)
         End Function
 
-        ''' <summary>vbFromUnicode (128) gives the ANSI bytes of a string, vbUnicode (64) the string of ANSI bytes.</summary>
+        ''' <summary>
+        ''' vbFromUnicode (128) packs the ANSI bytes of a string into a string, as VB6 does; vbUnicode (64)
+        ''' makes a string of ANSI bytes, given as a Byte array or packed so.
+        ''' </summary>
         Public Function StrConv6(str As Object, Conversion As VbStrConv, Optional LocaleID As Integer = 0) As Object
-            If Conversion = 128 Then Return Encoding.Default.GetBytes(CStr(str))
-            If Conversion = 64 Then Return Encoding.Default.GetString(DirectCast(str, Byte()))
+            If Conversion = 128 Then Return ByteArrayToString6(Encoding.Default.GetBytes(CStr(str)))
+            If Conversion = 64 Then Return Encoding.Default.GetString(If(TypeOf str Is String, StringToByteArray6(str), str))
             Return StrConv(CStr(str), Conversion, LocaleID)
         End Function
 
@@ -140,10 +143,14 @@ Namespace VBLibrary
 #Region "Conversion and information"
 
         Public Const EmptyDate6 As Date = #12/30/1899#
-        ''' <summary>Empty, and the value of an omitted optional Variant, are Nothing; Null is DBNull.</summary>
+        ''' <summary>Empty is Nothing; Null is DBNull.</summary>
         Public Const Empty6 As Object = Nothing
-        Public Const MissingValue6 As Object = Nothing
         Public ReadOnly Null6 As Object = DBNull.Value
+        ' The defaults of optional Variant parameters: omitted, Empty and Null. A default must be a
+        ' constant, so each is a string that no caller passes: its literal is interned, so "Is" finds it.
+        Public Const MissingValue6 As Object = "<VB6 Missing>"
+        Public Const MissingEmpty6 As Object = "<VB6 Missing Empty>"
+        Public Const MissingNull6 As Object = "<VB6 Missing Null>"
         Public Const VBObjectError6 As Integer = -2147221504
 
         Public Function Array6(ParamArray args As Object()) As Object()
@@ -195,6 +202,16 @@ Namespace VBLibrary
 
         Public Function IsMissing6(Expression As Object) As Boolean
             Return Expression Is MissingValue6
+        End Function
+
+        ''' <summary>Gives omitted optional parameters with an Empty or Null default that value.</summary>
+        Public Sub FixOptionalParameter6(ByRef v1 As Object, Optional ByRef v2 As Object = Nothing, Optional ByRef v3 As Object = Nothing, Optional ByRef v4 As Object = Nothing,
+                                         Optional ByRef v5 As Object = Nothing, Optional ByRef v6 As Object = Nothing, Optional ByRef v7 As Object = Nothing, Optional ByRef v8 As Object = Nothing)
+            v1 = Fixed(v1) : v2 = Fixed(v2) : v3 = Fixed(v3) : v4 = Fixed(v4) : v5 = Fixed(v5) : v6 = Fixed(v6) : v7 = Fixed(v7) : v8 = Fixed(v8)
+        End Sub
+
+        Private Function Fixed(value As Object) As Object
+            Return If(value Is MissingEmpty6, Empty6, If(value Is MissingNull6, Null6, value))
         End Function
 
         Public Function IsNothing6(expr As Object) As Boolean
@@ -415,15 +432,52 @@ Namespace VBLibrary
             Return ByteArrayToString6(bytes)
         End Function
 
+        ' FileGet or FilePut of the value's own type, which reads or writes it as VB6 does; the Object
+        ' forms, for a value of no such type, add a type code first, as VB6 does for a Variant.
+        Private Function TypedFileIO(name As String, FileNumber As Integer, item As Object, RecordNumber As Long) As Object
+            Dim type As Type = If(item?.GetType(), GetType(Object))
+            Dim method = GetType(FileSystem).GetMethod(name, {GetType(Integer), If(name = "FileGet", type.MakeByRefType(), type), GetType(Long)})
+            If method Is Nothing Then method = GetType(FileSystem).GetMethod(name & "Object")
+            Dim args As Object() = {FileNumber, item, RecordNumber}
+            method.Invoke(Nothing, args)
+            Return args(1)
+        End Function
+
+        ''' <summary>Get #; a converted UDT reads its own fields from the record's position.</summary>
         Public Sub FileGet6(Of T)(FileNumber As Integer, ByRef Value As T, Optional RecordNumber As Long = -1, Optional ArrayIsDynamic As Boolean = False, Optional StringIsFixedLength As Boolean = False)
             Dim item As Object = Value
-            If TypeOf item Is Array Then FileGet(FileNumber, DirectCast(item, Array), RecordNumber, ArrayIsDynamic, StringIsFixedLength) Else FileGetObject(FileNumber, item, RecordNumber)
+            If TypeOf item Is IVB6FileGetPut Then
+                If RecordNumber > 0 Then Seek(FileNumber, RecordNumber)
+                item = DirectCast(item, IVB6FileGetPut).Read(FileNumber, RecordNumber, ArrayIsDynamic, StringIsFixedLength)
+            ElseIf TypeOf item Is Array Then
+                FileGet(FileNumber, DirectCast(item, Array), RecordNumber, ArrayIsDynamic, StringIsFixedLength)
+            ElseIf TypeOf item Is VB6FixedString OrElse TypeOf item Is String Then
+                Dim text As String = If(TryCast(item, VB6FixedString)?.Value, CStr(item))
+                FileGet(FileNumber, text, RecordNumber, StringIsFixedLength)
+                If TypeOf item Is VB6FixedString Then item.Value = text Else item = text
+            Else
+                item = TypedFileIO("FileGet", FileNumber, item, RecordNumber)
+            End If
             Value = DirectCast(item, T)
         End Sub
 
         Public Sub FilePut6(Of T)(FileNumber As Integer, Value As T, Optional RecordNumber As Long = -1, Optional ArrayIsDynamic As Boolean = False, Optional StringIsFixedLength As Boolean = False)
             Dim item As Object = Value
-            If TypeOf item Is Array Then FilePut(FileNumber, DirectCast(item, Array), RecordNumber, ArrayIsDynamic, StringIsFixedLength) Else FilePutObject(FileNumber, item, RecordNumber)
+            If TypeOf item Is IVB6FileGetPut Then
+                If RecordNumber > 0 Then Seek(FileNumber, RecordNumber)
+                DirectCast(item, IVB6FileGetPut).Write(FileNumber, RecordNumber, ArrayIsDynamic, StringIsFixedLength)
+            ElseIf TypeOf item Is Array Then
+                FilePut(FileNumber, DirectCast(item, Array), RecordNumber, ArrayIsDynamic, StringIsFixedLength)
+            ElseIf TypeOf item Is String Then
+                FilePut(FileNumber, CStr(item), RecordNumber, StringIsFixedLength)
+            Else
+                TypedFileIO("FilePut", FileNumber, item, RecordNumber)
+            End If
+        End Sub
+
+        ''' <summary>After a read past the end, as VB6 ignores it: the file stays at its end.</summary>
+        Public Sub FileSetEOF6(FileNumber As Integer)
+            Seek(FileNumber, LOF(FileNumber) + 1)
         End Sub
 
         Public Sub FileLock6(FileNumber As Integer, Optional FromRecord As Long = -1, Optional ToRecord As Long = -1)
@@ -522,6 +576,22 @@ Namespace VBLibrary
         Public Sub Unload6(obj As Object)
             If TypeOf obj Is Form Then DirectCast(obj, Form).Close() Else DirectCast(obj, Control).Dispose()
         End Sub
+
+        ''' <summary>
+        ''' VB6's Controls of a form or user control, which For Each walks: every control on it,
+        ''' also those inside frames and pictures, but not the inside of a user control on it.
+        ''' </summary>
+        <Extension>
+        Public Iterator Function Controls6(parent As Control) As IEnumerable(Of Control)
+            For Each ctl As Control In parent.Controls
+                Yield ctl
+                If TypeOf ctl IsNot ContainerControl Then
+                    For Each child In Controls6(ctl)
+                        Yield child
+                    Next
+                End If
+            Next
+        End Function
 
         ''' <summary>A new instance of a variable declared As New, at its first use.</summary>
         Public Function AutoNew6(Of T As New)(ByRef obj As T) As T

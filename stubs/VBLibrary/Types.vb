@@ -15,7 +15,11 @@ Namespace VBLibrary
     Public Interface IVB6DataEnvironmentInstance : End Interface
     Public Interface IVB6DataSource : End Interface
     Public Interface IVB6DataSourceClass : End Interface
-    Public Interface IVB6FileGetPut : End Interface
+    ''' <summary>A converted UDT that Get # and Put # read and write field by field at the current position.</summary>
+    Public Interface IVB6FileGetPut
+        Function Read(fileNumber As Integer, recordNumber As Long, arrayIsDynamic As Boolean, stringIsFixedLength As Boolean) As Object
+        Sub Write(fileNumber As Integer, recordNumber As Long, arrayIsDynamic As Boolean, stringIsFixedLength As Boolean)
+    End Interface
     Public Interface IVB6HasParentForm : End Interface
     Public Interface IVB6SimpleBoundClass : End Interface
 
