@@ -2,7 +2,6 @@
 ' The run-time functions that converted code calls unqualified: the "...6" names that the engine's
 ' VB6Translate mirrors give VB6's language functions, and the helpers its code generators write. Each
 ' does what its VB6 counterpart does, handing on to Microsoft.VisualBasic where that has the function.
-Imports System.IO
 Imports System.Linq
 Imports System.Resources
 Imports System.Runtime.CompilerServices
