@@ -44,7 +44,7 @@ Namespace VBLibrary
     Public Class VB6DataMembers : End Class
     Public Class VB6Helpers
         Public Shared Function ToOleColor(value As Color) As Integer
-            Return ColorTranslator.ToOle(value)
+            Return ToOleColor6(value)
         End Function
     End Class
 
@@ -129,17 +129,17 @@ Namespace VBLibrary
 
         ''' <summary>A new control with its Index beside the first one, with the same text and bounds; a new control is hidden, as in VB6.</summary>
         Public Sub Load(index As Short)
-            Dim first As T = Item(LBound), ctl As New T()
+            Dim first As T = Item(LBound), ctl As New T(), name As String = GetNetControlName(String.Format("{0}({1})", _name, index))
             Dim control = TryCast(ctl, Control), firstItem = TryCast(first, ToolStripItem)
             If control IsNot Nothing Then
-                control.Name = String.Format("{0}_{1:000}", _name, index)
+                control.Name = name
                 control.Bounds = DirectCast(CObj(first), Control).Bounds
                 control.Text = DirectCast(CObj(first), Control).Text
                 control.Visible = False
                 DirectCast(CObj(first), Control).Parent.Controls.Add(control)
             Else
                 Dim item = DirectCast(CObj(ctl), ToolStripItem)
-                item.Name = String.Format("{0}_{1:000}", _name, index)
+                item.Name = name
                 item.Text = firstItem.Text
                 firstItem.Owner.Items.Insert(firstItem.Owner.Items.IndexOf(firstItem) + _controls.Count, item)
             End If
