@@ -291,8 +291,8 @@ Public Class FormGenerator
         OutputCode.AppendCode(code, "§t<System.Diagnostics.DebuggerNonUserCode()> _§n§tProtected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)§n")
         OutputCode.AppendCode(code, "§t§tTry§n")
         OutputCode.AppendCode(code, "§t§t§tIf disposing Then§n")
-        ' ClearDisposableFields is emitted only when the symbol needs variable clean-up.
-        If _symbol.RequiresVariablesCleanUp Then
+        ' ClearDisposableFields (fields to clean up, the Terminate call) exists when the symbol is Disposable.
+        If _symbol.TestModifiers(SymbolModifiers.Disposable) Then
             OutputCode.AppendCode(code, "§t§t§t§tClearDisposableFields()§n")
         End If
         OutputCode.AppendCode(code, "§t§t§t§tIf components IsNot Nothing Then components.Dispose()§n")

@@ -43,6 +43,7 @@ Public Class CompileSolutionTests
 
     ' tests/Data/Runtime converts to code that calls the run-time library: string, array, date, file and
     ' message functions, a fixed-length string, a control array and a user control's parameterless event.
+    ' The built program shows its form (on the display test.sh gives) and logs the VB6 events it gets.
     <Fact>
     Public Sub ConvertedProjectBuildsAgainstTheRuntimeLibrary()
         Dim sol = Sample.Open("Runtime", convert:=True)
@@ -51,6 +52,14 @@ Public Class CompileSolutionTests
         Dim errors = sol.CompileSolution("", compiled, failed, errorCount, warningCount)
         Assert.Equal(Array.Empty(Of String)(), errors.Select(Function(e) e.Location & ": " & e.Description).ToArray())
         Assert.Equal({1, 0}, {compiled, failed})
+
+        Dim exe = Path.Combine(sol.OutputPath, "Runtime", "bin", "Debug", "Runtime.exe")
+        Dim log = Path.Combine(Path.GetDirectoryName(exe), "events.log")
+        Dim start As New Diagnostics.ProcessStartInfo("mono", String.Format("""{0}"" ""{1}""", exe, log)) With {.UseShellExecute = False}
+        Using run = Diagnostics.Process.Start(start)
+            Assert.True(run.WaitForExit(60000), "the program did not end")
+        End Using
+        Assert.Equal({"Initialize", "Load", "Change x", "Timer", "Click 1", "Full", "QueryUnload 1", "Unload"}, File.ReadAllLines(log))
     End Sub
 
     <Fact>

@@ -503,6 +503,8 @@ Namespace VBLibrary
         Public Shadows Event Click(ByRef PreviousTab As Short) : Public Shadows Event DblClick()
 
         Public Property TabsPerRow As Short
+        ''' <summary>The tab that was current before the last change, for the Click event.</summary>
+        Friend Property PreviousTab As Short
         Public Property TabHeight As Single
 
         Public Property TabCaption(Index As Short) As String

@@ -42,8 +42,25 @@ Namespace VBLibrary
         Public Shadows Event KeyDown As VB6KeyEventHandler : Public Shadows Event KeyUp As VB6KeyEventHandler : Public Shadows Event KeyPress As VB6KeyPressEventHandler
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
-        ''' <summary>True while InitializeComponents runs.</summary>
+        Private _initializing As Boolean
+        ''' <summary>True while InitializeComponents runs; when it turns False, the VB6 events start and Initialize runs.</summary>
         Protected Property ObjectIsInitializing As Boolean
+            Get
+                Return _initializing
+            End Get
+            Set(value As Boolean)
+                _initializing = value
+                If SetInitializing(Me, value) Then Form_Initialize_VB6()
+            End Set
+        End Property
+
+        ' The converted Form_Initialize and Form_Terminate override these; the clean-up code calls Terminate.
+        Protected Overridable Sub Form_Initialize_VB6()
+        End Sub
+
+        Protected Overridable Sub Form_Terminate_VB6()
+        End Sub
+
         ''' <summary>Shows the tool tips that the designer code sets.</summary>
         Protected ReadOnly Property ToolTip1 As New ToolTip()
 
@@ -61,8 +78,26 @@ Namespace VBLibrary
         Public Property ScaleMode As ScaleModeConstants = ScaleModeConstants.vbTwips
         Public Property ScaleLeft As Single
         Public Property ScaleTop As Single
+        Private _scaleWidth, _scaleHeight As Single?
+
+        ''' <summary>The client area in ScaleMode units, unless code sets it.</summary>
         Public Property ScaleWidth As Single
+            Get
+                Return If(_scaleWidth, ClientSize.Width * UnitToPixelRatio(ScaleMode, True))
+            End Get
+            Set(value As Single)
+                _scaleWidth = value
+            End Set
+        End Property
+
         Public Property ScaleHeight As Single
+            Get
+                Return If(_scaleHeight, ClientSize.Height * UnitToPixelRatio(ScaleMode, False))
+            End Get
+            Set(value As Single)
+                _scaleHeight = value
+            End Set
+        End Property
         Public Property CurrentX As Single
         Public Property CurrentY As Single
         Public Property DrawWidth As Short = 1
@@ -102,19 +137,62 @@ Namespace VBLibrary
     <VB6Object("VB.UserControl")>
     Public Class VB6UserControl
         Inherits UserControl
-        Implements IVB6ComponentContainer, IVB6Component
+        Implements IVB6ComponentContainer, IVB6Component, ISupportInitialize
 
         Public Event Initialize() : Public Event Terminate() : Public Event InitProperties() : Public Shadows Event Resize() : Public Shadows Event Paint()
         Public Event ReadProperties(PropBag As VB6PropertyBag) : Public Event WriteProperties(PropBag As VB6PropertyBag)
 
+        Private _initializing As Boolean
+        ''' <summary>True while InitializeComponents runs; when it turns False, the VB6 events start and Initialize runs.</summary>
         Protected Property ObjectIsInitializing As Boolean
+            Get
+                Return _initializing
+            End Get
+            Set(value As Boolean)
+                _initializing = value
+                If SetInitializing(Me, value) Then UserControl_Initialize_VB6()
+            End Set
+        End Property
+
+        ' The converted UserControl_Initialize and _Terminate override these; the clean-up code calls Terminate.
+        Protected Overridable Sub UserControl_Initialize_VB6()
+        End Sub
+
+        Protected Overridable Sub UserControl_Terminate_VB6()
+        End Sub
+
         Public Property ScaleMode As ScaleModeConstants = ScaleModeConstants.vbTwips
         Public Property ScaleLeft As Single
         Public Property ScaleTop As Single
+        Private _scaleWidth, _scaleHeight As Single?
+
+        ''' <summary>The client area in ScaleMode units, unless code sets it.</summary>
         Public Property ScaleWidth As Single
+            Get
+                Return If(_scaleWidth, ClientSize.Width * UnitToPixelRatio(ScaleMode, True))
+            End Get
+            Set(value As Single)
+                _scaleWidth = value
+            End Set
+        End Property
+
         Public Property ScaleHeight As Single
+            Get
+                Return If(_scaleHeight, ClientSize.Height * UnitToPixelRatio(ScaleMode, False))
+            End Get
+            Set(value As Single)
+                _scaleHeight = value
+            End Set
+        End Property
 
         Protected Overridable Sub InitializeComponents()
+        End Sub
+
+        ' The designer code brackets its values with these; ObjectIsInitializing already covers that time.
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
 
         ''' <summary>Tells the container that a property changed; no container keeps values here.</summary>
@@ -132,25 +210,10 @@ Namespace VBLibrary
         End Sub
     End Class
 
-    <VB6Object("VB.PropertyPage")>
-    Public Class VB6PropertyPage
-        Inherits UserControl
+    ' Property pages and user documents are user controls with another VB6 name.
+    <VB6Object("VB.PropertyPage")> Public Class VB6PropertyPage : Inherits VB6UserControl : End Class
 
-        Protected Property ObjectIsInitializing As Boolean
-
-        Protected Overridable Sub InitializeComponents()
-        End Sub
-    End Class
-
-    <VB6Object("VB.UserDocument")>
-    Public Class VB6UserDocument
-        Inherits UserControl
-
-        Protected Property ObjectIsInitializing As Boolean
-
-        Protected Overridable Sub InitializeComponents()
-        End Sub
-    End Class
+    <VB6Object("VB.UserDocument")> Public Class VB6UserDocument : Inherits VB6UserControl : End Class
 
     ' Menus are tool strip items, not controls. The engine's parser gathers a form's top-level menus
     ' under one "VB.MainMenu" component.
@@ -203,8 +266,17 @@ Namespace VBLibrary
         Public Shadows Event MouseDown As VB6MouseEventHandler : Public Shadows Event MouseUp As VB6MouseEventHandler : Public Shadows Event MouseMove As VB6MouseEventHandler
 
         <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
-        ''' <summary>Setting it to True in VB6 clicks the button.</summary>
+        Private _value As Boolean
+        ''' <summary>Setting it to True clicks the button; it is True while the click runs.</summary>
         Public Property Value As Boolean
+            Get
+                Return _value
+            End Get
+            Set(value As Boolean)
+                _value = value
+                If value Then OnClick(EventArgs.Empty) : _value = False
+            End Set
+        End Property
         Public Property Style As ButtonConstants
         Public Property MaskColor As Color
         Public Property UseMaskColor As Boolean
@@ -264,6 +336,16 @@ Namespace VBLibrary
 
     ' ListBox and ComboBox: List, ItemData and NewIndex index the WinForms Items; the ItemData values
     ' are kept by item index.
+    Friend Module VB6Lists
+        ''' <summary>Adds the items of an ItemDataValues text (Regex-escaped, text and value alternating, CR-separated) with their ItemData.</summary>
+        Friend Sub FillList(items As IList, itemData As Dictionary(Of Integer, Integer), value As String)
+            Dim parts As String() = Text.RegularExpressions.Regex.Unescape(value).Split(ControlChars.Cr)
+            For i As Integer = 0 To parts.Length - 2 Step 2
+                itemData(items.Add(parts(i))) = Integer.Parse(parts(i + 1), Globalization.CultureInfo.InvariantCulture)
+            Next
+        End Sub
+    End Module
+
     <VB6Object("VB.ListBox", DefaultMember:="Text", IgnoreMembers:=Ignored & "|List|ItemData", TranslateMembers:=Common & ",ListIndex=SelectedIndex")>
     Public Class VB6ListBox
         Inherits ListBox
@@ -279,8 +361,17 @@ Namespace VBLibrary
         Public Property Columns As Short
         Public Property MultiSelect As MultiSelectConstants
         Public Property Style As ListBoxConstants
-        ''' <summary>The .frm List and ItemData, as the engine writes them: text and value alternating, CR-separated.</summary>
+        Private _itemDataValues As String
+        ''' <summary>The .frm List and ItemData, as the engine writes them: text and value alternating, CR-separated; setting it fills the list.</summary>
         Public Property ItemDataValues As String
+            Get
+                Return _itemDataValues
+            End Get
+            Set(value As String)
+                _itemDataValues = value
+                FillList(Items, _itemData, value)
+            End Set
+        End Property
         Public Property NewIndex As Short = -1
 
         Public Sub AddItem(Item As String, Optional Index As Object = Nothing)
@@ -336,7 +427,29 @@ Namespace VBLibrary
     End Class
 
     ''' <summary>A VB6 ListBox with Style = 1; the engine picks it by name from VB6ListBox.</summary>
-    Public Class VB6CheckedListBox : Inherits CheckedListBox : End Class
+    Public Class VB6CheckedListBox
+        Inherits CheckedListBox
+
+        Private ReadOnly _itemData As New Dictionary(Of Integer, Integer)
+        Private _itemDataValues As String
+        Public Property Style As ListBoxConstants = ListBoxConstants.vbListBoxCheckbox
+
+        Public Property ItemDataValues As String
+            Get
+                Return _itemDataValues
+            End Get
+            Set(value As String)
+                _itemDataValues = value
+                FillList(Items, _itemData, value)
+            End Set
+        End Property
+
+        Public ReadOnly Property ItemData(Index As Short) As Integer
+            Get
+                Return If(_itemData.ContainsKey(Index), _itemData(Index), 0)
+            End Get
+        End Property
+    End Class
 
     <VB6Object("VB.ComboBox", DefaultMember:="Text", IgnoreMembers:=Ignored & "|List|ItemData",
         TranslateMembers:=Common & ",ListIndex=SelectedIndex,SelStart=SelectionStart,SelLength=SelectionLength,SelText=SelectedText")>
@@ -352,7 +465,16 @@ Namespace VBLibrary
         <DesignerSerializationVisibility(Hidden)> Public Property ToolTipText As String = ""
         Public Property Style As ComboBoxConstants
         Public Property Locked As Boolean
+        Private _itemDataValues As String
         Public Property ItemDataValues As String
+            Get
+                Return _itemDataValues
+            End Get
+            Set(value As String)
+                _itemDataValues = value
+                FillList(Items, _itemData, value)
+            End Set
+        End Property
         Public Property NewIndex As Short = -1
 
         Public Sub AddItem(Item As String, Optional Index As Object = Nothing)
@@ -408,8 +530,26 @@ Namespace VBLibrary
         Public Property ScaleMode As ScaleModeConstants = ScaleModeConstants.vbTwips
         Public Property ScaleLeft As Single
         Public Property ScaleTop As Single
+        Private _scaleWidth, _scaleHeight As Single?
+
+        ''' <summary>The client area in ScaleMode units, unless code sets it.</summary>
         Public Property ScaleWidth As Single
+            Get
+                Return If(_scaleWidth, ClientSize.Width * UnitToPixelRatio(ScaleMode, True))
+            End Get
+            Set(value As Single)
+                _scaleWidth = value
+            End Set
+        End Property
+
         Public Property ScaleHeight As Single
+            Get
+                Return If(_scaleHeight, ClientSize.Height * UnitToPixelRatio(ScaleMode, False))
+            End Get
+            Set(value As Single)
+                _scaleHeight = value
+            End Set
+        End Property
         Public Property CurrentX As Single
         Public Property CurrentY As Single
         Public Property DrawWidth As Short = 1
@@ -493,11 +633,14 @@ Namespace VBLibrary
 
         Public Event Timer()
 
+        ''' <summary>Enabled, as VB6's default is; the designer code sets False where the .frm does.</summary>
         Public Sub New()
+            Enabled = True
         End Sub
 
         Public Sub New(container As IContainer)
             MyBase.New(container)
+            Enabled = True
         End Sub
     End Class
 

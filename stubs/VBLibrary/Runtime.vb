@@ -571,9 +571,9 @@ Namespace VBLibrary
             DirectCast(obj, Control).CreateControl()
         End Sub
 
-        ''' <summary>Closes a form; a control added at run time is removed.</summary>
+        ''' <summary>Closes a form, whose QueryUnload gets vbFormCode; a control added at run time is removed.</summary>
         Public Sub Unload6(obj As Object)
-            If TypeOf obj Is Form Then DirectCast(obj, Form).Close() Else DirectCast(obj, Control).Dispose()
+            If TypeOf obj Is Form Then ClosingByCode = DirectCast(obj, Form) : ClosingByCode.Close() : ClosingByCode = Nothing Else DirectCast(obj, Control).Dispose()
         End Sub
 
         ''' <summary>

@@ -144,6 +144,7 @@ Namespace VBLibrary
                 firstItem.Owner.Items.Insert(firstItem.Owner.Items.IndexOf(firstItem) + _controls.Count, item)
             End If
             Add(ctl)
+            Hook(ctl)
         End Sub
 
         Public Sub Unload(index As Short)

@@ -17,6 +17,10 @@ Public Property Let Value(ByVal NewValue As Integer)
     If m_Value >= 100 Then RaiseEvent Full
 End Property
 
+Private Sub UserControl_Initialize()
+    m_Value = 0
+End Sub
+
 Private Sub UserControl_ReadProperties(PropBag As PropertyBag)
     m_Value = PropBag.ReadProperty("Value", 0)
 End Sub

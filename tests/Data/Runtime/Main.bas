@@ -27,5 +27,14 @@ Sub Main()
     Print #f, "count"; UBound(parts) - LBound(parts) + 1; Join(parts, "+"); total
     Print #f, "["; code; "] "; Len(code); " ["; p.Name; "] "; Format$(d, "yyyy-mm-dd"); " "; Mid$(parts(1), 2, 3)
     Close #f
-    If Len(Command$) > 0 Then MsgBox Format$(Now, "Long Date"), vbInformation
+    If Len(Command$) = 0 Then MsgBox Format$(Now, "Long Date"), vbInformation
+    Form1.Show vbModal
+End Sub
+
+Public Sub LogLine(ByVal s As String)
+    Dim f As Integer
+    f = FreeFile
+    Open Command$ For Append As #f
+    Print #f, s
+    Close #f
 End Sub
