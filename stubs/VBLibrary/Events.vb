@@ -30,7 +30,8 @@ Namespace VBLibrary
             If value Then Return False
             Hook(container)
             For Each field As FieldInfo In container.GetType().GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
-                If TypeOf field.GetValue(container) Is Component Then Hook(field.GetValue(container))
+                Dim component = TryCast(field.GetValue(container), Component)
+                If component IsNot Nothing Then Hook(component)
             Next
             Return True
         End Function
@@ -81,12 +82,12 @@ Namespace VBLibrary
 
         ''' <summary>Scale units per pixel of the object, or of its nearest container that has a ScaleMode.</summary>
         Private Function UnitsPerPixel(sender As Object, isHorizontal As Boolean) As Single
-            Dim ctl = TryCast(sender, Control)
-            While ctl IsNot Nothing AndAlso ctl.GetType().GetProperty("ScaleMode") Is Nothing
-                ctl = ctl.Parent
+            Dim ctl = TryCast(sender, Control), scaleMode As PropertyInfo = Nothing
+            While ctl IsNot Nothing AndAlso scaleMode Is Nothing
+                scaleMode = ctl.GetType().GetProperty("ScaleMode")
+                If scaleMode Is Nothing Then ctl = ctl.Parent
             End While
-            Dim mode As Object = If(ctl Is Nothing, ScaleModeConstants.vbTwips, ctl.GetType().GetProperty("ScaleMode").GetValue(ctl))
-            Return UnitToPixelRatio(CInt(mode), isHorizontal)
+            Return UnitToPixelRatio(If(scaleMode Is Nothing, ScaleModeConstants.vbTwips, CInt(scaleMode.GetValue(ctl))), isHorizontal)
         End Function
 
         Private Sub Mouse(sender As Object, name As String, e As MouseEventArgs)
