@@ -915,8 +915,8 @@ Public Class ExpressionParser
                 Loop While tokens(index - 1) <> ")" 'Loop until we get to next ")".
 
                 ' Each distinct argument-type pattern of a method is stored once in the
-                ' solution-wide MethodOverloads list. The method's entry is created under the
-                ' solution lock.
+                ' solution-wide MethodOverloads list. The method's entry is found or created, its
+                ' patterns scanned and the new one added under the solution lock.
                 If symbol.IsMethod Then
                     Dim [overloads] As List(Of ArgumentType()) = Nothing
                     Dim foundOverload As Boolean
@@ -926,26 +926,26 @@ Public Class ExpressionParser
                             [overloads] = New List(Of ArgumentType())
                             symbolOverloads.Add(symbol, [overloads])
                         End If
-                    End SyncLock
-                    'Look for an overload with the same argument type array.
-                    foundOverload = False
-                    For Each argSet As ArgumentType() In [overloads]
-                        Dim matches As Boolean = True
-                        For i As Integer = 0 To argTypes.Length - 1
-                            If argSet(i) <> argTypes(i) Then
-                                matches = False
+                        'Look for an overload with the same argument type array.
+                        foundOverload = False
+                        For Each argSet As ArgumentType() In [overloads]
+                            Dim matches As Boolean = True
+                            For i As Integer = 0 To argTypes.Length - 1
+                                If argSet(i) <> argTypes(i) Then
+                                    matches = False
+                                    Exit For
+                                End If
+                            Next
+                            If matches Then
+                                foundOverload = True
                                 Exit For
                             End If
                         Next
-                        If matches Then
-                            foundOverload = True
-                            Exit For
+                        If Not foundOverload Then
+                            'Add the argument types of the current overload.
+                            [overloads].Add(argTypes)
                         End If
-                    Next
-                    If Not foundOverload Then
-                        'Add the argument types of the current overload.
-                        [overloads].Add(argTypes)
-                    End If
+                    End SyncLock
                 End If
 
                 If symbol IsNot Nothing Then

@@ -85,7 +85,9 @@ Public Class FileParser
         Next
         _item.PopSymbol()
         ApplyMemberAttributes()
-        _item.RenderMode = _item.Symbol.GetEnumPragma("classrendermode", _item.RenderMode)
+        SyncLock _item.Solution.Locker
+            _item.RenderMode = _item.Symbol.GetEnumPragma("classrendermode", _item.RenderMode)
+        End SyncLock
     End Sub
 
 #Region "Header"

@@ -651,85 +651,87 @@ Public Class VBProject
     End Sub
 
     Public Sub EnsureDllIsReferenced(ByVal type As Type)
-        ' A type is recorded before any other check, so types of the own assembly are also
-        ' remembered and never examined again.
-        If type Is Nothing OrElse ReferencedTypes.ContainsKey(type) Then
-            Exit Sub
-        End If
+        SyncLock Solution.Locker
+            ' A type is recorded before any other check, so types of the own assembly are also
+            ' remembered and never examined again.
+            If type Is Nothing OrElse ReferencedTypes.ContainsKey(type) Then
+                Exit Sub
+            End If
 
-        ReferencedTypes.Add(type, type.FullName)
+            ReferencedTypes.Add(type, type.FullName)
 
-        ' add assembly if it's defined in a different assembly
-        Dim asm As Assembly = type.Assembly
-        If asm Is Types.VBProject.Assembly Then
-            Exit Sub
-        End If
+            ' add assembly if it's defined in a different assembly
+            Dim asm As Assembly = type.Assembly
+            If asm Is Types.VBProject.Assembly Then
+                Exit Sub
+            End If
 
-        If Not Me._referencedAssemblies.Contains(asm) Then
-            Me._referencedAssemblies.Add(asm)
-        End If
+            If Not Me._referencedAssemblies.Contains(asm) Then
+                Me._referencedAssemblies.Add(asm)
+            End If
 
-        Dim vb6Attribute As VBLibrary.VB6ObjectAttribute = Functions.GetCustomAttribute(Of VBLibrary.VB6ObjectAttribute)(type)
-        If vb6Attribute IsNot Nothing AndAlso vb6Attribute.DependsOnAssemblies.Length > 0 Then
-            Dim basePath As String = Path.GetDirectoryName(VBLibrary.AssemblyLoader.GetLocation(asm))
+            Dim vb6Attribute As VBLibrary.VB6ObjectAttribute = Functions.GetCustomAttribute(Of VBLibrary.VB6ObjectAttribute)(type)
+            If vb6Attribute IsNot Nothing AndAlso vb6Attribute.DependsOnAssemblies.Length > 0 Then
+                Dim basePath As String = Path.GetDirectoryName(VBLibrary.AssemblyLoader.GetLocation(asm))
 
-            ' Names are split on commas without trimming. Each one is first looked up among the
-            ' assembly's own references by simple name, then as a file next to the assembly, then
-            ' under a Support Files path.
-            For Each asmName As String In vb6Attribute.DependsOnAssemblies.Split(","c)
-                Dim refAssembly As Assembly = Nothing
-                Dim asmFile As String = Nothing
-                Dim refName As AssemblyName = Nothing
+                ' Names are split on commas without trimming. Each one is first looked up among the
+                ' assembly's own references by simple name, then as a file next to the assembly, then
+                ' under a Support Files path.
+                For Each asmName As String In vb6Attribute.DependsOnAssemblies.Split(","c)
+                    Dim refAssembly As Assembly = Nothing
+                    Dim asmFile As String = Nothing
+                    Dim refName As AssemblyName = Nothing
 
-                'Search assemblyName in Xaml dependencies
-                Dim shortName As String = Path.GetFileNameWithoutExtension(asmName)
-                For Each asmRefName As AssemblyName In asm.GetReferencedAssemblies()
-                    If Functions.EqualStrings(asmRefName.Name, shortName) Then
-                        refName = asmRefName
-                        Exit For
+                    'Search assemblyName in Xaml dependencies
+                    Dim shortName As String = Path.GetFileNameWithoutExtension(asmName)
+                    For Each asmRefName As AssemblyName In asm.GetReferencedAssemblies()
+                        If Functions.EqualStrings(asmRefName.Name, shortName) Then
+                            refName = asmRefName
+                            Exit For
+                        End If
+                    Next
+
+                    If refName Is Nothing Then
+                        'Xaml dependency not found; search in folder
+
+                        asmFile = ParseHelpers.CombinePath(basePath, asmName)
+
+                        If Not File.Exists(asmFile) Then
+                            'Second try (Support Files)
+                            asmFile = ParseHelpers.CombinePath("..\..\..\Support Files", asmFile)
+                        End If
+                    End If
+
+                    If refName IsNot Nothing Then
+                        refAssembly = VBLibrary.AssemblyLoader.Load(refName, False)
+                    Else
+                        refAssembly = VBLibrary.AssemblyLoader.LoadFile(asmFile, False, False)
+                    End If
+
+                    If refAssembly Is Nothing Then
+                        Solution.LogException(ParserMessageCategory.GenerationError, My.Resources.Resources.RequiredAssemblyNotFound, asmName, type.FullName)
+                    ElseIf Not ParseHelpers.IsFrameworkName(refAssembly.FullName, True) AndAlso Not Me._referencedAssemblies.Contains(refAssembly) Then
+                        Me._referencedAssemblies.Add(refAssembly)
                     End If
                 Next
+            End If
 
-                If refName Is Nothing Then
-                    'Xaml dependency not found; search in folder
+            If vb6Attribute IsNot Nothing AndAlso vb6Attribute.DependsOnComClasses.Length > 0 Then
+                For Each comClass As String In vb6Attribute.DependsOnComClasses.Split(","c)
+                    Dim comFile As String = ParseHelpers.GetFileNameFromCOMClassName(comClass)
 
-                    asmFile = ParseHelpers.CombinePath(basePath, asmName)
-
-                    If Not File.Exists(asmFile) Then
-                        'Second try (Support Files)
-                        asmFile = ParseHelpers.CombinePath("..\..\..\Support Files", asmFile)
+                    If comFile Is Nothing OrElse Not File.Exists(comFile) Then
+                        Solution.LogException(ParserMessageCategory.GenerationError, My.Resources.Resources.COMLibraryNotFound, comClass, type.FullName)
+                    Else
+                        Dim dllName As String = Solution.GetFileNameInSupportDLLFolder(comFile)
+                        ' Each COM file is queued once, under its name in the support DLL folder.
+                        If Not Solution.SupportDLLs.ContainsKey(dllName) Then
+                            Solution.SupportDLLs.Add(dllName, comFile)
+                        End If
                     End If
-                End If
-
-                If refName IsNot Nothing Then
-                    refAssembly = VBLibrary.AssemblyLoader.Load(refName, False)
-                Else
-                    refAssembly = VBLibrary.AssemblyLoader.LoadFile(asmFile, False, False)
-                End If
-
-                If refAssembly Is Nothing Then
-                    Solution.LogException(ParserMessageCategory.GenerationError, My.Resources.Resources.RequiredAssemblyNotFound, asmName, type.FullName)
-                ElseIf Not ParseHelpers.IsFrameworkName(refAssembly.FullName, True) AndAlso Not Me._referencedAssemblies.Contains(refAssembly) Then
-                    Me._referencedAssemblies.Add(refAssembly)
-                End If
-            Next
-        End If
-
-        If vb6Attribute IsNot Nothing AndAlso vb6Attribute.DependsOnComClasses.Length > 0 Then
-            For Each comClass As String In vb6Attribute.DependsOnComClasses.Split(","c)
-                Dim comFile As String = ParseHelpers.GetFileNameFromCOMClassName(comClass)
-
-                If comFile Is Nothing OrElse Not File.Exists(comFile) Then
-                    Solution.LogException(ParserMessageCategory.GenerationError, My.Resources.Resources.COMLibraryNotFound, comClass, type.FullName)
-                Else
-                    Dim dllName As String = Solution.GetFileNameInSupportDLLFolder(comFile)
-                    ' Each COM file is queued once, under its name in the support DLL folder.
-                    If Not Solution.SupportDLLs.ContainsKey(dllName) Then
-                        Solution.SupportDLLs.Add(dllName, comFile)
-                    End If
-                End If
-            Next
-        End If
+                Next
+            End If
+        End SyncLock
     End Sub
 
     Private Sub EnsureIndirectAssemblyReferences()

@@ -436,7 +436,7 @@ Public Class VBSolution
         ' The message is stored before the event is raised. The handler's Cancel value is then
         ' copied back so callers can read it from the returned message.
         DebugHelpers.Trace(msg.MinimumTraceLevel, msg.GetMessageText(False))
-        _messages.Add(msg)
+        _messages.SafeAdd(msg)
         Dim eventArgs As New ParseMessageEventArgs(msg)
         RaiseEvent ParseMessage(Me, eventArgs)
         msg.Cancel = eventArgs.Cancel
