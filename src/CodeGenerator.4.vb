@@ -238,7 +238,6 @@ Partial Public Class CodeGenerator
                      & "§t§tReturn §0.DefInstance§n" _
                      & "§tEnd Function§n" _
                      & "End Class§n§n", _
-                     String.Empty, _
                      _projectItem.Symbol.NetName, _
                      TranslateHelpers.DataEnvironmentDesignTimeName, _
                      Types.IVB6DataEnvironmentInstance.Name, _

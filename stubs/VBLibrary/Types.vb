@@ -12,7 +12,9 @@ Namespace VBLibrary
     Public Interface IVB6Component : End Interface
     Public Interface IVB6ComponentContainer : End Interface
     Public Interface IVB6DataEnvironment : End Interface
-    Public Interface IVB6DataEnvironmentInstance : End Interface
+    Public Interface IVB6DataEnvironmentInstance
+        Function GetDataEnvironment() As IVB6DataEnvironment
+    End Interface
     Public Interface IVB6DataSource : End Interface
     Public Interface IVB6DataSourceClass : End Interface
     ''' <summary>A converted UDT that Get # and Put # read and write field by field at the current position.</summary>
