@@ -36,9 +36,9 @@ Partial Public Class CodeGenerator
           If TranslateHelpers.IsBeforeClassHeaderCode(newCode) Then
             Return Nothing
           End If
-          Return TranslateHelpers.Unquote(newCode)
+          Return newCode
         Case "replacestatement"
-          EmitCode(TranslateHelpers.Unquote(pragma.Text & vbNewLine))
+          EmitCode(TranslateHelpers.Unquote(pragma.Text) & vbNewLine)
           _ignoreNextStatement = True
           ' The replacement is remembered only when it declares a Sub or Function.
           If Regex.IsMatch(pragma.Text, "\b(Sub|Function)\b", RegexOptions.IgnoreCase) Then
@@ -173,7 +173,7 @@ Partial Public Class CodeGenerator
     ' rule.
     If _outputMode = MigrationMode.Off OrElse _currentBlockRemoveMode = 0 Then
       returnValue = MigrationMode.Off
-    ElseIf _outputMode = MigrationMode.Remarks OrElse _currentBlockRemoveMode = 0 Then
+    ElseIf _outputMode = MigrationMode.Remarks OrElse _currentBlockRemoveMode = MigrationMode.Remarks Then
       returnValue = MigrationMode.Remarks
     ElseIf _startOfUnreachableCode OrElse _insideUnreachableCode Then
       ' When removeunreachablecode is On, a label inside unreachable code is recorded as Off. In
