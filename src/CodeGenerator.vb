@@ -448,7 +448,7 @@ Partial Public Class CodeGenerator
                    rightDefaultSymb.ParametersCount = 0 AndAlso
                    rightDefaultSymb.EvalTypeSymbol(_projectItem) IsNot Nothing AndAlso
                    leftDefaultSymb.TypeSymbol.Name <> "Object" AndAlso
-                   leftDefaultSymb.IsAssignableFrom(rightRightSymb, argKind) Then
+                   leftDefaultSymb.IsAssignableFrom(rightDefaultSymb, argKind) Then
                     ' When the right side also has a parameterless default member, its name is
                     ' appended unless already present.
                     resultCode = OutputCode.FormatCode("§0.§1 = §2",
