@@ -50,6 +50,7 @@ Partial Public Class CodeGenerator
                     Case Else
                         Return False
                 End Select
+                Return True
 
             ElseIf EqualStrings(interfaceName, "IObjectConstruct") AndAlso EqualStrings(memberName, "Construct") AndAlso _
                 currSymbol.ParametersCount = 1 AndAlso _projectItem.IsMtsClass Then
@@ -57,9 +58,10 @@ Partial Public Class CodeGenerator
 
                 text = FormatCode("Protected Overrides Sub Construct(comPlusConstructString As String)§n§tDim §0 As New §1(comPlusConstructString)§n", _
                                   currSymbol.Symbols(0).NetName, Types.VB6ObjectConstruct.Name)
+                Return True
             End If
         End If
-        Return True
+        Return False
     End Function
 
     ''' <summary>
@@ -403,7 +405,7 @@ Partial Public Class CodeGenerator
                 If divideCount <= 6 Then
                     ' Choose is 1-based, so 3 selects "Two" and 6 selects "Five". Counts above 6
                     ' keep their digits.
-                    divideCountStr = Choose(divideCount, "", "", "Two", "Three", "Four", "Five", "Six")
+                    divideCountStr = CStr(Choose(divideCount, "", "", "Two", "Three", "Four", "Five", "Six"))
                 End If
                 AppendWarning(VB6WarningID.MergeNestedIf, divideCountStr)
                 ' Levels 2 to divideCount have their If and End If marked "excluded§", and the
@@ -422,7 +424,7 @@ Partial Public Class CodeGenerator
 
     'Verifica se o metodo esta vazio (sub/function/property let/set sem statement)
     Private Function MethodCanBeIgnored(statIndex As Integer, ByVal acceptAssignmentsToFields As Boolean) As Boolean
-        ' Returns True only if the body reaches "end sub" or "end function" through remarks, empty
+        ' Returns True only if the body reaches "end sub", "end function" or "end property" through remarks, empty
         ' statements and assignments to this class's own fields. Any other statement makes it
         ' False.
         Dim i As Integer, stat As VBStatement, keywd As String
@@ -430,7 +432,7 @@ Partial Public Class CodeGenerator
             stat = _projectItem.Statements(i)
             If Not stat.IsRemarkOrEmpty(True) Then
                 keywd = stat.Keyword
-                If IsAnyOf(keywd, "end sub", "end function") Then
+                If IsAnyOf(keywd, "end sub", "end function", "end property") Then
                     Return True
                 ElseIf IsAnyOf(keywd, "let", "let§", "set") Then
                     Dim left As VBArgument, leftmost As VBSymbol, rightmost As VBSymbol, otherArg As VBArgument = Nothing
