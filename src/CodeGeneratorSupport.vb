@@ -86,7 +86,7 @@ Partial Public Class CodeGenerator
                     End If
                     OutputCode.AppendCode(codeBuilder, "Public Property §0() As §1§n§tGet§n", symbolName, netTypeName & arrayTrail)
                     If Not symbol.IsArray() AndAlso symbol.IsAutoInstancing() Then
-                        OutputCode.AppendCode(codeBuilder, "§t§t' Preserve As New semantics§n§t§tIf §0§1 Is Nothing Then §0§1 = New §2()§n", symbolName, "_InnerField", netTypeName)
+                        OutputCode.AppendCode(codeBuilder, "§t§t' Preserve As New semantics§n§t§tIf §0§1 Is Nothing Then §0§1 = New §2()§n", symbolName, "_InnerField", typeSymbol.NetNameWithClassSuffix(netTypeName))
                         symbol.ClearModifiers(SymbolModifiers.AsNew)
                         symbol.ClearModifiers(SymbolModifiers.UseAutoNew)
                     End If
@@ -636,8 +636,8 @@ RenderTypeName:
         Catch
         End Try
 
-        ' We migth have aded a warning, remove it because we found the literal
-        ' value that initialized the variable
+        ' The scan may have added warnings. They stay only when the value found moves into the
+        ' declaration, where they still apply; otherwise they belong to no emitted code.
         If String.IsNullOrEmpty(literalValue) OrElse Not excludeTheStatement Then
             _needGetDefaultMember.Clear()
             _pendingWarnings.Length = 0
