@@ -26,7 +26,7 @@ Public Class ExpressionConverter
         ' or variable that a byref parameter could write back to.
         If Regex.IsMatch(argText, "^(Me|New .*|\(.*\))$", RegexOptions.IgnoreCase) Then Return False
         If Regex.IsMatch(argText, "^(ByVal6|CByte|CBool6?|CShort|CInt|CSng|CDbl6?|CDate6?|" _
-                & "CStr|CVar6|Int|Abs6|Math\..+|VB\..+|Left6?|Right6?|Mid6?|Val?6|IIf6?|Int6?|Fix|ToOleColor6|FromOleColor6|" _
+                & "CStr|CVar6|Int|Abs6|Math\..+|VB\..+|Left6?|Right6?|Mid6?|Val6?|IIf6?|Int6?|Fix|ToOleColor6|FromOleColor6|" _
                 & "DateToDouble6|DoubleToDate6|BitmapToIcon6|ByteArrayToString6|StringToByteArray6)\(", RegexOptions.IgnoreCase) Then Return False
         If IsAnyOf(argText, String.Empty, "False", "True") OrElse
            IsSpecialConstant(argText) Then Return False
