@@ -18,11 +18,13 @@ Friend Module ExternalObjectsHelpers
 
     ' The search starts at the base type, so the object's own type is never checked.
     Dim basePowerPacksType As Type = control.GetType().BaseType()
-    While (basePowerPacksType.Namespace <> "Microsoft.VisualBasic.PowerPacks" AndAlso _
+    While (basePowerPacksType IsNot Nothing AndAlso _
+           basePowerPacksType.Namespace <> "Microsoft.VisualBasic.PowerPacks" AndAlso _
            basePowerPacksType.Namespace <> "Microsoft.VisualBasic.PowerPacks2")
 
       basePowerPacksType = basePowerPacksType.BaseType()
     End While
+    If basePowerPacksType Is Nothing Then Return Nothing
 
     Try
       Dim propInfoParent As PropertyInfo = basePowerPacksType.GetProperty("Parent")
