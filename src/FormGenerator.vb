@@ -144,7 +144,7 @@ Public Class FormGenerator
     Private Sub GenerateAddChildControls(code As StringBuilder, comp As VBComponent)
         Dim topProperties As New List(Of VBComponent)()
         For Each subComp As VBComponent In comp.Components
-            If subComp.IsControl AndAlso comp.GetPropertyValue(Of Integer)("Align", 0) <> 0 Then
+            If subComp.IsControl AndAlso subComp.GetPropertyValue(Of Integer)("Align", 0) <> 0 Then
                 topProperties.Add(subComp)
             ElseIf subComp.IsControl Then
                 OutputCode.AppendCode(code, "§t§t§0.Controls.Add(Me.§1)§n", comp.GetNetName, subComp.NetName)
