@@ -158,7 +158,7 @@ Public Class RenameEngine
         Dim candidates As IEnumerable(Of XSymbol)
         If String.IsNullOrEmpty(symbolType) Then
             ' Candidates are tried in the order their entries appear in the rules file.
-            candidates = _symbols.Where(Function(s) s.Kind = symbolKind).[Select](Function(s) s)
+            candidates = _symbols.Where(Function(s) s.Kind = symbolKind AndAlso String.IsNullOrEmpty(s.Type)).[Select](Function(s) s)
         Else
             candidates = _symbols.Where(Function(s) s.Kind = symbolKind AndAlso s.Type = symbolType).[Select](Function(s) s)
         End If
@@ -190,7 +190,7 @@ Public Class RenameEngine
                 End If
             Next
         Next
-        ' The fallback pass selects every entry of this kind, typed ones included. It starts from
+        ' The fallback pass selects only the untyped entries of this kind. It starts from
         ' the name already produced by the typed pass.
         If tryNullType Then
             netName = RenameSymbolByKind(symbol, netName, symbolKind)
