@@ -40,12 +40,13 @@ Public Class VB6ImageList_Support
     Private Function ConvertAddIcon(ms As MemoryStream, imgList As ImageList, addAsBitmap As Boolean) As Boolean
         Try
             ms.Position = 0
-            Dim ico = New Icon(ms)
-            If addAsBitmap Then
-                imgList.Images.Add(ico.ToBitmap)
-            Else
-                imgList.Images.Add(ico)
-            End If
+            Using ico = New Icon(ms)
+                If addAsBitmap Then
+                    imgList.Images.Add(ico.ToBitmap)
+                Else
+                    imgList.Images.Add(ico)
+                End If
+            End Using
             Return True
         Catch ex As Exception
             Return False
@@ -108,7 +109,7 @@ Public Class VB6ImageList_Support
         Dim numImgToFix = 0
         For i = 1 To numImages
             Dim propName = OutputCode.FormatString("Images.ListImage§0.Picture", i)
-            Dim ms As New MemoryStream(comp.GetPropertyValue(Of Byte())(propName, Nothing))
+            Dim ms As New MemoryStream(If(comp.GetPropertyValue(Of Byte())(propName, Nothing), New Byte() {}))
 
             Dim imgFormat = Functions.GetImageFormat(ms.ToArray)
             Dim success = False
