@@ -22,12 +22,12 @@ Public Class VB6ListBox_Support
         If items Is Nothing OrElse itemData Is Nothing OrElse items.Length <= 0 Then Return String.Empty
         Dim newItemData = New List(Of String)
 
-        For i = 0 To itemData.Length - 1
+        For i = 0 To items.Length - 1
             newItemData.Add(items(i))
             Dim tmp = "0"
             ' ItemData values are used only when ItemData is no longer than List; otherwise each
             ' pair gets "0".
-            If itemData.Length <= items.Length Then
+            If itemData.Length <= items.Length AndAlso i < itemData.Length Then
                 tmp = itemData(i).ToString
             End If
             newItemData.Add(tmp)
