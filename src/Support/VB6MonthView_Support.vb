@@ -24,6 +24,7 @@ Public Class VB6MonthView_Support
             Case DayConstants.mvwFriday : retVal &= "mvwFriday§n"
             Case DayConstants.mvwSaturday : retVal &= "mvwSaturday§n"
         End Select
+        retVal = retVal.FormatCode(info.CompRef)
 
         ' A missing MultiSelect counts as False, which limits selection to one day.
         If Not mvComp.GetPropertyValue("MultiSelect", False) Then
