@@ -264,7 +264,7 @@ Namespace Support
                 ' every panel gets the whole bar Height, default 375 giving 14.
                 If propertyValueStr.Length > 0 AndAlso IsNumeric(propertyValueStr) Then
                     Dim pw As Integer = CType(propertyValueStr, Integer)
-                    Dim TotalHeight As Integer = comp.GetPropertyValue(Of Integer)("Height", 375)
+                    Dim TotalHeight As Integer = statusBarControl.GetPropertyValue(Of Integer)("Height", 375)
                     ' CType from Double to Integer rounds to the nearest value, with ties going to
                     ' even.
                     statusBarPanel.Properties.Add("Width", CType(pw / 26.4583, Integer))
