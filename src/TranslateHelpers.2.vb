@@ -312,6 +312,7 @@ Partial Public Module TranslateHelpers
         For Each pragma As VBPragma In AddLibraryPathPragmas
             Dim libFullPath As String = pragma.Arguments(0)
             Dim recurse As Boolean = CBool(pragma.Arguments(1))
+            If Not Directory.Exists(libFullPath) Then Continue For
             Dim fileNames As String() = Directory.GetFiles(libFullPath, fileName, If(recurse, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly))
             If fileNames.Length > 0 Then Return fileNames(0)
         Next
@@ -494,7 +495,7 @@ Partial Public Module TranslateHelpers
                 ' These common dispatcher types are moved to the front. Because each one is
                 ' inserted at index 0, they end up in reverse order of discovery.
                 If eventType.IsAnyOf(String.Empty, "Cancel", "Boolean", "Short", "ByRefShort", "Integer", "ByrefInteger", _
-                                     "String", "ByrefString", "Mouse", "Key", "KeyPress", "DragDropo", "DragOver") OrElse eventType.StartsWith("OLE", StringComparison.Ordinal) Then
+                                     "String", "ByrefString", "Mouse", "Key", "KeyPress", "DragDrop", "DragOver") OrElse eventType.StartsWith("OLE", StringComparison.Ordinal) Then
                     ' Factor common EventDispatcher, XxxEventDispatcher and XxcCancelEventDispatcher classes to the top of the list
                     result.Insert(0, type)
                 Else
