@@ -485,7 +485,7 @@ Partial Public Module TranslateHelpers
                 If (Not IsFrameworkName(refName, False)) AndAlso
                         (Not IsLibraryName(refName)) AndAlso
                         (Not ReferencedCOMTypeLibs.
-                                ContainsKey(refName)) Then
+                                ContainsKey(If(refName.StartsWith("Interop.", StringComparison.Ordinal), refName.Substring(8), refName))) Then
                     '   Remove the common 'Interop.' prefix
                     If refName.StartsWith(
                             "Interop.", StringComparison.Ordinal) Then
@@ -555,9 +555,9 @@ Partial Public Module TranslateHelpers
             text = Regex.Replace(text, "(?<=\n)(?<indent>(?>[ \t]*))\bIf\s.+ Then\b\s*\n(\s+'.+\n)*\s+(?<body>.+)\b\s*\r?\n\s+Else\b\s*\n(\s+'.+\n)*\s+\k<body>\b\s*\r?\n\s+End If\b\s*\n",
                 "${indent}${body}" & vbCrLf,
                 RegexOptions.IgnoreCase)
-            ' A Return or Exit that comes directly before End Sub/Function/Get/Set/Try or "Catch
-            ' ex As Exception" is dropped, together with any blank lines between.
-            text = Regex.Replace(text, "(?<=\n)(?>[ \t]*)(Return|Exit[ \t]+(Sub|Function|Property))[ \t]*\r?\n(?<body>([ \t]*\r?\n)*(?>[ \t]*)(End[ \t]+(Try|Sub|Function|Get|Set)|Catch ex As Exception)[ \t]*\r?\n)",
+            ' A Return or Exit that comes directly before End Sub/Function/Get/Set is dropped,
+            ' together with any blank lines between.
+            text = Regex.Replace(text, "(?<=\n)(?>[ \t]*)(Return|Exit[ \t]+(Sub|Function|Property))[ \t]*\r?\n(?<body>([ \t]*\r?\n)*(?>[ \t]*)(End[ \t]+(Sub|Function|Get|Set))[ \t]*\r?\n)",
                 "${body}",
                 RegexOptions.IgnoreCase)
 
