@@ -261,7 +261,7 @@ Partial Public Module TranslateHelpers
     Public Function TranslateNetType(type As Type, prjItem As VBProjectItem) As String
 
         Dim suffix = String.Empty
-        Dim attr = GetCustomAttribute(Of VB6ObjectAttribute)(type)
+        Dim attr = GetCustomAttribute(Of VB6ObjectAttribute)(If(type.IsArray, type.GetElementType, type))
         ' Only one array level is unwrapped, and the suffix is appended to whichever name is
         ' chosen below.
         If type.IsArray Then
