@@ -6,17 +6,18 @@ Partial Module TranslateHelpers
         ' Handle alpha channel
         If value.Length = 10 AndAlso value.StartsWith("&H00") Then
             ' A 10-character literal starting with &H00 carries eight hex digits with a zero top
-            ' byte. Dropping that byte lets it match the six-digit cases below, e.g. "&H00FF0000"
+            ' byte. Dropping that byte and any leading zeros lets it match the cases below, e.g. "&H00FF0000"
             ' becomes "&HFF0000" (blue). value must not be Nothing, since the Length check above
             ' would throw.
-            value = value.Replace("&H00", "&H")
+            value = "&H" & value.Substring(4).TrimStart("0"c)
+            If value = "&H" Then value = "&H0"
         End If
 
         ' Simple mapping
         Select Case value
             ' Matching compares text only and never parses numbers, so each spelling of a value
-            ' needs its own entry. "&H000000" is what "&H00000000" becomes after the alpha byte is
-            ' removed.
+            ' needs its own entry. "&H00000000" becomes "&H0" after the alpha byte and leading zeros
+            ' are removed.
             Case "VBRUN.ColorConstants.vbBlack", "0", "&H0", "&H000000"
                 Return "Color.Black"
             ' Legacy colour values store the bytes as &H00BBGGRR, with red in the low byte. So
