@@ -80,6 +80,8 @@ Partial Public Module TranslateHelpers
 
     Private _visualStudioPath As String
 
+    Private Declare Function DestroyIcon Lib "user32.dll" (hIcon As IntPtr) As Boolean
+
     ''' <summary>
     ''' A module's Sub New runs once, before any member is first used, so the AssemblyResolve
     ''' handler is in place before any lookup that depends on it.
@@ -320,10 +322,15 @@ Partial Public Module TranslateHelpers
                         ' When an icon is wanted, the BMP data is dropped and the result holds the
                         ' icon bytes instead.
                         If convertToIcon Then
-                            Using ico As Icon = Icon.FromHandle(bmp.GetHicon())
-                                ms = New MemoryStream()
-                                ico.Save(ms)
-                            End Using
+                            Dim hIcon As IntPtr = bmp.GetHicon()
+                            Try
+                                Using ico As Icon = Icon.FromHandle(hIcon)
+                                    ms = New MemoryStream()
+                                    ico.Save(ms)
+                                End Using
+                            Finally
+                                DestroyIcon(hIcon)
+                            End Try
                         End If
                         bytes = ms.ToArray()
                     End Using
@@ -381,11 +388,16 @@ Partial Public Module TranslateHelpers
                     If bmp Is Nothing Then
                         Return False
                     End If
-                    Using ico As Icon = Icon.FromHandle(bmp.GetHicon())
-                        Dim ms As New MemoryStream()
-                        ico.Save(ms)
-                        bytes = ms.ToArray()
-                    End Using
+                    Dim hIcon As IntPtr = bmp.GetHicon()
+                    Try
+                        Using ico As Icon = Icon.FromHandle(hIcon)
+                            Dim ms As New MemoryStream()
+                            ico.Save(ms)
+                            bytes = ms.ToArray()
+                        End Using
+                    Finally
+                        DestroyIcon(hIcon)
+                    End Try
                 End If
             End Using
             Return True
