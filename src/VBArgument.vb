@@ -131,7 +131,7 @@ Public Class VBArgument
                     Case "xor"
                         Return CInt(leftValue) Xor CInt(rightValue)
                     Case "eqv"
-                        Return CBool((Not CInt(leftValue) And Not CInt(rightValue)))
+                        Return CBool(Not (CInt(leftValue) Xor CInt(rightValue)))
                     Case "imp"
                         Return CBool((Not CInt(leftValue) Or CInt(rightValue)))
                     Case "="
@@ -217,7 +217,7 @@ Public Class VBArgument
                 offset += 1
                 If it Is symbol Then
                     If lastWithValue Is Nothing Then
-                        Return offset
+                        Return offset - 1
                     Else
                         ' Example: with A = 5 followed by B and C, C gives 5 + 2 = 7, because the
                         ' offset resets to 0 at A.
