@@ -137,6 +137,7 @@ Public Class VBCodeMetrics
                 Case "rem"
                     Me(CodeMetric.Remarks) += 1
                     Me(CodeMetric.RemarkChars) += Statement.CodeText.Trim.Length
+                Case ""
                 Case Else
                     Me(CodeMetric.CodeStatements) += 1
                     Me(CodeMetric.CodeChars) += Statement.CodeText.Trim.Length
@@ -234,7 +235,7 @@ Public Class VBCodeMetrics
                     ' fail.
                     If Cyclomatic.Count >= 2 Then Cyclomatic.Push(Cyclomatic.Pop() + Cyclomatic.Pop())
                 Case "loop while", "loop until"
-                    If Cyclomatic.Count >= 1 Then Cyclomatic.Push(Cyclomatic.Pop() + 1)
+                    If Cyclomatic.Count >= 2 Then Cyclomatic.Push(Cyclomatic.Pop() + 1 + Cyclomatic.Pop())
                 Case "exit sub", "exit function", "exit property"
                     Me(CodeMetric.ExitPoints) += 1
                 Case "goto"
