@@ -215,7 +215,7 @@ Public Class VBComponent
                 Return False
             End If
         End If
-        Return True
+        Return NetType IsNot Nothing
     End Function
 
     Public Function IsSimpleBoundClass() As Boolean
