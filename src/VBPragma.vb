@@ -71,7 +71,13 @@ Public Class VBPragma
                 End If
 
                 If IsAnyOf(pragmaName, "preprocess", "postprocess") Then
-                    If Not IsValidRegex(args(0), Regex.Unescape(args(1))) Then Return
+                    Dim replacement As String
+                    Try
+                        replacement = Regex.Unescape(args(1))
+                    Catch
+                        Return
+                    End Try
+                    If Not IsValidRegex(args(0), replacement) Then Return
                     If Not IsValidRegex(args(4)) Then Return
                 ElseIf IsAnyOf(pragmaName, "shiftindexes") Then
                     ' "False" becomes a pattern accepting only digit arithmetic, "True" accepts
