@@ -948,9 +948,11 @@ Public Class VBProjectItem
                 ' Would need a better parser here
                 builder.Append("' NÃO É POSSÍVEL EXCLUIR INSTRUÇÕES A PARTIR DESTE PONTO" & vbCrLf)
                 builder.Append(text.Substring(index))
+                index = text.Length
                 Exit For
             End If
         Next mt
+        builder.Append(text.Substring(index))
         Return If(index = 0 AndAlso builder.Length = 0, text, builder.ToString)
     End Function
 
