@@ -844,8 +844,8 @@ Public Class VBProjectReference
                     If Environment.Is64BitProcess Then
                         ret1 = ret1.Replace("\program files\", "\Program Files (x86)\")
                         If File.Exists(ret1) Then
-                            DebugHelpers.Trace(2, "  Retornando ""{0}"" (arquivo existe)", ret)
-                            Return ret
+                            DebugHelpers.Trace(2, "  Retornando ""{0}"" (arquivo existe)", ret1 & typeLibNumber)
+                            Return ret1 & typeLibNumber
                         End If
                     End If
                     ' The SysWOW64 attempt also runs in a 32-bit process.
