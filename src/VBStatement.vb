@@ -212,7 +212,7 @@ Public Class VBStatement
             ' constant.
             If currentSymbol.IsCodeBlock Then keyword = "const§"
 
-        ElseIf keyword = "if" AndAlso Me.Delimiter.IsAnyOf(String.Empty, " ", ":", ": ") Then ' Distinguish between block and line "If"...
+        ElseIf keyword = "if" AndAlso Me.Delimiter.IsAnyOf(String.Empty, " ", ":", ": ", " : ") Then ' Distinguish between block and line "If"...
 
             If Not System.Text.RegularExpressions.Regex.IsMatch(Me.SourceCode.Substring(Me.StartIndex + _length), "^\s*('|rem\b)", RegexOptions.IgnoreCase) Then
                 keyword = "if§"  ' not followed by a remark => it's a single-line "If" statement
