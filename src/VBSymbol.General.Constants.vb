@@ -218,7 +218,7 @@ Public NotInheritable Class VBSymbols
             Case "System.Byte", "System.Int16", "System.Int32", "System.Single", "System.Double", "System.Decimal"
                Return Convert.ChangeType(0, fieldType) 'Particolarmente preciso ma a volte può servire !
 
-            Case "System.Date"
+            Case "System.DateTime"
                Return New Date 'Default(Date)
 
             Case "System.String"
