@@ -280,6 +280,7 @@ Public Class VBSymbol
             miArray = ty.GetMembers(bf)
         Catch ex As Exception
             DebugHelpers.Trace("{0} while exploring type {1}", ex.Message, ty.FullName)
+            GlobalAssemblyUnderExamination = save
             Exit Sub
         End Try
 
@@ -1005,7 +1006,7 @@ Public Class VBSymbol
         ' se il simbolo ha un tipo, cerca il default member nel tipo
         If symbol.IsKindOf(SymbolKind.Function, SymbolKind.Property, SymbolKind.TypeItem, _
              SymbolKind.ClassVar, SymbolKind.LocalVar, SymbolKind.Parameter, SymbolKind.Component) Then
-            symbol = symbol.EvalAssumedTypeSymbol(prjItem)
+            symbol = If(prjItem Is Nothing, symbol.TypeSymbol, symbol.EvalAssumedTypeSymbol(prjItem))
             If symbol Is Nothing Then Return Nothing
         End If
 
