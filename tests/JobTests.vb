@@ -10,7 +10,10 @@ Public Class JobTests
         Assert.Equal("Sample", vbproj.Descendants().First(Function(e) e.Name.LocalName = "AssemblyName").Value)
         Assert.Contains("""Sample\Sample.vbproj""", sln)
         Dim folder = Path.GetDirectoryName(prj.OutputProjectFile)
-        Assert.Contains("Function Twice(n As Short) As Short", File.ReadAllText(Path.Combine(folder, "Main.vb")))
+        Dim main = File.ReadAllText(Path.Combine(folder, "Main.vb"))
+        Assert.Contains("Function Twice(n As Short) As Short", main)
+        ' GreetHello, the second enum member without a value, is 1.
+        Assert.Contains("MsgBox6(My.Resources.str1)", main)
         Assert.Contains("Text1", File.ReadAllText(Path.Combine(folder, "Form1.Designer.vb")))
         Assert.True(File.Exists(Path.Combine(sol.OutputPath, "References", "VBLibrary.dll")))
     End Sub
@@ -34,6 +37,9 @@ Public Class JobTests
         Dim main = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Item Name")) = "Main" AndAlso CStr(r("Type")) = "Module")
         Assert.Equal(3.0, main("Methods"))
         Assert.Equal(2.0, main("Public Methods"))
+        ' Main's Do ... Loop While adds its own frame and its condition to the base 1.
+        Dim mainMethod = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Item Name")) = "Main" AndAlso CStr(r("Type")) = "Method")
+        Assert.Equal(3.0, mainMethod("Cyclomatic Index"))
         Dim form = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Item Name")) = "Form1")
         Assert.Equal(2.0, form("Controls"))
         Dim project = table.Rows.Cast(Of Data.DataRow).Single(Function(r) CStr(r("Type")) = "Project")
@@ -127,11 +133,12 @@ Public Class ConversionRulesTests
         Dim sol = Sample.Open("Sample", convert:=True, prepare:=
             Sub(folder)
                 Dim main = Path.Combine(folder, "Main.bas")
-                File.WriteAllText(main, File.ReadAllText(main).Replace("Public Sub Main()", "'## frobnicate 1" & vbCrLf & "'## SetName" & vbCrLf & "'## m_total.SetName grandTotal" & vbCrLf & "Public Sub Main()"))
+                File.WriteAllText(main, File.ReadAllText(main).Replace("Public Sub Main()", "'## frobnicate 1" & vbCrLf & "'## SetName" & vbCrLf & "'## m_total.SetName grandTotal" & vbCrLf & "Public Sub Main()").Replace("    Form1.Show", "    '## ReplaceStatement ""Form1.ShowDialog()""" & vbCrLf & "    Form1.Show"))
             End Sub)
         Assert.Contains("frobnicate", sol.GetActivityLogText())
         Assert.Contains("Unknown or invalid pragma: '## SetName ", sol.GetActivityLogText())
         Dim code = File.ReadAllText(Path.Combine(Path.GetDirectoryName(sol.Projects.Single().OutputProjectFile), "Main.vb"))
         Assert.Contains("grandTotal = c.Total", code)
+        Assert.Matches("(?m)^\s*Form1\.ShowDialog\(\)\r?$", code)
     End Sub
 End Class
