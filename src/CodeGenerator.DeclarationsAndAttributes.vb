@@ -18,7 +18,7 @@ Partial Public Class CodeGenerator
     Private Sub GenerateDataEnvironmentHeader()
         ' This prefix is joined directly to a type name. Example: "ADODB." & "Connection" gives
         ' ADODB.Connection, and the other branch gives ADOLibrary.ADOConnection.
-        Dim project As String = If(TranslateHelpers.UsesADOLibrary(), "ADOLibrary.ADO", "ADODB.")
+        Dim adoTypePrefix As String = If(TranslateHelpers.UsesADOLibrary(), "ADOLibrary.ADO", "ADODB.")
 
         EmitCode("#Region ""DefInstance""§n§n" &
                  "§tPrivate Shared m_DefInstance As §0§n§n" &
@@ -76,7 +76,7 @@ Partial Public Class CodeGenerator
             Dim componentName = component.Name
             If component.TypeName = "Connection" Then
                 EmitCode("Public WithEvents §0 As §1Connection§n",
-                         componentName, project)
+                         componentName, adoTypePrefix)
                 AppendCode(publicInitVars, "§t' The §0 connection§n", componentName)
                 AppendCode(publicInitVars, "§t§0 = CreateConnection(§1, §2)§n", componentName,
                            componentName.EmbedInQuotes(), component.GetPropertyValue(Of String)("ConnectionSource", String.Empty).EmbedInQuotes())
@@ -86,7 +86,7 @@ Partial Public Class CodeGenerator
                 ' defaults for the parameterless overload.
                 Dim paramList As String = String.Empty
 
-                AppendCode(privateVars, "Private m_§0 As §1Command§n", componentName, project)
+                AppendCode(privateVars, "Private m_§0 As §1Command§n", componentName, adoTypePrefix)
                 AppendCode(publicInitVars, "§t' The §0 command§n", componentName)
                 AppendCode(publicInitVars, "§tm_§0 = CreateCommand(§1, §2, §3, §4, §5)§n", componentName,
                            componentName.EmbedInQuotes(),
@@ -155,7 +155,7 @@ Partial Public Class CodeGenerator
 
                 If returnsRecordset Then
                     ' Adiciona um objeto RecordSet, corresponde ao Command
-                    EmitCode("Public WithEvents rs§0 As §1Recordset§n", componentName, project)
+                    EmitCode("Public WithEvents rs§0 As §1Recordset§n", componentName, adoTypePrefix)
                     AppendCode(publicInitVars, "§trs§0 = CreateRecordset(§1, m_§0, §2, §3, §4, §5)§n",
                                componentName, componentName.EmbedInQuotes(),
                                component.GetPropertyValue("CommandCursorLocation", 3),
@@ -166,12 +166,12 @@ Partial Public Class CodeGenerator
 
                 ' The connection name is emitted unquoted, so it refers to the generated
                 ' connection field. Example: ExecuteCommand(m_Cmd1, Conn1, rsCmd1).
-                Dim connationName As String = component.GetPropertyValue("ActiveConnectionName", String.Empty)
+                Dim connectionName As String = component.GetPropertyValue("ActiveConnectionName", String.Empty)
 
                 If Not returnsRecordset Then
-                    AppendCode(commandMethods, "§tExecuteCommand(m_§0, §1)§n", componentName, connationName)
+                    AppendCode(commandMethods, "§tExecuteCommand(m_§0, §1)§n", componentName, connectionName)
                 Else
-                    AppendCode(commandMethods, "§tExecuteCommand(m_§0, §1, rs§0)§n", componentName, connationName)
+                    AppendCode(commandMethods, "§tExecuteCommand(m_§0, §1, rs§0)§n", componentName, connectionName)
                 End If
                 AppendCode(commandMethods, "End Sub§n§n")
 
@@ -600,8 +600,7 @@ Partial Public Class CodeGenerator
 
         eventSource = _projectItem.FindEventSourceName(methodSymb, interfaceName, False)
         If eventSource Is Nothing Then
-            Dim implementsCode As String = GenerateImplementsText(methodSymb, memberDeclaration)
-            Return implementsCode
+            Return GenerateImplementsText(methodSymb, memberDeclaration)
         End If
 
         Dim eventSymbol As VBSymbol = _projectItem.WithEventsSymbols(eventSource)
@@ -670,10 +669,10 @@ Partial Public Class CodeGenerator
             Else
                 Dim evntSrcType = ConvertTypeNameToNetType(eventTypeSymbol.FullName, Nothing, False)
                 If evntSrcType IsNot Nothing Then
-                    Dim dfltAttr = GetCustomAttribute(Of VB6ObjectAttribute)(evntSrcType)
+                    Dim objectAttr = GetCustomAttribute(Of VB6ObjectAttribute)(evntSrcType)
                     ' The event name is mapped through TranslateEvents, falling back to the
                     ' current name.
-                    If dfltAttr IsNot Nothing Then interfaceName = FindNameInPairList(dfltAttr.TranslateEvents, interfaceName, False, interfaceName)
+                    If objectAttr IsNot Nothing Then interfaceName = FindNameInPairList(objectAttr.TranslateEvents, interfaceName, False, interfaceName)
 
                 Else
                     interfaceName = eventTypeSymbol.TranslateEvent(interfaceName)

@@ -171,7 +171,7 @@ Partial Public Class CodeGenerator
     Dim returnValue As MigrationMode = MigrationMode.On
     ' Output mode is checked first, so Off outranks Remarks, and both outrank the unreachable-code
     ' rule.
-    If _outputMode = MigrationMode.Off OrElse _currentBlockRemoveMode = 0 Then
+    If _outputMode = MigrationMode.Off OrElse _currentBlockRemoveMode = MigrationMode.On Then
       returnValue = MigrationMode.Off
     ElseIf _outputMode = MigrationMode.Remarks OrElse _currentBlockRemoveMode = MigrationMode.Remarks Then
       returnValue = MigrationMode.Remarks

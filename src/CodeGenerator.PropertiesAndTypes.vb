@@ -599,14 +599,13 @@ Partial Public Class CodeGenerator
                                     String.Empty)
         ' Both conversions are Widening, so code under Option Strict can convert between the type
         ' and the Variant type without a cast.
-        Dim code = OutputCode.FormatCode("§n#Region ""Conversao para/de §2""§n" +
-                                         "§n§n§tPublic Shared §1Widening Operator CType(var As §2) As §0§n" +
-                                         "§t§tReturn §2.ConvertToType(Of §0)(var)§n§tEnd Operator§n§n" +
-                                         "§tPublic Shared §1Widening Operator CType(obj As §0) As §2§n" +
-                                         "§t§tReturn §2.ConvertFromType(Of §0)(obj)§n§tEnd Operator§n§n" +
-                                         "§n#End Region§n§n",
+        Return OutputCode.FormatCode("§n#Region ""Conversao para/de §2""§n" +
+                                     "§n§n§tPublic Shared §1Widening Operator CType(var As §2) As §0§n" +
+                                     "§t§tReturn §2.ConvertToType(Of §0)(var)§n§tEnd Operator§n§n" +
+                                     "§tPublic Shared §1Widening Operator CType(obj As §0) As §2§n" +
+                                     "§t§tReturn §2.ConvertFromType(Of §0)(obj)§n§tEnd Operator§n§n" +
+                                     "§n#End Region§n§n",
                 symbol.NetNameWithClassSuffix(Nothing), shadowingQualifier, Types.VB6Variant.Name)
-        Return code
     End Function
 
 

@@ -355,15 +355,15 @@ Partial Public Class CodeGenerator
                         ' Use the native "ReDim" statement if the array is a normal VB.NET array.
                         ' A VB6Variant is not considered an array in the sense used by the IsArray methods; but ReDim can modify 
                         ' its array contents.
-                        Dim op3 As String = ConvertIndices(redimSymbol, False, sourceItemsArray)
-                        newText &= OutputCode.FormatCode("§0§1(§2)", keywordRenamed, redimArgument, op3)
+                        Dim indicesText As String = ConvertIndices(redimSymbol, False, sourceItemsArray)
+                        newText &= OutputCode.FormatCode("§0§1(§2)", keywordRenamed, redimArgument, indicesText)
                     Else
                         ' Arrays that cannot use the native ReDim are resized through the Redim6
                         ' or RedimPreserve6 helper. Those helpers receive the indices as
                         ' ConvertIndices renders them when its second argument is True.
                         Dim function_name As String = If(keyword = "redim", "Redim6", "RedimPreserve6")
-                        Dim op3 As String = ConvertIndices(redimSymbol, True, sourceItemsArray)
-                        newText &= OutputCode.FormatCode("§0(§1, §2)", function_name, redimArgument, op3)
+                        Dim indicesText As String = ConvertIndices(redimSymbol, True, sourceItemsArray)
+                        newText &= OutputCode.FormatCode("§0(§1, §2)", function_name, redimArgument, indicesText)
                     End If
 
                 Next
@@ -590,11 +590,11 @@ Partial Public Class CodeGenerator
                     If lhsSymbol.TestModifiers(SymbolModifiers.ReturnVariable) AndAlso Not _insideSingleLineIf Then
                         ' The statement assigns a value to <method_name>, which must be processed in a special way.
 
-                        Dim exitDelimeter As Boolean = False
+                        Dim foundNonEmptyStatements As Boolean = False
                         ' Assigning to the method name just before Exit or End Function/Property
                         ' becomes "Return". The lazy pattern drops everything up to the first "=".
                         ' For example, "Foo = a = b" becomes "Return a = b".
-                        Dim nextStatIndex = _projectItem.FindNextExecutableStatementIndex(statIndex, _insideSingleLineIf, True, exitDelimeter)
+                        Dim nextStatIndex = _projectItem.FindNextExecutableStatementIndex(statIndex, _insideSingleLineIf, True, foundNonEmptyStatements)
                         Dim nextKeyword As String = statements(nextStatIndex).Keyword
                         If IsAnyOf(nextKeyword, "exit function", "end function", "exit property", "end property") Then
                             ' Replace "MethodName = Expr" with "Return Expr" when it occurs at the end of the method.
@@ -607,7 +607,7 @@ Partial Public Class CodeGenerator
                             End If
                             ' The following Exit statement is marked "excluded§", so it produces
                             ' no code after the new Return.
-                            If Not exitDelimeter AndAlso nextKeyword.StartsWith("exit ", StringComparison.Ordinal) Then
+                            If Not foundNonEmptyStatements AndAlso nextKeyword.StartsWith("exit ", StringComparison.Ordinal) Then
                                 statements(nextStatIndex).Keyword = "excluded§"
                             End If
                         End If
@@ -801,10 +801,10 @@ Partial Public Class CodeGenerator
                 newText = OutputCode.FormatCode("FileOpen6(§4, §0, OpenMode.§1, OpenAccess.§2, OpenShare.§3, §5)",
                                                 expressions)
             Case "close"
-                Dim bracket As String = ConvertFormatExpressions("{all}", stat, ArgumentKind.Scalar)
+                Dim fileNumbers As String = ConvertFormatExpressions("{all}", stat, ArgumentKind.Scalar)
                 ' A Close with no arguments renders as "FileClose6()", which closes all files.
-                If bracket = "MissingValue6" Then bracket = String.Empty
-                newText = OutputCode.FormatCode("FileClose6(§0)", bracket)
+                If fileNumbers = "MissingValue6" Then fileNumbers = String.Empty
+                newText = OutputCode.FormatCode("FileClose6(§0)", fileNumbers)
 
             Case "lock", "unlock"
                 ' The converted keyword is wrapped as "File" + keyword + "6", followed by the
@@ -854,13 +854,13 @@ Partial Public Class CodeGenerator
                 newText = ConvertFormatExpressions("FileWidth6({all})", stat, ArgumentKind.Scalar)
 
             Case "erase"
-                For Each redimItem As VBArgument In stat.Arguments
+                For Each eraseItem As VBArgument In stat.Arguments
                     If Not String.IsNullOrEmpty(newText) Then newText &= ": "
                     Dim rightmostOp As VBArgument = Nothing
-                    Dim eraseSymbol As VBSymbol = redimItem.GetRightmostOperand(rightmostOp).Symbol
-                    newText &= If(eraseSymbol.IsStaticArray(), "ClearArray6(", "Erase6(") & ConvertExpression(redimItem, ArgumentKind.Scalar) & ")"
-                    If redimItem.Symbol.Kind = SymbolKind.Parameter Then
-                        AppendWarning(VB6WarningID.EraseCanBecomeByVal, redimItem.Symbol.Name)
+                    Dim eraseSymbol As VBSymbol = eraseItem.GetRightmostOperand(rightmostOp).Symbol
+                    newText &= If(eraseSymbol.IsStaticArray(), "ClearArray6(", "Erase6(") & ConvertExpression(eraseItem, ArgumentKind.Scalar) & ")"
+                    If eraseItem.Symbol.Kind = SymbolKind.Parameter Then
+                        AppendWarning(VB6WarningID.EraseCanBecomeByVal, eraseItem.Symbol.Name)
                     End If
                 Next
 

@@ -592,17 +592,17 @@ Partial Public Class CodeGenerator
                 End If
             End If
 
-            Dim indexIsZero As Boolean = IsNumeric(leftText) AndAlso CInt(leftText) = 0
+            Dim lowerBoundIsZero As Boolean = IsNumeric(leftText) AndAlso CInt(leftText) = 0
             ' VB6 arrays and forceCommas give "lo, hi". A zero lower bound gives "hi". Shifted
             ' bounds give the size offset: (1, 10) gives "9", (1, n) gives "n - 1", (-2, n) gives
             ' "n + 2", and (a, b) gives "b - (a)". Anything else gives "lo To hi".
             If symbol.TestModifiers(SymbolModifiers.UseVB6Array) OrElse
             forceCommas Then
                 result &= OutputCode.FormatCode("§0, §1", leftText, rightText)
-            ElseIf indexIsZero Then
+            ElseIf lowerBoundIsZero Then
                 result &= rightText
             ElseIf mustShift Then
-                If Not indexIsZero Then
+                If Not lowerBoundIsZero Then
                     If IsNumeric(leftText) AndAlso IsNumeric(rightText) Then
                         ' ajusta ambos: fazendo a diferença
                         rightText = CStr(CInt(rightText) - CInt(leftText))
@@ -642,15 +642,15 @@ Partial Public Class CodeGenerator
         _onGotoCount += 1
         ' The dispatch label has a per-file counter. With an empty prefix, the second On GoSub
         ' yields "OngosubTarget_2" and the second On GoTo yields "OngotoTarget_2".
-        Dim returnLabel As String = OutputCode.FormatString(
+        Dim dispatchLabel As String = OutputCode.FormatString(
                             "§0On§1Target_§2", _labelPrefix,
                             keyWord, _onGotoCount)
         Dim exitLabel As String = Nothing
         ' ConvertGosub jumps to the dispatch label and returns the return or skip label through
         ' exitLabel. It may also advance statIndex.
-        Dim blockCode As String = ConvertGosub(statIndex, returnLabel, pushRequired, exitLabel)
+        Dim blockCode As String = ConvertGosub(statIndex, dispatchLabel, pushRequired, exitLabel)
         Dim builder As New StringBuilder
-        OutputCode.AppendCode(builder, "§0:§nSelect Case §1§n", returnLabel, argText)
+        OutputCode.AppendCode(builder, "§0:§nSelect Case §1§n", dispatchLabel, argText)
         For index As Integer = 1 To statement.Arguments.Count - 1
             Dim labelText As String = ConvertLabel(statement.Arguments(index).Symbol.Name)
             OutputCode.AppendCode(builder, "§tCase §0: GoTo §1§n", index, labelText)

@@ -91,11 +91,11 @@ Partial Public Class CodeGenerator
             lookupFlags = BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
             [shadows] = False
             For Each m As MemberInfo In currentClass.GetMember(name, lookupFlags)
-                Dim med As MethodInfo
+                Dim method As MethodInfo
                 Dim prop As PropertyInfo
                 Dim evt As EventInfo
-                med = TryCast(m, MethodInfo)
-                If med IsNot Nothing AndAlso IsShadowableMethod(med) Then
+                method = TryCast(m, MethodInfo)
+                If method IsNot Nothing AndAlso IsShadowableMethod(method) Then
                     [shadows] = True
                 End If
                 prop = TryCast(m, PropertyInfo)
@@ -129,7 +129,7 @@ Partial Public Class CodeGenerator
         ' Class_Initialize_VB6.
         If prjItem.RenderMode = ClassRenderMode.Module AndAlso prjItem.IsMethodDefined("Class_Initialize") Then
 
-            Dim modifier As String = If(prjItem.Kind <> 0 AndAlso prjItem.RenderMode <> ClassRenderMode.Module, "Shared ", String.Empty)
+            Dim modifier As String = If(prjItem.Kind <> ProjectItemKind.Module AndAlso prjItem.RenderMode <> ClassRenderMode.Module, "Shared ", String.Empty)
             Return FormatCode("§n#Region ""Static constructor""§n§n§0Sub New()§n§t' Executa o metodo de construcao de classes original do VB6§n§tClass_Initialize_VB6()§nEnd Sub§n§n#End Region§n§n", modifier)
         End If
         Return String.Empty
@@ -139,7 +139,7 @@ Partial Public Class CodeGenerator
                                             Optional ByRef outputText As String = Nothing, _
                                             Optional autoAppend As Boolean = False, _
                                             Optional ByRef removeOption As MigrationMode = MigrationMode.Off) As String
-        Dim warn As VB6WarningID = 0
+        Dim warn As VB6WarningID = VB6WarningID.None
         Dim result As String = String.Empty
         Dim prjItemSymbol = _projectItem.PeekSymbol
         Dim removePragma As VBPragma
@@ -159,7 +159,7 @@ Partial Public Class CodeGenerator
             End If
         End If
 
-        If warn <> 0 Then
+        If warn <> VB6WarningID.None Then
             ' When no warning applies, the caller's removeOption is left as passed and still
             ' drives the checks below.
             removeOption = MigrationMode.Off
@@ -187,7 +187,7 @@ Partial Public Class CodeGenerator
                         ' stays Nothing.
                         outputText = PrefixIgnored(outputText, True, True)
                     End If
-                ElseIf removeOption = 0 Then
+                ElseIf removeOption = MigrationMode.On Then
                     outputText = String.Empty
                 End If
 
@@ -205,14 +205,14 @@ Partial Public Class CodeGenerator
 
         ' Parameters are reported only when no other warning applies. ByRef parameters and
         ' assigned parameters are never reported here.
-        If warn = 0 AndAlso symbol.Kind = SymbolKind.Parameter AndAlso
+        If warn = VB6WarningID.None AndAlso symbol.Kind = SymbolKind.Parameter AndAlso
                           Not symbol.TestModifiers(SymbolModifiers.ByRef) AndAlso
                           Not symbol.IsAssigned() Then
             warn = VB6WarningID.ParamNotUsed
         End If
 
         ' A warning disabled for this symbol yields neither remark text nor an appended warning.
-        If warn <> 0 AndAlso VBWarning.CheckWarningIsEnabled(warn, symbol) Then
+        If warn <> VB6WarningID.None AndAlso VBWarning.CheckWarningIsEnabled(warn, symbol) Then
             If autoAppend Then
                 AppendWarning(warn, symbol.Name)
             End If
@@ -551,19 +551,19 @@ Partial Public Class CodeGenerator
 
         'verifica se existe um ON GOSUB/GOTO para defnir     
         If _returnLabelCount > 0 Then
-            Dim aux As Integer
+            Dim labelNumber As Integer
             'emite código de finalização do GOSUB
             buff = _codeBuilder
             _codeBuilder = New StringBuilder
 
             EmitCode("§0§1:§nIf §2.Count = 0 Then Err.Raise(3)§nSelect Case §2.Pop()§n", _labelPrefix, ReturnHandlerName, ReturnStackName)
-            For aux = 1 To _returnLabelCount
-                Dim deRetorno As String = _labelPrefix & ReturnLabelName & aux.ToString
-                ' Only return labels actually generated, with value 0 in _generatedLabels, get a
+            For labelNumber = 1 To _returnLabelCount
+                Dim returnLabelText As String = _labelPrefix & ReturnLabelName & labelNumber.ToString
+                ' Only return labels actually generated, with value MigrationMode.On in _generatedLabels, get a
                 ' Case.
-                If _generatedLabels.ContainsKey(deRetorno) AndAlso _
-                            _generatedLabels(deRetorno) = 0 Then
-                    EmitCode("§tCase §0: GoTo §1§n", aux, deRetorno)
+                If _generatedLabels.ContainsKey(returnLabelText) AndAlso _
+                            _generatedLabels(returnLabelText) = MigrationMode.On Then
+                    EmitCode("§tCase §0: GoTo §1§n", labelNumber, returnLabelText)
                 End If
             Next
 
@@ -627,7 +627,7 @@ Partial Public Class CodeGenerator
     ''' </summary>
     Private Sub ProcessCodeBlockStart(currSymbol As VBSymbol, ByRef outputText As String, ByRef delimiter As String)
         Dim propSymbol As VBSymbol
-        Dim resVal As String
+        Dim unusedMemberWarning As String
         Dim procInfo As VBProcedure
         Dim hasGosubs As Boolean
         Dim oldLabel As LabelInfo
@@ -655,14 +655,14 @@ Partial Public Class CodeGenerator
 
         ' The removal mode must be known before anything is emitted, because it decides whether
         ' remarks go into the live code builder.
-        resVal = GetUnusedMemberWarning(currSymbol, Nothing, False, _currentBlockRemoveMode)
+        unusedMemberWarning = GetUnusedMemberWarning(currSymbol, Nothing, False, _currentBlockRemoveMode)
 
         ' Overrides produced by GenerateWellKnownMember implement COM+ interface members and get
         ' no unused-member text.
         If Not outputText.Contains("Protected Overrides ") Then
-            outputText = resVal & outputText
-            If _currentBlockRemoveMode = 0 Then
-                AppendCode(_codeBuilder, _codeIndentLevel, resVal)
+            outputText = unusedMemberWarning & outputText
+            If _currentBlockRemoveMode = MigrationMode.On Then
+                AppendCode(_codeBuilder, _codeIndentLevel, unusedMemberWarning)
             End If
         End If
 
@@ -776,9 +776,9 @@ Partial Public Class CodeGenerator
             ElseIf implicitLocals Then
                 ' emite Dim para cada variavel implicita no metodo atual.
                 Dim str As String = ConvertSymbol(locSymb, "§tDim ")
-                Dim as2 As String = locSymb.GetDefaultValue(str, True)
-                If as2.Length > 0 Then
-                    str &= " = " & as2
+                Dim defaultValue As String = locSymb.GetDefaultValue(str, True)
+                If defaultValue.Length > 0 Then
+                    str &= " = " & defaultValue
                 End If
                 localDimStatements &= str & vbNewLine
                 procInfo.AddGeneratedVariable(locSymb)
