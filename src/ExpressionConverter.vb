@@ -135,8 +135,8 @@ Public Class ExpressionConverter
                 If Not argSymb.IsInProject(_project) Then
                     netName = FormatCode("§0.§1", argSymb.GetProjectSymbol.NetName, netName)
                     ' use the mapped type name if there is one
-                    If DirectCast(TranslateHelpers.VB6MappedTypes, Dictionary(Of String, String)).ContainsKey(netName) Then
-                        netName = DirectCast(TranslateHelpers.VB6MappedTypes, Dictionary(Of String, String))(netName)
+                    If TranslateHelpers.VB6MappedTypes.ContainsKey(netName) Then
+                        netName = TranslateHelpers.VB6MappedTypes(netName)
                     End If
                 End If
                 ' When this is True, the ConvertSymbolType result replaces whatever netName was
@@ -355,7 +355,7 @@ Public Class ExpressionConverter
                     WrapEnumIfWithVariant(leftText, rightText, leftArg, rightArg)
                     argText = FormatCode("§0 §1 §2", leftText, TranslateHelpers.ConvertKeyword(name), rightText)
                 Case "typeof"
-                    Dim leftText1 As String = ConvertArgument(leftArg, ArgumentKind.Expression)
+                    Dim typeOfOperandText As String = ConvertArgument(leftArg, ArgumentKind.Expression)
                     rightArg.Symbol.EvalTypeSymbol(_projectItem) ' in case symbol side wasn't yet converted
                     Dim outPattern As String = "TypeOf §0 Is §1"
                     If leftArg.GetRightmostOperand.Symbol.IsVB6Variant Then
@@ -369,7 +369,7 @@ Public Class ExpressionConverter
                         ' twice in the generated code.
                         outPattern = "(Not TypeOf §0 Is String AndAlso Not §0.GetType().IsValueType)"
                     End If
-                    argText = FormatCode(outPattern, leftText1, ConvertTypeArgument(rightArg))
+                    argText = FormatCode(outPattern, typeOfOperandText, ConvertTypeArgument(rightArg))
 
                 Case Else
                     ' convert both operands, adjusting them to each other's type
@@ -1112,18 +1112,18 @@ Public Class ExpressionConverter
 
     ' wrap the enum arg only in case of comparison between an enum and a variant
     Private Sub WrapEnumIfWithVariant(ByRef argText1 As String, ByRef argText2 As String, ByVal arg1 As VBArgument, ByVal arg2 As VBArgument)
-        Dim rightSymb As VBSymbol = arg1.GetRightmostOperand.Symbol
-        Dim leftSymb As VBSymbol = arg2.GetRightmostOperand.Symbol
+        Dim leftSymb As VBSymbol = arg1.GetRightmostOperand.Symbol
+        Dim rightSymb As VBSymbol = arg2.GetRightmostOperand.Symbol
         Dim projItemSymb As VBSymbol = _projectItem.PeekSymbol
 
         ' Only one side is wrapped, and arg1 is checked first. A side that already starts with
         ' "CInt(" is left alone, so the wrapper is not doubled.
-        If rightSymb.IsEnumValue AndAlso Not argText1.StartsWith("CInt(", StringComparison.Ordinal) Then
+        If leftSymb.IsEnumValue AndAlso Not argText1.StartsWith("CInt(", StringComparison.Ordinal) Then
             If argText2.Contains("CVar6(") OrElse
                arg2.IsVB6Variant OrElse arg2.IsLateBoundVariantMember(projItemSymb, False) Then
                 argText1 = WrapArgumentText("CInt", argText1, Nothing, String.Empty)
             End If
-        ElseIf leftSymb.IsEnumValue AndAlso Not argText2.StartsWith("CInt(", StringComparison.Ordinal) Then
+        ElseIf rightSymb.IsEnumValue AndAlso Not argText2.StartsWith("CInt(", StringComparison.Ordinal) Then
             If argText1.Contains("CVar6(") OrElse
                arg1.IsVB6Variant OrElse arg1.IsLateBoundVariantMember(projItemSymb, False) Then
                 argText2 = WrapArgumentText("CInt", argText2, Nothing, String.Empty)

@@ -229,8 +229,8 @@ Public Class ExpressionParser
         ' In Print #, a ";" before an item adds SPC(0) as its own argument, so Print #1, a; b
         ' passes #1, a, SPC(0), b. In Write #, commas never add Tab. A #file, Tab or Spc token
         ' keeps the next comma from adding Tab.
-        Dim hasPrintSpace As Boolean = IsAnyOf(symbol.Name, "Print_Dash")
-        Dim hasDebugPrintSpace As Boolean = IsAnyOf(symbol.Name, "Write_Dash")
+        Dim isPrintToFile As Boolean = IsAnyOf(symbol.Name, "Print_Dash")
+        Dim isWriteToFile As Boolean = IsAnyOf(symbol.Name, "Write_Dash")
         For i As Integer = index To tokens.Length - 1
             Dim curToken As String = tokens(i)
             If curToken = String.Empty Then Exit For
@@ -250,9 +250,9 @@ Public Class ExpressionParser
                     If hasSpace Then hasSpace = False Else gotSpc = True
                     curToken = String.Empty
                 ElseIf curToken = "," Then
-                    If Not hasSpace AndAlso Not hasDebugPrintSpace Then
+                    If Not hasSpace AndAlso Not isWriteToFile Then
                         newTokens.Add(",") : newTokens.Add("Tab")
-                    ElseIf hasPrintSpace AndAlso i >= 1 AndAlso IsAnyOf(tokens(i - 1), "Tab", "Spc") Then
+                    ElseIf isPrintToFile AndAlso i >= 1 AndAlso IsAnyOf(tokens(i - 1), "Tab", "Spc") Then
                         newTokens.Add(",") : newTokens.Add("Tab")
                     End If
                     hasSpace = False
@@ -268,7 +268,7 @@ Public Class ExpressionParser
 
             'Append the current token.
             If curToken.Length > 0 Then
-                If gotSpc AndAlso hasPrintSpace Then
+                If gotSpc AndAlso isPrintToFile Then
                     newTokens.Add(",") : newTokens.Add("SPC(0)") : newTokens.Add(",")
                 ElseIf gotSeparator Then
                     newTokens.Add(",")
@@ -950,19 +950,19 @@ Public Class ExpressionParser
 
                 If symbol IsNot Nothing Then
                     'Reorder the arguments as specified by the ArgumentOrder attribute.
-                    Dim pragma As VB6TranslateAttribute = TryCast(symbol.Value, VB6TranslateAttribute)
+                    Dim translateAttr As VB6TranslateAttribute = TryCast(symbol.Value, VB6TranslateAttribute)
                     ' ArgumentOrder lists source positions separated by commas. With operands
                     ' a, b, c and "2,0,1", the list becomes c, a, b. Positions at or past the
                     ' operand count are skipped, so fewer operands can remain.
-                    If pragma IsNot Nothing AndAlso pragma.ArgumentOrder.Length > 0 Then
-                        Dim operators As Integer = arg.Operands.Count
-                        For Each sourceIndex As String In pragma.ArgumentOrder.Split(","c)
-                            If CInt(sourceIndex) < operators Then
+                    If translateAttr IsNot Nothing AndAlso translateAttr.ArgumentOrder.Length > 0 Then
+                        Dim operandCount As Integer = arg.Operands.Count
+                        For Each sourceIndex As String In translateAttr.ArgumentOrder.Split(","c)
+                            If CInt(sourceIndex) < operandCount Then
                                 arg.Operands.Add(arg.Operands(CInt(sourceIndex)))
                             End If
                         Next
                         'Remove the original operands list since new list now contains the reordered operators.
-                        arg.Operands.RemoveRange(0, operators)
+                        arg.Operands.RemoveRange(0, operandCount)
                         'Remove trailing missing optional parameters.
                         For i As Integer = arg.Operands.Count - 1 To 0 Step -1
                             If arg.Operands(i).Symbol IsNot VBSymbols.MissingValueSymbol Then Exit For
@@ -1178,7 +1178,7 @@ ProcessToken:
                     IsAnyOf(DirectCast(lhsSymbol.Parent.Value, Type).Name, "VB6Node", "VB6ColumnHeader", "VB6ListItem", "VB6ListSubItem", "VB6ComboItem", "VB6Panel", "VB6Tab", "VB6Button") Then
                     ' The right side is parsed on a copy of index, so index still points at
                     ' the right side afterwards.
-                    Dim tmpIndex As Integer = index * 1
+                    Dim tmpIndex As Integer = index
                     Dim rhsSymbol As VBSymbol = ParseArgument(tokens, tmpIndex, argKind, 0).GetRightmostOperand.Symbol
                     If rhsSymbol.Parent IsNot Nothing AndAlso TypeOf rhsSymbol.Parent.Value Is Type AndAlso
                         DirectCast(rhsSymbol.Parent.Value, Type).Name = DirectCast(lhsSymbol.Parent.Value, Type).Name Then
@@ -1194,7 +1194,7 @@ ProcessToken:
                     ' Let but no Set; its Let takes a non-scalar value; or it must keep its
                     ' assignment kind.
                     Dim lhs2 = ParseArgument(tokens, startIndex, ArgumentKind.Object, -1)
-                    Dim tmpIndex As Integer = index * 1
+                    Dim tmpIndex As Integer = index
                     Dim rhs2 = ParseArgument(tokens, tmpIndex, argKind, 0)
                     If Not rhs2.GetRightmostOperand.Symbol.IsScalar Then
                         If lhsSymbol.TestModifiers(SymbolModifiers.ReadOnly) Then
@@ -1221,7 +1221,7 @@ ProcessToken:
                     ' An object property on the left and an implicit parameterless default
                     ' property on the right give an object assignment when the left property's
                     ' type is not scalar and it has no Set.
-                    Dim tmpIndex As Integer = index * 1
+                    Dim tmpIndex As Integer = index
                     Dim rhs2 = ParseArgument(tokens, tmpIndex, argKind, 0)
                     Dim rhsSymbol As VBSymbol = rhs2.GetRightmostOperand.Symbol
                     If rhsSymbol IsNot Nothing AndAlso rhsSymbol.Kind = SymbolKind.[Property] AndAlso rhsSymbol.IsDefaultMember AndAlso
@@ -1242,10 +1242,10 @@ ProcessToken:
 
         ' Unless an array element is assigned, the assigned symbol records the current
         ' procedure.
-        Dim lhsLeftmostOperand = lhs.GetRightmostOperand
-        Dim lhsLeftmostSymbol = lhsLeftmostOperand.Symbol
-        If Not lhsLeftmostSymbol.IsArray OrElse lhsLeftmostOperand.Operands.Count = 0 Then
-            lhsLeftmostSymbol.AddReferencedSymbol(_projectItem.PeekSymbol)
+        Dim lhsRightmostOperand = lhs.GetRightmostOperand
+        Dim lhsRightmostSymbol = lhsRightmostOperand.Symbol
+        If Not lhsRightmostSymbol.IsArray OrElse lhsRightmostOperand.Operands.Count = 0 Then
+            lhsRightmostSymbol.AddReferencedSymbol(_projectItem.PeekSymbol)
         End If
         Return args
     End Function
@@ -1480,8 +1480,8 @@ ProcessToken:
                     End If
                 Next
                 'Remove the implicit array symbols that refer to public arrays.
-                For Each paramSymbol As VBSymbol In argArrays
-                    definedSymbol.Symbols.Remove(paramSymbol)
+                For Each implicitArraySymbol As VBSymbol In argArrays
+                    definedSymbol.Symbols.Remove(implicitArraySymbol)
                 Next
 
                 If EndsWithAnyOf(definedSymbol.NetName, "_initialize_vb6") Then
@@ -1581,10 +1581,10 @@ ProcessToken:
                     If _projectItem.CodeBlockStack.Count > 0 OrElse procInfo.HasGotos Then procInfo.CanUseTryCatch = False
                 ElseIf IsAnyOf(errTarget, "0", "-1") Then
                     'On Error GoTo 0
-                    Dim nextStatement As String = statements(_projectItem.FindNextExecutableStatementIndex(statIndex, _projectItem.InsideSingleLineIf, False, False)).Keyword
+                    Dim nextKeyword As String = statements(_projectItem.FindNextExecutableStatementIndex(statIndex, _projectItem.InsideSingleLineIf, False, False)).Keyword
                     ' On Error GoTo 0 or -1 right before Exit or End of the procedure is
                     ' remarked out. Anywhere else it rules out Try/Catch.
-                    If Regex.IsMatch(nextStatement, "^(exit|end)\s+(sub|function|property)$") Then
+                    If Regex.IsMatch(nextKeyword, "^(exit|end)\s+(sub|function|property)$") Then
                         'The statement is meaningless right before the end of the procedure.
                         statement.Keyword = "remarked§"
                     Else
