@@ -142,10 +142,10 @@ Public Class FormGenerator
     ''' (DropDownItems); otherwise they are not added to any collection.
     ''' </summary>
     Private Sub GenerateAddChildControls(code As StringBuilder, comp As VBComponent)
-        Dim topProperties As New List(Of VBComponent)()
+        Dim alignedControls As New List(Of VBComponent)()
         For Each subComp As VBComponent In comp.Components
             If subComp.IsControl AndAlso subComp.GetPropertyValue(Of Integer)("Align", 0) <> 0 Then
-                topProperties.Add(subComp)
+                alignedControls.Add(subComp)
             ElseIf subComp.IsControl Then
                 OutputCode.AppendCode(code, "§t§t§0.Controls.Add(Me.§1)§n", comp.GetNetName, subComp.NetName)
                 GenerateAddChildControls(code, subComp)
@@ -157,8 +157,8 @@ Public Class FormGenerator
                 GenerateAddChildControls(code, subComp)
             End If
         Next
-        topProperties.Sort(AddressOf CompareControlsOnTopProperty)
-        For Each subComp As VBComponent In topProperties
+        alignedControls.Sort(AddressOf CompareControlsOnTopProperty)
+        For Each subComp As VBComponent In alignedControls
             OutputCode.AppendCode(code, "§t§t§0.Controls.Add(Me.§1)§n", comp.GetNetName, subComp.NetName)
             GenerateAddChildControls(code, subComp)
         Next
@@ -204,7 +204,7 @@ Public Class FormGenerator
         If _projectItem.UnsupportedBinaryProperties.Count > 0 Then
             OutputCode.AppendCode(code, "#Region ""Propriedades não suportadas""§n§n")
             For Each item As String In _projectItem.UnsupportedBinaryProperties
-                OutputCode.AppendCode(code, VBWarning.GetRemarkText(_projectItem.Symbol, 568, 1, item))
+                OutputCode.AppendCode(code, VBWarning.GetRemarkText(_projectItem.Symbol, VB6WarningID.UnsupportedBinaryProperty, 1, item))
             Next
             OutputCode.AppendCode(code, "§n#End Region§n§n")
         End If
@@ -1106,13 +1106,13 @@ Public Class FormGenerator
             Next
         End If
 
-        Dim excludedList As List(Of VBComponent) = _component.GetChildComponents(True)
+        Dim allChildComponents As List(Of VBComponent) = _component.GetChildComponents(True)
         ' Properties to replace are collected first and replaced afterwards, so
         ' comp.Properties is not changed while it is being enumerated. Obsolete, ignored and
         ' excluded properties are skipped.
-        For Each comp As VBComponent In excludedList
+        For Each comp As VBComponent In allChildComponents
             If comp.NetType IsNot Types.VB6Placeholder Then
-                Dim translatedProperties As New StringDictionary(Of String)()
+                Dim binaryPropertiesToReplace As New StringDictionary(Of String)()
                 Dim translatedProps As StringDictionary(Of String) = Nothing
                 Dim ignoreMembers As Regex = GetIgnoreMembersRegex(comp, translatedProps)
                 For Each kvp As KeyValuePair(Of String, Object) In comp.Properties
@@ -1128,14 +1128,14 @@ Public Class FormGenerator
                                 If (ignoreMembers Is Nothing) OrElse ((Not ignoreMembers.IsMatch(propName)) AndAlso Not ignoreMembers.IsMatch(kvp.Key)) Then
                                     If Not comp.ExcludedProperties.Contains(propName) AndAlso
                                        Not comp.ExcludedProperties.Contains(kvp.Key) Then
-                                        translatedProperties.Add(kvp.Key, propName)
+                                        binaryPropertiesToReplace.Add(kvp.Key, propName)
                                     End If
                                 End If
                             End If
                         End If
                     End If
                 Next
-                For Each kvp As KeyValuePair(Of String, String) In translatedProperties
+                For Each kvp As KeyValuePair(Of String, String) In binaryPropertiesToReplace
                     If Not ResourceUtils.ReplaceBinaryProperty(comp, kvp.Key, _fileBytes, VB6BinaryFormat.None, kvp.Value) Then
                         If VB6SpecialMethods.ConditionalBreak(1) Then Debugger.Break()
                     End If
@@ -1175,11 +1175,11 @@ Public Class FormGenerator
             Dim propValue As String = pragma.Arguments(1)
             Dim typeRegex As New Regex("^" + pragma.Arguments(2) + "$", RegexOptions.IgnoreCase)
             Dim nameRegex As New Regex("^" + pragma.Arguments(3) + "$", RegexOptions.IgnoreCase)
-            Dim arithmeticDelta As String = String.Empty
+            Dim arithmeticOperator As String = String.Empty
             ' The value must be non-empty. A leading operator applies arithmetic, e.g. "+120"
             ' adds 120, and "\" divides like "/".
             If "+-*/\=".Contains(propValue.Substring(0, 1)) Then
-                arithmeticDelta = propValue.Substring(0, 1)
+                arithmeticOperator = propValue.Substring(0, 1)
                 propValue = propValue.Substring(1)
             End If
 
@@ -1191,7 +1191,7 @@ Public Class FormGenerator
                         ' "+120" adds "120".
                         comp.Properties.Add(propName, propValue)
                     Else
-                        If Functions.IsAnyOf(arithmeticDelta, String.Empty, "=") Then
+                        If Functions.IsAnyOf(arithmeticOperator, String.Empty, "=") Then
                             Try
                                 comp.SetProperty(propName, Convert.ChangeType(propValue, comp.GetPropertyType(propName)))
                             Catch ex As Exception
@@ -1200,7 +1200,7 @@ Public Class FormGenerator
                         Else
                             Try
                                 Dim valueAsDouble As Double = comp.GetPropertyValue(Of Double)(propName, 0.0#)
-                                Select Case arithmeticDelta
+                                Select Case arithmeticOperator
                                     Case "+"
                                         valueAsDouble += CDbl(propValue)
                                     Case "-"
