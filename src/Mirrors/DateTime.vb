@@ -82,7 +82,7 @@ Namespace Mirrors
             Public Shared Function Year(ByVal date1 As Date) As Int16
                 Return 0
             End Function
-            <VB6TranslateAttribute("Calendar6", CType(4472, VB6WarningID))>
+            <VB6TranslateAttribute("Calendar6", VB6WarningID.CalendarNotSupported)>
             Public Shared Property Calendar() As VBLibrary.VBA.VbCalendar
                 Get
                     Return Nothing

@@ -17,7 +17,7 @@ Class Mirror_VB
 
 
         '* VBMigration mirror function App
-        <VB6.VB6Translate("App6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("App6", VB6.VB6WarningID.None)>
         Public Shared ReadOnly Property App() As Global.VBLibrary.VB6App
             Get
                 ' Every body in this file either returns Nothing or does nothing. The signatures
@@ -27,7 +27,7 @@ Class Mirror_VB
         End Property
 
         '* VBMigration mirror function Clipboard
-        <VB6.VB6Translate("Clipboard6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("Clipboard6", VB6.VB6WarningID.None)>
         Public Shared ReadOnly Property Clipboard() As VB6.VB6Clipboard
             Get
                 Return Nothing
@@ -35,7 +35,7 @@ Class Mirror_VB
         End Property
 
         '* VBMigration mirror function DBEngine
-        <VB6.VB6Translate("DBEngine6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("DBEngine6", VB6.VB6WarningID.None)>
         Public Shared ReadOnly Property DBEngine() As DAO.DAODBEngine
             Get
                 Return Nothing
@@ -43,7 +43,7 @@ Class Mirror_VB
         End Property
 
         '* VBMigration mirror function DBEngine.Errors
-        <VB6.VB6Translate("DBEngine6.Errors", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("DBEngine6.Errors", VB6.VB6WarningID.None)>
         Public Shared ReadOnly Property Errors() As VB6.DAOErrors
             Get
                 ' Maps the global Errors to a member of DBEngine6 rather than to a top-level
@@ -69,7 +69,7 @@ Class Mirror_VB
         End Property
 
         '* VBMigration mirror function Licenses
-        <VB6.VB6Translate("Licenses6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("Licenses6", VB6.VB6WarningID.None)>
         Public Shared ReadOnly Property Licenses() As VB6.VB6Licenses
             Get
                 Return Nothing
@@ -77,7 +77,7 @@ Class Mirror_VB
         End Property
 
         '* VBMigration mirror function Printer
-        <VB6.VB6Translate("Printer6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("Printer6", VB6.VB6WarningID.None)>
         Public Property Printer() As VB6.VB6Printer
             Get
                 ' Unlike its siblings, this property is an instance member. Its setter discards
@@ -89,7 +89,7 @@ Class Mirror_VB
         End Property
 
         '* VBMigration mirror function Printers
-        <VB6.VB6Translate("Printers6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("Printers6", VB6.VB6WarningID.None)>
         Public Shared ReadOnly Property Printers() As VB6.VB6Printers
             Get
                 Return Nothing
@@ -97,7 +97,7 @@ Class Mirror_VB
         End Property
 
         '* VBMigration mirror function Screen
-        <VB6.VB6Translate("Screen6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("Screen6", VB6.VB6WarningID.None)>
         Public Shared ReadOnly Property Screen() As VB6.VB6Screen
             Get
                 Return Nothing
@@ -105,12 +105,12 @@ Class Mirror_VB
         End Property
 
         '* VBMigration mirror function Load
-        <VB6.VB6Translate("Load6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("Load6", VB6.VB6WarningID.None)>
         Public Shared Sub Load(ByVal obj As Object)
         End Sub
 
         '* VBMigration mirror function LoadPicture
-        <VB6.VB6Translate("LoadPicture6", CType(4228, VB6.VB6WarningID))>
+        <VB6.VB6Translate("LoadPicture6", VB6.VB6WarningID.LoadPictureMayNotWork)>
         Public Shared Function LoadPicture(Optional ByVal FileName As String = "", Optional ByVal Size As Integer = 0, Optional ByVal ColorDepth As Integer = 0, Optional ByVal X As Single = 0, Optional ByVal Y As Single = 0) As Mirror_stdole.StdPicture
             ' LoadPicture and SavePicture are the only members whose VB6Translate warning ID is
             ' nonzero. Every other member passes 0.
@@ -118,41 +118,41 @@ Class Mirror_VB
         End Function
 
         '* VBMigration mirror function LoadResData
-        <VB6.VB6Translate("LoadResData6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("LoadResData6", VB6.VB6WarningID.None)>
         Public Shared Function LoadResData(ByVal index As Object, ByVal resType As Integer) As Object
             Return Nothing
         End Function
 
         '* VBMigration mirror function LoadResPicture
-        <VB6.VB6Translate("LoadResPicture6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("LoadResPicture6", VB6.VB6WarningID.None)>
         Public Shared Function LoadResPicture(ByVal id As Object, ByVal resType As Integer) As Mirror_stdole.StdPicture
             Return Nothing
         End Function
 
         '* VBMigration mirror function LoadResString
-        <VB6.VB6Translate("LoadResString6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("LoadResString6", VB6.VB6WarningID.None)>
         Public Shared Function LoadResString(ByVal id As Integer) As String
             Return Nothing
         End Function
 
         '* VBMigration mirror function OpenDatabase
-        <VB6.VB6Translate("DBEngine6.OpenDatabase", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("DBEngine6.OpenDatabase", VB6.VB6WarningID.None)>
         Public Shared Function OpenDatabase(ByVal name As String, Optional ByVal options As Object = Nothing, Optional ByVal [readOnly] As Object = Nothing, Optional ByVal connect As String = Nothing) As Object
             Return Nothing
         End Function
 
         '* VBMigration mirror function RepairDatabase
-        <VB6.VB6Translate("DBEngine6.RepairDatabase", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("DBEngine6.RepairDatabase", VB6.VB6WarningID.None)>
         Public Shared Sub RepairDatabase(ByVal name As String)
         End Sub
 
         '* VBMigration mirror function SavePicture
-        <VB6.VB6Translate("SavePicture6", CType(4244, VB6.VB6WarningID), SuppressDefaultMemberConversion:="0")>
+        <VB6.VB6Translate("SavePicture6", VB6.VB6WarningID.SavePictureMayNotWork, SuppressDefaultMemberConversion:="0")>
         Public Shared Sub SavePicture(ByVal Picture As Mirror_stdole.StdPicture, ByVal FileName As String)
         End Sub
 
         '* VBMigration mirror function Unload
-        <VB6.VB6Translate("Unload6", CType(0, VB6.VB6WarningID))>
+        <VB6.VB6Translate("Unload6", VB6.VB6WarningID.None)>
         Public Shared Sub Unload(ByVal obj As Object)
         End Sub
     End Class
@@ -168,31 +168,31 @@ Class Mirror_VB
         End Sub
 
         '* VBMigration mirror function Write
-        <VB6.VB6Translate("Write", CType(0, VB6.VB6WarningID))> <VB6.VB6Annotation(GraphicMethod:=True)>
+        <VB6.VB6Translate("Write", VB6.VB6WarningID.None)> <VB6.VB6Annotation(GraphicMethod:=True)>
         Public Sub Print(ByVal ParamArray args() As String)
         End Sub
 
         '* VBMigration mirror function WriteLine
-        <VB6.VB6Translate("WriteLine", CType(0, VB6.VB6WarningID))> <VB6.VB6Annotation(GraphicMethod:=True)>
+        <VB6.VB6Translate("WriteLine", VB6.VB6WarningID.None)> <VB6.VB6Annotation(GraphicMethod:=True)>
         Public Sub PrintLine(ByVal ParamArray args() As String)
         End Sub
     End Class
 
     '* VBMigration mirror for Control object
     <Global.VBLibrary.VB6Object("VB.Control")>
-    <VB6.VB6Translate("Object", CType(0, VB6.VB6WarningID))>
+    <VB6.VB6Translate("Object", VB6.VB6WarningID.None)>
     Class Control
     End Class
 
     '* VBMigration mirror for Form object
     <Global.VBLibrary.VB6Object("VB.Form")>
-    <VB6.VB6Translate("VB6Form", CType(0, VB6.VB6WarningID))>
+    <VB6.VB6Translate("VB6Form", VB6.VB6WarningID.None)>
     Class Form
     End Class
 
     '* VBMigration mirror for MDIForm object
     <Global.VBLibrary.VB6Object("VB.MDIForm")>
-    <VB6.VB6Translate("VB6MdiForm", CType(0, VB6.VB6WarningID))>
+    <VB6.VB6Translate("VB6MdiForm", VB6.VB6WarningID.None)>
     Class MDIForm
     End Class
 End Class

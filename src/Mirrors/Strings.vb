@@ -119,7 +119,7 @@ Namespace Mirrors
             Public Shared Function Left(ByVal str As String, ByVal len As Integer) As String
                 Return Nothing
             End Function
-            <VB6TranslateAttribute("LeftB6", CType(4164, VB6WarningID))>
+            <VB6TranslateAttribute("LeftB6", VB6WarningID.LeftBMayNotWork)>
             Public Shared Function LeftB(ByVal str As String, ByVal len As Integer) As String
                 Return Nothing
             End Function
@@ -127,7 +127,7 @@ Namespace Mirrors
             Public Shared Function Len(ByVal Expression As String) As Integer
                 Return 0
             End Function
-            <VB6TranslateAttribute("LenB6", CType(4180, VB6WarningID))>
+            <VB6TranslateAttribute("LenB6", VB6WarningID.LenBMayNotWork)>
             Public Shared Function LenB(ByVal Expression As String) As Integer
                 Return 0
             End Function
@@ -142,7 +142,7 @@ Namespace Mirrors
             Public Shared Function Mid(ByVal str As String, ByVal Start As Integer, Optional ByVal Length As Integer = 0) As String
                 Return Nothing
             End Function
-            <VB6TranslateAttribute("MidB6", CType(4196, VB6WarningID), SuppressDefaultMemberConversion:="0")>
+            <VB6TranslateAttribute("MidB6", VB6WarningID.MidBMayNotWork, SuppressDefaultMemberConversion:="0")>
             Public Shared Function MidB(ByVal str As String, ByVal Start As Integer, Optional ByVal Length As Integer = 0) As String
                 Return Nothing
             End Function
@@ -162,7 +162,7 @@ Namespace Mirrors
             Public Shared Function Right(ByVal str As String, ByVal len As Integer) As String
                 Return Nothing
             End Function
-            <VB6TranslateAttribute("RightB6", CType(4212, VB6WarningID))>
+            <VB6TranslateAttribute("RightB6", VB6WarningID.RightBMayNotWork)>
             Public Shared Function RightB(ByVal str As String, ByVal len As Integer) As String
                 Return Nothing
             End Function

@@ -10,10 +10,10 @@ Namespace Mirrors
         <VB6ObjectAttribute("VBA._HiddenModule")>
         Public Class _HiddenModule
             ''' <summary>
-            ''' The CType argument is warning ID 4132, which is attached to every translation of
+            ''' The warning ID argument is VB6WarningID.InputBMayNotWork (4132), which is attached to every translation of
             ''' InputB to InputB6.
             ''' </summary>
-            <VB6TranslateAttribute("InputB6", CType(4132, VB6WarningID))>
+            <VB6TranslateAttribute("InputB6", VB6WarningID.InputBMayNotWork)>
             Public Function InputB(ByVal Number As Integer, ByVal FileNumber As Integer) As String
                 Return Nothing
             End Function
@@ -21,7 +21,7 @@ Namespace Mirrors
             ''' ObjPtr, StrPtr and VarPtr return a 32-bit Integer, the width of the VB6 Long they
             ''' return. Each one carries its own warning ID.
             ''' </summary>
-            <VB6TranslateAttribute("ObjPtr6", CType(4408, VB6WarningID))>
+            <VB6TranslateAttribute("ObjPtr6", VB6WarningID.ObjPtrNotSupported)>
             Public Function ObjPtr(ByVal var As Object) As Integer
                 Return 0
             End Function
@@ -49,7 +49,7 @@ Namespace Mirrors
             Public Function SPC(ByVal num As Integer) As String
                 Return Nothing
             End Function
-            <VB6TranslateAttribute("StrPtr6", CType(4392, VB6WarningID))>
+            <VB6TranslateAttribute("StrPtr6", VB6WarningID.StrPtrNotSupported)>
             Public Function StrPtr(ByVal var As String) As Integer
                 Return 0
             End Function
@@ -64,7 +64,7 @@ Namespace Mirrors
             ''' <summary>
             ''' var is Object, so a variable of any type matches.
             ''' </summary>
-            <VB6TranslateAttribute("VarPtr6", CType(4376, VB6WarningID))>
+            <VB6TranslateAttribute("VarPtr6", VB6WarningID.VarPtrNotSupported)>
             Public Function VarPtr(ByVal var As Object) As Integer
                 Return 0
             End Function
