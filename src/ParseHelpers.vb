@@ -289,10 +289,10 @@ Friend Module ParseHelpers
             Dim numBase As Integer = If(value.StartsWith("&H", StringComparison.OrdinalIgnoreCase), 16, 8)
             ' Hex and octal are evaluated as Int32: "&H7FFF" is 32767 and gives Short, "&H8000" is
             ' 32768 and gives Integer; the sign is applied afterwards, so "-&H10" is -16.
-            Dim value2 As Integer = sign * Convert.ToInt32(value.Substring(2), numBase)
+            Dim parsedValue As Integer = sign * Convert.ToInt32(value.Substring(2), numBase)
 
             ' convert back to smallest possible type
-            value = value2.ToString()
+            value = parsedValue.ToString()
             If Short.TryParse(value, Nothing) Then Return GetType(Short) Else Return GetType(Integer)
         End If
 
@@ -817,7 +817,7 @@ Friend Module ParseHelpers
     Public Function RunExecutable(ByVal exePath As String, ByVal command As String, _
                                   Optional ByRef outputText As String = Nothing) _
         As Integer
-        If String.IsNullOrEmpty(exePath) Then Return &H80000000
+        If String.IsNullOrEmpty(exePath) Then Return Integer.MinValue
 
         ' Relative paths resolve against the application's folder, not the current directory.
         If IO.Path.IsPathRooted(exePath) = False Then _
@@ -856,8 +856,8 @@ Friend Module ParseHelpers
                                                                   AppWinStyle.NormalFocus)
         ' Shell returns the process id; the handle opened with SYNCHRONIZE lets
         ' WaitForSingleObject block until that process exits, with no timeout.
-        Dim res As Integer = Shell(cmdText, style, False)
-        Dim handle As Integer = OpenProcess(SYNCHRONIZE, 0, res)
+        Dim processId As Integer = Shell(cmdText, style, False)
+        Dim handle As Integer = OpenProcess(SYNCHRONIZE, 0, processId)
         WaitForSingleObject(handle, INFINITE)
         CloseHandle(handle)
     End Sub

@@ -88,8 +88,7 @@ Public Class RenameEngine
     Public Shared Function Load(fileName As String) As RenameEngine
         Try
             Dim xElem As XElement = XElement.Load(fileName)
-            Dim engine As New RenameEngine(xElem)
-            Return engine
+            Return New RenameEngine(xElem)
         Catch
             Return Nothing
         End Try
@@ -97,8 +96,7 @@ Public Class RenameEngine
 
     Public Shared Function Load(namingRules As XElement) As RenameEngine
         Try
-            Dim engine As New RenameEngine(namingRules)
-            Return engine
+            Return New RenameEngine(namingRules)
         Catch
             Return Nothing
         End Try
@@ -107,8 +105,7 @@ Public Class RenameEngine
     Public Shared Function Parse(text As String) As RenameEngine
         Try
             Dim xElem As XElement = XElement.Parse(text)
-            Dim engine As New RenameEngine(xElem)
-            Return engine
+            Return New RenameEngine(xElem)
         Catch
             Return Nothing
         End Try
@@ -119,7 +116,7 @@ Public Class RenameEngine
     End Function
 
     Public Function RenameSymbol(symbol As VBSymbol, netName As String) As String
-        Dim symbolKindTokenized As String = symbol.Kind.ToString()
+        Dim symbolKindName As String = symbol.Kind.ToString()
         Dim symbolKind As SymbolKind = symbol.Kind
         ' A function's return variable is renamed with Method rules, so it follows the same rules
         ' as its function.
@@ -129,7 +126,7 @@ Public Class RenameEngine
         Select Case symbolKind
             Case SymbolKind.Enum, SymbolKind.Type, SymbolKind.Class,
                  SymbolKind.[Module], SymbolKind.Form, SymbolKind.UserControl, SymbolKind.Label
-                Return RenameSymbolByKind(symbol, netName, symbolKindTokenized)
+                Return RenameSymbolByKind(symbol, netName, symbolKindName)
             ' These kinds always keep their name unchanged.
             Case SymbolKind.DataEnvironment, SymbolKind.PropertyPage, SymbolKind.UserDocument,
                  SymbolKind.PropertyGet, SymbolKind.PropertyLet, SymbolKind.PropertySet,
@@ -138,7 +135,7 @@ Public Class RenameEngine
             Case SymbolKind.Function, SymbolKind.Sub
                 Return RenameSymbolByKind(symbol, netName, "Method")
             Case SymbolKind.Event, SymbolKind.EnumItem, SymbolKind.Property
-                Return RenameSymbolByKind(symbol, netName, symbolKindTokenized)
+                Return RenameSymbolByKind(symbol, netName, symbolKindName)
             Case SymbolKind.ClassVar
                 Return RenameSymbolByKind(symbol, netName, "Field")
             Case SymbolKind.LocalVar, SymbolKind.Parameter
@@ -146,7 +143,7 @@ Public Class RenameEngine
             Case SymbolKind.Const
                 Return RenameSymbolByKind(symbol, netName, "Constant", symbol.TypeName, True)
             Case SymbolKind.Component
-                Return RenameSymbolByKind(symbol, netName, symbolKindTokenized, symbol.TypeName, False)
+                Return RenameSymbolByKind(symbol, netName, symbolKindName, symbol.TypeName, False)
             Case Else
                 Return netName
         End Select

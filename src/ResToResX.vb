@@ -85,11 +85,11 @@ Friend Class ResToResX
 
         If langId = 0 Then
             _defaultLanguages = _defaultLanguages Or DEFAULTLANG.L0
-        ElseIf langId = &H400 Then
+        ElseIf langId = LANGIDS.USER_DEFAULT Then
             _defaultLanguages = _defaultLanguages Or DEFAULTLANG.L1024
-        ElseIf langId = &H800 Then
+        ElseIf langId = LANGIDS.SYSTEM_DEFAULT Then
             _defaultLanguages = _defaultLanguages Or DEFAULTLANG.L2048
-        ElseIf langId = 1033 Then
+        ElseIf langId = LANGIDS.EN_US Then
             _defaultLanguages = _defaultLanguages Or DEFAULTLANG.L1033
         End If
 
@@ -445,9 +445,9 @@ Friend Class ResToResX
             If (_defaultLanguages And DEFAULTLANG.L0) <> 0 Then
                 If langId <> 0 Then Return str
             ElseIf (_defaultLanguages And DEFAULTLANG.L1024) <> 0 Then
-                If langId <> &H400 Then Return str
+                If langId <> LANGIDS.USER_DEFAULT Then Return str
             ElseIf (_defaultLanguages And DEFAULTLANG.L2048) <> 0 Then
-                If langId <> &H800 Then Return str
+                If langId <> LANGIDS.SYSTEM_DEFAULT Then Return str
             ElseIf (_defaultLanguages And DEFAULTLANG.LMachineDefault) <> 0 Then
                 If CultureInfo.CurrentUICulture.LCID <> langId Then Return str
             Else ' if 1033 isn't in resources get the first langId
@@ -458,7 +458,7 @@ Friend Class ResToResX
                     Else
                         _firstLangId = langId
                     End If
-                ElseIf langId <> 1033 Then
+                ElseIf langId <> LANGIDS.EN_US Then
                     Return str
                 End If
             End If
@@ -749,7 +749,7 @@ Friend Class ResToResX
 
         Public Declare Ansi Function EnumResourceLanguages Lib "kernel32" Alias "EnumResourceLanguagesA" (hModule As IntPtr, szType As IntPtr, szName As IntPtr, del As ResLanguageDelegate, lParam As IntPtr) As Int32
 
-        Public Declare Ansi Function FindResourceEx Lib "kernel32" Alias "FindResourceExA" (hModule As IntPtr, szType As IntPtr, szName As IntPtr, wLandId As UShort) As IntPtr
+        Public Declare Ansi Function FindResourceEx Lib "kernel32" Alias "FindResourceExA" (hModule As IntPtr, szType As IntPtr, szName As IntPtr, wLangId As UShort) As IntPtr
 
         Public Declare Ansi Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (lpFileName As [String]) As IntPtr
 
@@ -886,10 +886,10 @@ Friend Class ResToResX
         ''' It first prefers a root whose install location contains this assembly, then accepts any
         ''' root that exists, and returns Nothing when none of the four keys exists.
         ''' </summary>
-        Private Shared Function GetRegistryHiveByVersion(i As Integer) As String
+        Private Shared Function GetRegistryHiveByVersion(version As Integer) As String
             Dim currentDir As String = Directory.GetParent(Assembly.GetExecutingAssembly.Location).FullName
 
-            Dim vsHive As String = EditionHelper.VSHive(Root, i)
+            Dim vsHive As String = EditionHelper.VSHive(Root, version)
             Dim installDir As String = Nothing
             Dim rootKey = GetVSRootKey(vsHive, installDir)
 
@@ -897,7 +897,7 @@ Friend Class ResToResX
                 Return vsHive
             Else
                 ' now look in the other hives.
-                Dim vsHiveExpress As String = EditionHelper.VSHive(RootExpress, i)
+                Dim vsHiveExpress As String = EditionHelper.VSHive(RootExpress, version)
                 Dim installDirExpress As String = Nothing
                 Dim rootKeyExpress = GetVSRootKey(vsHiveExpress, installDirExpress)
 
@@ -905,7 +905,7 @@ Friend Class ResToResX
                     Return vsHiveExpress
                 Else
                     ' now look in the 64bit hives.
-                    Dim vsHive64 As String = EditionHelper.VSHive(Root64, i)
+                    Dim vsHive64 As String = EditionHelper.VSHive(Root64, version)
                     Dim installDir64 As String = Nothing
                     Dim rootKey64 = GetVSRootKey(vsHive64, installDir64)
 
@@ -913,7 +913,7 @@ Friend Class ResToResX
                         Return vsHive64
                     Else
                         ' now look in the 64bit Express hives.
-                        Dim vsHive64Express As String = EditionHelper.VSHive(RootExpress64, i)
+                        Dim vsHive64Express As String = EditionHelper.VSHive(RootExpress64, version)
                         Dim installDir64Express As String = Nothing
                         Dim rootKey64Express = GetVSRootKey(vsHive64Express, installDir64Express)
 
@@ -1196,28 +1196,28 @@ Friend Class ResToResX
 
         Private Sub Load()
 
-            Dim [lib] As IntPtr = TypePtr
-            Dim res As IntPtr = NamePtr
+            Dim typeArg As IntPtr = TypePtr
+            Dim nameArg As IntPtr = NamePtr
 
             Try
                 ' FindResourceExA needs pointers for string names, so ANSI copies are allocated
                 ' here. Finally frees them only when one was allocated, which is when the pointer
                 ' differs from the original.
-                If _type IsNot Nothing Then [lib] = Marshal.StringToHGlobalAnsi(_type)
-                If _name IsNot Nothing Then res = Marshal.StringToHGlobalAnsi(_name)
+                If _type IsNot Nothing Then typeArg = Marshal.StringToHGlobalAnsi(_type)
+                If _name IsNot Nothing Then nameArg = Marshal.StringToHGlobalAnsi(_name)
 
-                Dim resInfo As IntPtr = Win32API.FindResourceEx(hModule, [lib], res, LangId)
+                Dim resInfo As IntPtr = Win32API.FindResourceEx(hModule, typeArg, nameArg, LangId)
                 Dim resHandle As IntPtr = Win32API.LoadResource(hModule, resInfo)
 
                 _size = Win32API.SizeofResource(hModule, resInfo)
                 _handle = Win32API.LockResource(resHandle)
             Finally
-                If [lib] <> TypePtr Then
-                    Marshal.FreeHGlobal([lib])
+                If typeArg <> TypePtr Then
+                    Marshal.FreeHGlobal(typeArg)
                 End If
 
-                If res <> NamePtr Then
-                    Marshal.FreeHGlobal(res)
+                If nameArg <> NamePtr Then
+                    Marshal.FreeHGlobal(nameArg)
                 End If
             End Try
         End Sub

@@ -11,10 +11,10 @@ Public Class ResourceUtils
         ' The Int16 header is read little-endian. The byte at offset+2 selects which of the two
         ' length-prefixed strings is returned; any other value gives Nothing.
         If BitConverter.ToInt16(fileBytes, offset) = &HFAC6S Then
-            Dim c1 As Byte = fileBytes(offset + 2)
+            Dim selector As Byte = fileBytes(offset + 2)
             Dim index As Integer = offset + 8
             Dim len1 As Byte = fileBytes(index)
-            If c1 = 1 Then
+            If selector = 1 Then
                 Return GetString(fileBytes, index + 1, len1)
             End If
 
@@ -22,7 +22,7 @@ Public Class ResourceUtils
             ' moves from offset+8 to offset+18.
             index += (1I + len1 + 4I)
             Dim len2 As Byte = fileBytes(index)
-            If c1 = 2 Then
+            If selector = 2 Then
                 Return GetString(fileBytes, index + 1, len2)
             End If
 
@@ -150,7 +150,7 @@ Public Class ResourceUtils
                 Return Nothing
             End If
 
-            Dim style As FontStyle = 0
+            Dim style As FontStyle = FontStyle.Regular
 
             Dim weight = comp.GetPropertyValue(Of Integer)(propName & ".Weight", 400)
             ' Only a weight of exactly 700 gives bold; 600 or 800 stay regular.
@@ -280,7 +280,7 @@ Public Class ResourceUtils
 
         ' itemLength counts bytes, so the loop advances two bytes per character.
         For i As Integer = 0 To itemLength - 1 Step 2
-            data.Append(Chr(CByte(CByte(fileBytes(itemOffset + i) + fileBytes(itemOffset + i + 1)) << 0)))
+            data.Append(Chr(CByte(fileBytes(itemOffset + i) + fileBytes(itemOffset + i + 1))))
         Next
 
         Return data.GetSBString()
