@@ -40,28 +40,28 @@ Public MustInherit Class VB6ControlSupportBase
     ''' </summary>
     Private Sub FixLocationAndSize(comp As VBComponent, ByRef left As Integer, ByRef top As Integer, ByRef width As Integer, ByRef height As Integer)
         Dim leftFix As Integer
-        Dim heightFix As Integer
+        Dim topFix As Integer
 
         ' A missing BorderStyle counts as sizable, so it gets the 8/30 offsets.
         Select Case comp.GetPropertyValue("BorderStyle", FormBorderStyleConstants.vbSizable)
             Case FormBorderStyleConstants.vbFixedSingle
                 leftFix = 3
-                heightFix = 25
+                topFix = 25
             Case FormBorderStyleConstants.vbSizable
                 leftFix = 8
-                heightFix = 30
+                topFix = 30
             Case FormBorderStyleConstants.vbFixedToolWindow
                 leftFix = 3
-                heightFix = 21
+                topFix = 21
             Case FormBorderStyleConstants.vbSizableToolWindow
                 leftFix = 8
-                heightFix = 26
+                topFix = 26
         End Select
 
         left -= leftFix
-        ' heightFix moves the top, not the height. Example: a sizable form with ClientTop of 50
+        ' topFix moves the top, not the height. Example: a sizable form with ClientTop of 50
         ' pixels gets a Location Y of 20.
-        top -= heightFix
+        top -= topFix
     End Sub
 
     Public Overridable Overloads Function GenerateEpilogueCode(info As ControlSupportInfo) As String
@@ -133,9 +133,9 @@ Public MustInherit Class VB6ControlSupportBase
         Dim scaleMode As Integer = comp.GetPropertyValue("ScaleMode", 1)
 
         Select Case scaleMode
-            Case 0
+            Case ScaleModeConstants.vbUser
                 Return
-            Case 1
+            Case ScaleModeConstants.vbTwips
                 comp.ExcludedProperties.Add("ScaleMode")
             Case Else
         End Select

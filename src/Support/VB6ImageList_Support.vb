@@ -71,7 +71,7 @@ Public Class VB6ImageList_Support
         Dim comp = info.Component
         Dim compRef = info.CompRef
 
-        Dim prop2 = String.Empty
+        Dim propertyCode = String.Empty
         Dim imgListControl = info.CompRef + "_Control"
 
         Dim imgListComp = comp.CompanionComponent
@@ -80,12 +80,12 @@ Public Class VB6ImageList_Support
         ' The 32-bit depth here matches the ColorDepth line emitted into the designer code.
         Dim imgList = New ImageList With {.ColorDepth = ColorDepth.Depth32Bit}
 
-        prop2 += OutputCode.FormatString("§t§t§0.ImageList = §1§n", compRef, imgListControl) _
+        propertyCode += OutputCode.FormatString("§t§t§0.ImageList = §1§n", compRef, imgListControl) _
               + OutputCode.FormatString("§t§t§0.ColorDepth = System.Windows.Forms.ColorDepth.Depth32Bit§n", imgListControl)
         ' Integer.MinValue marks an absent MaskColor. In that case UseMaskColor has no effect.
         Dim maskColor = comp.GetPropertyValue("MaskColor", Integer.MinValue)
         Dim useMaskColor = comp.GetPropertyValue("UseMaskColor", True) AndAlso maskColor <> Integer.MinValue
-        Dim invalidIndicesTag = String.Empty
+        Dim tagText = String.Empty
 
         Dim imageWidth As Integer = comp.GetPropertyValue("ImageWidth", 0)
         Dim imageHeight As Integer = comp.GetPropertyValue("ImageHeight", 0)
@@ -94,7 +94,7 @@ Public Class VB6ImageList_Support
             ' becomes 256x48.
             imageWidth = Math.Min(imageWidth, 256)
             imageHeight = Math.Min(imageHeight, 256)
-            prop2 += OutputCode.FormatString("§t§t§0.ImageSize = New System.Drawing.Size(§1, §2)§n", imgListControl, imageWidth, imageHeight)
+            propertyCode += OutputCode.FormatString("§t§t§0.ImageSize = New System.Drawing.Size(§1, §2)§n", imgListControl, imageWidth, imageHeight)
             imgList.ImageSize = New Size(imageWidth, imageHeight)
         End If
 
@@ -102,7 +102,7 @@ Public Class VB6ImageList_Support
         ' The resource line is written whenever images are declared. The resource itself is added
         ' only if at least one image decodes.
         If numImages > 0 Then
-            prop2 += OutputCode.FormatCode("§t§t§0.ImageStream = CType(resources.GetObject(""§1""), System.Windows.Forms.ImageListStreamer)§n", imgListControl, streamName)
+            propertyCode += OutputCode.FormatCode("§t§t§0.ImageStream = CType(resources.GetObject(""§1""), System.Windows.Forms.ImageListStreamer)§n", imgListControl, streamName)
         End If
 
         If useMaskColor Then imgList.TransparentColor = VB6Support.FromOleColor6(maskColor)
@@ -156,15 +156,15 @@ Public Class VB6ImageList_Support
             propVal = comp.GetPropertyValue(propPath, String.Empty)
             ' The keys and tags of all images are collected into a single Tag string on the
             ' companion control.
-            invalidIndicesTag += VB6Utils.GetTagPropertyText("Key" + CStr(i), propVal, String.Empty)
+            tagText += VB6Utils.GetTagPropertyText("Key" + CStr(i), propVal, String.Empty)
             If propVal.Length > 0 Then
                 ' SetKeyName uses zero-based indices, so ListImage i maps to i - 1.
-                prop2 += OutputCode.FormatCode("§t§t§0.Images.SetKeyName(§1, ""§2"")§n", imgListControl, i - 1, propVal)
+                propertyCode += OutputCode.FormatCode("§t§t§0.Images.SetKeyName(§1, ""§2"")§n", imgListControl, i - 1, propVal)
             End If
 
             propPath = OutputCode.FormatString("Images.ListImage§0.Object.Tag", i)
             propVal = comp.GetPropertyValue(propPath, String.Empty)
-            invalidIndicesTag += VB6Utils.GetTagPropertyText("Tag" + CStr(i), propVal, String.Empty)
+            tagText += VB6Utils.GetTagPropertyText("Tag" + CStr(i), propVal, String.Empty)
         Next
 
         ' A count still pending here means no image decoded at all.
@@ -172,23 +172,23 @@ Public Class VB6ImageList_Support
             LogWarning(info, ParserMessageCategory.BinaryParsingWarning, "Todas as imagens no controle ImageList §0 estão corrompidas.", compRef)
         End If
 
-        If invalidIndicesTag.Length > 0 Then
-            imgListComp.SetProperty("Tag", invalidIndicesTag)
+        If tagText.Length > 0 Then
+            imgListComp.SetProperty("Tag", tagText)
         End If
 
         ' The streamer is serialized with BinaryFormatter to match the binary base64 resource type
         ' declared below.
         If imgList.Images.Count > 0 AndAlso imgList.ImageStream IsNot Nothing Then
-            Dim ims = New BinaryFormatter()
+            Dim formatter = New BinaryFormatter()
             Dim ms2 = New MemoryStream()
-            ims.Serialize(ms2, imgList.ImageStream)
+            formatter.Serialize(ms2, imgList.ImageStream)
 
             Dim data = ms2.GetBuffer
             Dim newres = New VBResource(streamName, data, GetType(System.Windows.Forms.ImageListStreamer), GetType(System.Windows.Forms.ImageListStreamer).FullName, "application/x-microsoft.net.object.binary.base64")
             info.Resources.Add(streamName, newres)
         End If
 
-        Return prop2
+        Return propertyCode
     End Function
 
     ''' <summary>

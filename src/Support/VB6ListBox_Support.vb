@@ -24,17 +24,17 @@ Public Class VB6ListBox_Support
 
         For i = 0 To items.Length - 1
             newItemData.Add(items(i))
-            Dim tmp = "0"
+            Dim itemDataValue = "0"
             ' ItemData values are used only when ItemData is no longer than List; otherwise each
             ' pair gets "0".
             If itemData.Length <= items.Length AndAlso i < itemData.Length Then
-                tmp = itemData(i).ToString
+                itemDataValue = itemData(i).ToString
             End If
-            newItemData.Add(tmp)
+            newItemData.Add(itemDataValue)
         Next
 
-        Dim prop2 = TranslateHelpers.EmbedInQuotes(Functions.ArrayToCodeString(newItemData.ToArray), False)
-        Return OutputCode.FormatString("§t§t§0.ItemDataValues = §1§n", info.CompRef, prop2)
+        Dim itemDataCode = TranslateHelpers.EmbedInQuotes(Functions.ArrayToCodeString(newItemData.ToArray), False)
+        Return OutputCode.FormatString("§t§t§0.ItemDataValues = §1§n", info.CompRef, itemDataCode)
     End Function
 
     Public Overrides Function ParseProperties(info As ControlSupportInfo) As VBComponent()
@@ -42,19 +42,19 @@ Public Class VB6ListBox_Support
 
         ' Only VB6ListBox with Style 1 becomes the CheckedList variant. For control arrays the
         ' first element decides, so all elements share one type.
-        Dim lstBox2 = Functions.IsAnyOf(comp.NetTypeName, GetType(VB6ListBox).FullName)
-        Dim chkList = lstBox2 AndAlso comp.GetPropertyValue("Style", 0) = 1
-        Dim tmp_str3 = comp.NetTypeName.Replace("List", "CheckedList")
-        If lstBox2 Then
+        Dim isListBox = Functions.IsAnyOf(comp.NetTypeName, GetType(VB6ListBox).FullName)
+        Dim convertToCheckedList = isListBox AndAlso comp.GetPropertyValue("Style", 0) = ListBoxConstants.vbListBoxCheckbox
+        Dim checkedListTypeName = comp.NetTypeName.Replace("List", "CheckedList")
+        If isListBox Then
             Dim firstElemComp = info.FindFirstArrayComponent
             If firstElemComp IsNot Nothing Then
-                chkList = firstElemComp.GetPropertyValue("Style", 0) = 1 OrElse
+                convertToCheckedList = firstElemComp.GetPropertyValue("Style", 0) = ListBoxConstants.vbListBoxCheckbox OrElse
                                 String.IsNullOrEmpty(firstElemComp.NetTypeName) = False AndAlso
-                                firstElemComp.NetTypeName = tmp_str3
+                                firstElemComp.NetTypeName = checkedListTypeName
             End If
         End If
 
-        If chkList Then comp.NetTypeName = tmp_str3
+        If convertToCheckedList Then comp.NetTypeName = checkedListTypeName
 
         ' Windowless list and combo controls read List in ToolboxBar format, and their ItemData is
         ' not read at all.

@@ -11,10 +11,10 @@ Public Class VB6MaskEdBox_Support
     ' -----------------------
 
     Public Overrides Function ParseProperties(ByVal info As ControlSupportInfo) As VBComponent()
-        Dim menuComp As VBComponent = info.Component
+        Dim maskEdComp As VBComponent = info.Component
         ' A missing PromptInclude counts as True and gives 3. False gives 0.
-        Dim maskFormat As Integer = If(menuComp.GetPropertyValue("PromptInclude", True), 3, 0)
-        menuComp.Properties.Add("TextMaskFormat", maskFormat)
+        Dim maskFormat As Integer = If(maskEdComp.GetPropertyValue("PromptInclude", True), 3, 0)
+        maskEdComp.Properties.Add("TextMaskFormat", maskFormat)
         Return Nothing
     End Function
 

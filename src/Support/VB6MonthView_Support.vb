@@ -32,9 +32,9 @@ Public Class VB6MonthView_Support
         End If
 
         ' Convert properties that hold date values
-        Dim propName As String = ConvertDateProperty(info, "CurrentDate")
+        Dim currentDateCode As String = ConvertDateProperty(info, "CurrentDate")
         ' The same date is used for start and end, so the range covers a single day.
-        If propName.Length > 0 Then retVal &= "§t§t§0.SelectionRange = new System.Windows.Forms.SelectionRange(§1, §1)§n".FormatCode(info.CompRef, propName)
+        If currentDateCode.Length > 0 Then retVal &= "§t§t§0.SelectionRange = new System.Windows.Forms.SelectionRange(§1, §1)§n".FormatCode(info.CompRef, currentDateCode)
 
         Return retVal
     End Function

@@ -114,8 +114,8 @@ Namespace Support
             Dim buttonHeight As Single = comp.GetPropertyValue(Of Single)("ButtonHeight", 953)
 
             ' convert twips to pixels
-            comp.SetProperty("ButtonWidth", CType(buttonWidth / 1.765F, Single))
-            comp.SetProperty("ButtonHeight", CType(buttonHeight / 1.765F, Single))
+            comp.SetProperty("ButtonWidth", buttonWidth / 1.765F)
+            comp.SetProperty("ButtonHeight", buttonHeight / 1.765F)
 
             ' Read once, because it sets TextImageRelation and TextAlign on every button.
             Dim TextAlignment As MSComctlLib.ToolbarTextAlignConstants = _

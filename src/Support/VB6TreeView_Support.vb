@@ -17,11 +17,11 @@ Namespace Support
             Dim comp As VBComponent = info.Component
 
             ' get the indentation
-            Dim intentation As Single = comp.GetPropertyValue(Of Integer)("Indentation", 1000)
-            intentation = CType(intentation / 1.764F, Single)
+            Dim indentation As Single = comp.GetPropertyValue(Of Integer)("Indentation", 1000)
+            indentation = indentation / 1.764F
 
-            intentation = intentation / VB6Utils.UnitToPixelRatio(1, True)
-            comp.SetProperty("Indentation", CType(intentation, Single))
+            indentation = indentation / VB6Utils.UnitToPixelRatio(1, True)
+            comp.SetProperty("Indentation", indentation)
 
             ' Checkboxes 
             comp.SetProperty("Checkboxes", comp.GetPropertyValue(Of Boolean)("Checkboxes", False))
