@@ -54,8 +54,7 @@ Partial Public Module TranslateHelpers
                         ' Use VB6TranslateAttribute on each class
                         Dim translateAttr As VB6TranslateAttribute = GetCustomAttribute(Of VB6TranslateAttribute)(equivalentType)
                         If translateAttr IsNot Nothing Then
-                            typeName = translateAttr.MemberName
-                            Return typeName
+                            Return translateAttr.MemberName
                         End If
                     End If
                 End If
@@ -128,8 +127,7 @@ Partial Public Module TranslateHelpers
 
     Public Function DropSquareBrackets(token As String) As String
         If token.StartsEndsWith("[", "]") Then
-            token = token.Substring(1, token.Length - 2)
-            Return token
+            Return token.Substring(1, token.Length - 2)
         ElseIf token.ContainsChar("["c) Then
             ' Lib.[Name]Class becomes Lib.Name. Tokens that do not fit this pattern are returned
             ' unchanged.

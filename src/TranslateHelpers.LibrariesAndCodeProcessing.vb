@@ -42,17 +42,17 @@ Partial Public Module TranslateHelpers
             If Short.TryParse(text, value) Then
                 Return "Short"
             End If
-            Dim value2 As Integer = 0
-            If Integer.TryParse(text, value2) Then
+            Dim intValue As Integer = 0
+            If Integer.TryParse(text, intValue) Then
                 Return "Integer"
             ElseIf Regex.IsMatch(text,
                 "^[+-]?&([Hh][0-9A-Fa-f]+|[Oo][0-7]+)$") Then
                 Return "Integer"
             End If
-            Dim value8 As Double = 0
+            Dim doubleValue As Double = 0
             ' Double.TryParse uses the current culture, so the accepted decimal separator depends
             ' on the machine.
-            If Double.TryParse(text, value8) Then
+            If Double.TryParse(text, doubleValue) Then
                 Return "Double"
             ElseIf text.StartsWith("new DateTime(",
                     StringComparison.Ordinal) Then
@@ -330,12 +330,12 @@ Partial Public Module TranslateHelpers
     Private Sub ParseAssembliesInFolder(folderPath As String, Optional recurse As Boolean = False,
             Optional searchPattern As String = Nothing)
 
-        Dim option1 As SearchOption =
+        Dim dllSearchOption As SearchOption =
                 If(recurse, SearchOption.AllDirectories,
                         SearchOption.TopDirectoryOnly)
 
         For Each fileName As String In
-                GetDllList(folderPath, option1, searchPattern)
+                GetDllList(folderPath, dllSearchOption, searchPattern)
             Try
                 ParseAssembly(AssemblyLoader.LoadFile(fileName, True, False))
             Catch ex As ReflectionTypeLoadException
@@ -454,14 +454,14 @@ Partial Public Module TranslateHelpers
                     End If
                 End If
 
-                Dim cas1 As VB6ControlSupportAttribute() =
+                Dim controlSupportAttrs As VB6ControlSupportAttribute() =
                     GetCustomAttributes(Of VB6ControlSupportAttribute)(tt)
-                If cas1 IsNot Nothing AndAlso
+                If controlSupportAttrs IsNot Nothing AndAlso
                         Types.VB6ObjectSupportBase.IsAssignableFrom(tt) Then
-                    For Each ca1 As VB6ControlSupportAttribute In cas1
+                    For Each controlSupportAttr As VB6ControlSupportAttribute In controlSupportAttrs
                         ' The first support type found for a control type is kept.
-                        If Not VB6ControlSupportTypes.ContainsKey(ca1.Type) Then
-                            VB6ControlSupportTypes.Add(ca1.Type, tt)
+                        If Not VB6ControlSupportTypes.ContainsKey(controlSupportAttr.Type) Then
+                            VB6ControlSupportTypes.Add(controlSupportAttr.Type, tt)
                         End If
                     Next
                 End If
@@ -612,8 +612,8 @@ Partial Public Module TranslateHelpers
     End Function
 
     Private Function PostProcessReplaceChar(ma As Match) As String
-        Dim n1 As Integer = CInt(ma.Groups("nn").Value)
-        Select Case n1
+        Dim charCode As Integer = CInt(ma.Groups("nn").Value)
+        Select Case charCode
             Case 8 ' ControlChars.Back
                 Return "ControlChars.Back"
             Case 9 ' ControlChars.Tab
@@ -632,10 +632,10 @@ Partial Public Module TranslateHelpers
 
                 ' Chr6 maps back to Chr and ChrW stays ChrW; only Chr6 contains "6". For example,
                 ' Chr6(65) becomes Chr(65).
-                Dim fn1 As String =
+                Dim chrFunctionName As String =
                         If(ma.Groups("fn").Value.ContainsChar("6"c),
                         "Chr", "ChrW")
-                Return OutputCode.FormatCode("§0(§1)", fn1, n1)
+                Return OutputCode.FormatCode("§0(§1)", chrFunctionName, charCode)
         End Select
 
     End Function

@@ -219,13 +219,13 @@ Partial Public Module TranslateHelpers
         Try
             ' The output is always a 24-bit BMP, so any alpha channel is lost, and the whole
             ' source is stretched to newSize without keeping its aspect ratio.
-            Using ms As New MemoryStream(bytes), fullSize = New Bitmap(ms), smallSize = New Bitmap(newSize.Width, newSize.Height, Imaging.PixelFormat.Format24bppRgb)
-                Using g = Graphics.FromImage(smallSize)
+            Using ms As New MemoryStream(bytes), sourceBitmap = New Bitmap(ms), resizedBitmap = New Bitmap(newSize.Width, newSize.Height, Imaging.PixelFormat.Format24bppRgb)
+                Using g = Graphics.FromImage(resizedBitmap)
                     g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
-                    g.DrawImage(fullSize, New Rectangle(0, 0, newSize.Width, newSize.Height), New Rectangle(0, 0, fullSize.Width, fullSize.Height), GraphicsUnit.Pixel)
+                    g.DrawImage(sourceBitmap, New Rectangle(0, 0, newSize.Width, newSize.Height), New Rectangle(0, 0, sourceBitmap.Width, sourceBitmap.Height), GraphicsUnit.Pixel)
                 End Using
                 Using outStream = New MemoryStream()
-                    smallSize.Save(outStream, Imaging.ImageFormat.Bmp)
+                    resizedBitmap.Save(outStream, Imaging.ImageFormat.Bmp)
                     Return outStream.ToArray()
                 End Using
             End Using

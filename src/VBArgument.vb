@@ -344,9 +344,9 @@ Public Class VBArgument
         Select Case symKind
             Case SymbolKind.Const, SymbolKind.CompilerConst
                 ' A constant's type comes from the runtime type of its evaluated value.
-                Dim typeText As Object = Evaluate(value.ToString(), prjItem,
+                Dim constantValue As Object = Evaluate(value.ToString(), prjItem,
                                                   ArgumentKind.Expression, False)
-                Return GetConstantTypeName(typeText, True)
+                Return GetConstantTypeName(constantValue, True)
             Case SymbolKind.Enum, SymbolKind.EnumItem
                 Return "Integer"
             Case SymbolKind.UnaryOperator

@@ -291,8 +291,8 @@ Public Class VBCodeMetrics
         ' This iterates a copy of the keys because assigning into the dictionary while enumerating
         ' Keys invalidates the enumerator. Only metrics this instance already initialized are
         ' summed.
-        For Each MetricName In New List(Of CodeMetric)(Keys)
-            If sourceMetrics.ContainsKey(MetricName) Then Me(MetricName) += sourceMetrics(MetricName)
+        For Each Metric In New List(Of CodeMetric)(Keys)
+            If sourceMetrics.ContainsKey(Metric) Then Me(Metric) += sourceMetrics(Metric)
         Next
     End Sub
 
