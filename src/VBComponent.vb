@@ -235,7 +235,7 @@ Public Class VBComponent
         ' The container's Left/Top is added to each child so the child keeps its position after
         ' moving to the topmost component. For example, a container at Left 120 and a child at
         ' Left 30 give the child Left 150. Lines carry endpoints instead of Left/Top.
-        Dim position As Single = GetPropertyValue("Left", 0.0F)
+        Dim dx As Single = GetPropertyValue("Left", 0.0F)
         Dim dy As Single = GetPropertyValue("Top", 0.0F)
         ' The loop runs backwards so RemoveAt does not shift the indexes still to visit. As a
         ' result, children are appended to Parent in reverse order.
@@ -246,12 +246,12 @@ Public Class VBComponent
             x.Container = Container
 
             If x.TypeName <> "VB.Line" Then
-                x.SetProperty("Left", x.GetPropertyValue("Left", 0.0F) + position)
+                x.SetProperty("Left", x.GetPropertyValue("Left", 0.0F) + dx)
                 x.SetProperty("Top", x.GetPropertyValue("Top", 0.0F) + dy)
             Else
-                x.SetProperty("X1", x.GetPropertyValue("X1", 0.0F) + position)
+                x.SetProperty("X1", x.GetPropertyValue("X1", 0.0F) + dx)
                 x.SetProperty("Y1", x.GetPropertyValue("Y1", 0.0F) + dy)
-                x.SetProperty("X2", x.GetPropertyValue("X2", 0.0F) + position)
+                x.SetProperty("X2", x.GetPropertyValue("X2", 0.0F) + dx)
                 x.SetProperty("Y2", x.GetPropertyValue("Y2", 0.0F) + dy)
             End If
 

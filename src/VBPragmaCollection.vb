@@ -33,8 +33,8 @@ Public Class VBPragmaCollection : Inherits List(Of VBPragma)
         End While
 
         'Recurse into parent collection if applicable
-        Dim sp As VBPragmaInfo = VBPragmaInfo.PragmaDictionary(name.ToLower)
-        If Me.Parent IsNot Nothing AndAlso sp.Recurse Then Return Me.Parent.Search(name, arguments)
+        Dim pragmaInfo As VBPragmaInfo = VBPragmaInfo.PragmaDictionary(name.ToLower)
+        If Me.Parent IsNot Nothing AndAlso pragmaInfo.Recurse Then Return Me.Parent.Search(name, arguments)
         Return Nothing
     End Function
 

@@ -270,12 +270,12 @@ Public Class VBProject
 
         Dim typeLibFile As String = compatibleEXE32
         Dim prjPIADirectory As String = String.Empty
-        Dim destinationFolder As String = String.Empty
-        Dim keyFile As String = String.Empty
-        Dim refguid As String = String.Empty
-        Dim createNetAsm As Boolean = False
-        Dim interopAssembly As Assembly = VBProjectReference.CreateInteropAssembly(typeLibFile, prjPIADirectory, destinationFolder, keyFile, Me,
-                                                                refguid, createNetAsm, False)
+        Dim version As String = String.Empty
+        Dim lcid As String = String.Empty
+        Dim piaDisplayName As String = String.Empty
+        Dim isNativeNetAssembly As Boolean = False
+        Dim interopAssembly As Assembly = VBProjectReference.CreateInteropAssembly(typeLibFile, prjPIADirectory, version, lcid, Me,
+                                                                piaDisplayName, isNativeNetAssembly, False)
 
         If interopAssembly Is Nothing Then
             Exit Sub
@@ -294,15 +294,15 @@ Public Class VBProject
 
         'Analyze created assembly types to identify the compatible executable com class types
         For Each tp As Type In Functions.GetAssemblyTypes(interopAssembly, False)
-            Dim interfaceGuid As GuidAttribute = Functions.GetCustomAttribute(Of GuidAttribute)(tp)
+            Dim classGuid As GuidAttribute = Functions.GetCustomAttribute(Of GuidAttribute)(tp)
 
-            If interfaceGuid Is Nothing Then
+            If classGuid Is Nothing Then
                 Continue For
             End If
 
             Dim typeName As String = tp.Name
             Dim classInfo As New ComClassInfo
-            classInfo.ClassID = interfaceGuid.Value
+            classInfo.ClassID = classGuid.Value
 
             ' Enums and value types are recorded with only ClassID filled in.
             If tp.IsEnum OrElse tp.IsValueType Then
@@ -310,15 +310,15 @@ Public Class VBProject
             ElseIf typeName.EndsWith("Class", StringComparison.Ordinal) Then
                 typeName = typeName.Remove(typeName.Length - 5)
                 Dim tpClass As Type = interopAssembly.GetType(tp.Namespace & "." & typeName)
-                Dim coclassGuid As GuidAttribute = Nothing
+                Dim interfaceGuid As GuidAttribute = Nothing
 
                 If tpClass IsNot Nothing Then
-                    coclassGuid = Functions.GetCustomAttribute(Of GuidAttribute)(tpClass)
+                    interfaceGuid = Functions.GetCustomAttribute(Of GuidAttribute)(tpClass)
                     Dim coClass As CoClassAttribute = Functions.GetCustomAttribute(Of CoClassAttribute)(tpClass)
 
                     ' The candidate is kept only when it declares tp as its coclass, and, if it is
                     ' an interface, also carries its own GUID.
-                    If (tpClass.IsInterface AndAlso coclassGuid Is Nothing) OrElse
+                    If (tpClass.IsInterface AndAlso interfaceGuid Is Nothing) OrElse
                        coClass Is Nothing OrElse Not coClass.CoClass Is tp Then
                         tpClass = Nothing
                     End If
@@ -327,10 +327,10 @@ Public Class VBProject
                 If tpClass Is Nothing Then
                     tpClass = interopAssembly.GetType(tp.Namespace & "." & typeName)
                     If tpClass IsNot Nothing Then
-                        coclassGuid = Functions.GetCustomAttribute(Of GuidAttribute)(tpClass)
+                        interfaceGuid = Functions.GetCustomAttribute(Of GuidAttribute)(tpClass)
                         Dim coClass As CoClassAttribute = Functions.GetCustomAttribute(Of CoClassAttribute)(tpClass)
 
-                        If (tpClass.IsInterface AndAlso coclassGuid Is Nothing) OrElse
+                        If (tpClass.IsInterface AndAlso interfaceGuid Is Nothing) OrElse
                            coClass Is Nothing OrElse Not coClass.CoClass Is tp Then
 
                             tpClass = Nothing
@@ -341,7 +341,7 @@ Public Class VBProject
                 ' ClassID is tp's GUID, InterfaceID is the GUID of the type naming tp as coclass,
                 ' and EventsID is the GUID of tp's first COM source interface when one is found.
                 If tpClass IsNot Nothing Then
-                    classInfo.InterfaceID = coclassGuid.Value
+                    classInfo.InterfaceID = interfaceGuid.Value
                     Dim eventsInterface As ComSourceInterfacesAttribute =
                         Functions.GetCustomAttribute(Of ComSourceInterfacesAttribute)(tp)
 
@@ -500,12 +500,12 @@ Public Class VBProject
             Dim txt As String = item.FileText
             For Each pText As String In pragmaList
                 Dim positionMatch As Match = positionRegex.Match(pText)
-                Dim searchRegex As String = positionMatch.Groups("search").Value
+                Dim searchText As String = positionMatch.Groups("search").Value
                 Dim insertText As String = positionMatch.Groups("pragma").Value & vbCrLf
                 Dim direction As String = positionMatch.Groups("dir").Value
                 ' search text must be at start of line
-                Dim pRegex As String = "(?<=^|\n).*?" & Regex.Escape(searchRegex) & ".*?\r?\n"
-                Dim searchMatch As Match = Regex.Match(txt, pRegex, RegexOptions.IgnoreCase)
+                Dim searchPattern As String = "(?<=^|\n).*?" & Regex.Escape(searchText) & ".*?\r?\n"
+                Dim searchMatch As Match = Regex.Match(txt, searchPattern, RegexOptions.IgnoreCase)
                 If positionMatch.Success AndAlso searchMatch.Success Then
                     Dim index As Integer = searchMatch.Index
                     If direction = "==>" Then
@@ -1115,8 +1115,7 @@ Public Class VBProject
         constants &= If(constants.Length > 1, ", WIN32=True", "WIN32=True")
         placeHolders.Add("DefineConstants", constants)
 
-        ' second-step adjustments:
-        ' 2. replace project type and startup object
+        ' Adjust the project type and startup object
         If Me.RenderAsDll Then
             placeHolders("OutputType") = "Library"
             placeHolders("StartUpObject") = String.Empty
@@ -1151,8 +1150,8 @@ Public Class VBProject
 
         ' always add a reference to VBLibrary and possibly to Microsoft.VisualBasic.Compatibility.Data
         For Each asm As Assembly In Me._referencedAssemblies
-            Dim cloned As Boolean = Me._explicitlyReferencedAssemblies.Contains(asm)
-            AppendAssemblyReference(sb, asm, referencedAssemblies, cloned)
+            Dim forceAdd As Boolean = Me._explicitlyReferencedAssemblies.Contains(asm)
+            AppendAssemblyReference(sb, asm, referencedAssemblies, forceAdd)
             ' define reference to VB Support Library (if not added already)
             Dim supportLibAttr As VBLibrary.VB6SupportLibraryAttribute = Functions.GetCustomAttribute(Of VBLibrary.VB6SupportLibraryAttribute)(asm)
             If supportLibAttr IsNot Nothing AndAlso Not String.IsNullOrEmpty(supportLibAttr.RootNamespace) AndAlso Not importedAssemblies.Contains(supportLibAttr.RootNamespace) Then
@@ -1185,7 +1184,7 @@ Public Class VBProject
         For Each projRef As VBProjectReference In Me.ProjectReferences
             ' The wrapper tool is "primary" when the reference has a PIA display name, otherwise
             ' "tlbimp".
-            Dim primaryInterop As String = If(projRef.PIADisplayName.Length > 0, "primary", "tlbimp")
+            Dim wrapperTool As String = If(projRef.PIADisplayName.Length > 0, "primary", "tlbimp")
 
             If projRef.ReferencedProject IsNot Nothing Then
                 ' generate a true project reference
@@ -1205,20 +1204,20 @@ Public Class VBProject
                     Else
                         If libInfo.IsPIA Then
                             'Reference shared PIA assembly
-                            Dim asr As Assembly = VBLibrary.AssemblyLoader.Load(TranslateHelpers.ReferencedCOMTypeLibs.Item(projRef.Name), False)
-                            AppendAssemblyReference(sb, asr, referencedAssemblies, False)
+                            Dim libAssembly As Assembly = VBLibrary.AssemblyLoader.Load(TranslateHelpers.ReferencedCOMTypeLibs.Item(projRef.Name), False)
+                            AppendAssemblyReference(sb, libAssembly, referencedAssemblies, False)
                         Else
                             'Reference all assemblies in directory
-                            For Each assFile As String In Directory.GetFiles(libInfo.GetFolderName())
-                                Dim asr As Assembly = VBLibrary.AssemblyLoader.LoadFile(assFile, False, False)
-                                AppendAssemblyReference(sb, asr, referencedAssemblies, False)
+                            For Each asmFile As String In Directory.GetFiles(libInfo.GetFolderName())
+                                Dim libAssembly As Assembly = VBLibrary.AssemblyLoader.LoadFile(asmFile, False, False)
+                                AppendAssemblyReference(sb, libAssembly, referencedAssemblies, False)
                             Next
                         End If
                     End If
                 Else
                     OutputCode.AppendCode(sbIDE, "<COMReference Include=""§0""><Guid>{§1}</Guid><VersionMajor>§2</VersionMajor><VersionMinor>§3</VersionMinor><Lcid>§4</Lcid><WrapperTool>§5</WrapperTool><Isolated>False</Isolated></COMReference>§n",
                                            projRef.Name, projRef.Guid.ToString(), projRef.MaxVersion, projRef.MinVersion,
-                                           projRef.Lcid, primaryInterop)
+                                           projRef.Lcid, wrapperTool)
                 End If
             End If
         Next
@@ -2118,8 +2117,8 @@ Public Class VBProject
                         ' relative to the project folder by cutting off FilePath plus one
                         ' separator; for example pattern "data\*.txt" matching data\a.txt stores
                         ' "data\a.txt".
-                        Dim filePartern As String = Path.GetFileName(filePattern)
-                        For Each filePath As String In Directory.GetFiles(folder, filePartern)
+                        Dim fileNamePattern As String = Path.GetFileName(filePattern)
+                        For Each filePath As String In Directory.GetFiles(folder, fileNamePattern)
                             Me._dataFiles.Add(filePath.Substring(basePath.Length + 1))
                         Next
                     End If
@@ -2350,8 +2349,8 @@ Public Class VBProject
         WriteFilesInProjectFolder(outDir)
 
         ' copy the AssemblyKeyFile if there was one
-        Dim refreshProject As Boolean = False
-        Dim Keyfile As String = GetAssemblyKeyFile(refreshProject, False)
+        Dim delaySign As Boolean = False
+        Dim Keyfile As String = GetAssemblyKeyFile(delaySign, False)
         If Keyfile.Length > 0 AndAlso Not TranslateHelpers.FileCopy(Keyfile, Path.Combine(OutputPath, Path.GetFileName(Keyfile))) Then
             ' an error occurred (a warning is already on the error console)
             Solution.LogException(ParserMessageCategory.WriteError, My.Resources.Resources.UnableToCopyFile, Keyfile)

@@ -410,7 +410,7 @@ Public Class VBProjectItem
                 End If
                 ' Search other items of the project for public symbols
                 For Each item As VBProjectItem In Me.Project.ProjectItems
-                    If Not item Is Me AndAlso item.Kind = 0 Then
+                    If Not item Is Me AndAlso item.Kind = ProjectItemKind.Module Then
                         If item.PublicSymbols.TryGetValue(name, symb) Then Return symb
                     End If
                 Next item
@@ -544,12 +544,12 @@ Public Class VBProjectItem
     ''' </summary>
     Public Function GetEventDelegateName(eventSymbol As VBSymbol, createIfNotFound As Boolean, Optional ByRef insideVB6Library As Boolean = False, Optional ByRef nsName As String = Nothing) As String
         Dim evtParams As VBSymbolCollection = eventSymbol.Parameters
-        Dim vb6Name As String = GetVB6EventDelegateName(evtParams)
-        If vb6Name.Length > 0 Then
+        Dim delegateName As String = GetVB6EventDelegateName(evtParams)
+        If delegateName.Length > 0 Then
             insideVB6Library = True
             Dim fullname As String = Types.VB6EventHandler.FullName
             nsName = fullname.Substring(0, fullname.LastIndexOf("."c))
-            Return vb6Name
+            Return delegateName
         End If
         Dim commonNsName As String = OutputCode.FormatCode("§0.§1", Me.Project.NetName, Me.Symbol.NetName)
         nsName = commonNsName
@@ -566,28 +566,28 @@ Public Class VBProjectItem
         End If
         ' No delegate exists for this signature, create one from scratch
         If createIfNotFound Then
-            vb6Name = eventSymbol.NetName & "EventHandler"
+            delegateName = eventSymbol.NetName & "EventHandler"
             If Me.GenerateEventDispatchers Then
                 ' (as part of a class)
-                Me.EventDelegates.Add(vb6Name, evtParams)
+                Me.EventDelegates.Add(delegateName, evtParams)
                 nsName = commonNsName
-            ElseIf Me.Project.EventDelegates.ContainsKey(vb6Name) Then
+            ElseIf Me.Project.EventDelegates.ContainsKey(delegateName) Then
                 ' (as part of a project): look for an available name
                 For suffix = 1 To 1000
                     Dim candidate As String = OutputCode.FormatString("§0§1EventHandler", eventSymbol.NetName, suffix, "EventHandler")
                     If Not Me.Project.EventDelegates.ContainsKey(candidate) Then
-                        vb6Name = candidate
+                        delegateName = candidate
                         Exit For
                     End If
                 Next
-                Me.Project.EventDelegates.Add(vb6Name, evtParams)
+                Me.Project.EventDelegates.Add(delegateName, evtParams)
                 nsName = Me.Project.NetName
             Else
-                Me.Project.EventDelegates.Add(vb6Name, evtParams)
+                Me.Project.EventDelegates.Add(delegateName, evtParams)
                 nsName = Me.Project.NetName
             End If
         End If
-        Return vb6Name
+        Return delegateName
     End Function
 
     Public Function GetInstancingProperty() As String
@@ -758,7 +758,7 @@ Public Class VBProjectItem
         Dim symbIndex As Integer = symbolsList.Count - 1
         Dim currSymbol As VBSymbol = symbolsList(symbIndex)
         Dim builder As New StringBuilder(Me.FileText)
-        Dim sttText As String = Nothing
+        Dim lineSnapshot As String = Nothing
         ' Statements are walked from last to first so each insertion lands after every offset
         ' still to be used and leaves earlier StartIndex values valid. Offsets are shifted by
         ' delta, the length difference between FileText and SourceCode, and every insertion gets
@@ -769,7 +769,7 @@ Public Class VBProjectItem
             Dim skipLines As Integer = 0
             ' A snapshot is taken at every statement that ends a physical line, before anything is
             ' inserted for it.
-            If stat.Delimiter = vbCrLf Then sttText = builder.ToString
+            If stat.Delimiter = vbCrLf Then lineSnapshot = builder.ToString
             Select Case stat.Keyword
                 Case "end sub", "end function", "end property"
                     ' Inserted as a full line before End Sub. For a function F(a) it is
@@ -813,7 +813,7 @@ Public Class VBProjectItem
                     ' A RaiseEvent followed by more statements on the same line restores the
                     ' snapshot. For "RaiseEvent E: Exit Sub" this drops the ExitMethod call just
                     ' inserted before Exit Sub, so such lines stay unchanged.
-                    If stat.Delimiter <> vbCrLf Then builder = New StringBuilder(sttText)
+                    If stat.Delimiter <> vbCrLf Then builder = New StringBuilder(lineSnapshot)
             End Select
             If code.Length > 0 Then
                 builder.Insert(delta - argsDelta + stat.StartIndex, code)
@@ -1213,7 +1213,7 @@ Public Class VBProjectItem
 
     Public ReadOnly Property IsPublicClass As Boolean
         Get
-            Return Me.Project.Kind <> 0 AndAlso Me.Symbol.Scope = SymbolScope.Public
+            Return Me.Project.Kind <> ProjectKind.Exe AndAlso Me.Symbol.Scope = SymbolScope.Public
         End Get
     End Property
 

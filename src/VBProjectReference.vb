@@ -365,8 +365,8 @@ Public Class VBProjectReference
     Public Shared Function CreateInteropAssembly(fileName$, guid$, version$, lcid$, prj As VBProject, ByRef piaDisplayName As String, Optional ByRef isNativeNetAssembly As Boolean = False, Optional ignorePragmas As Boolean = False) As Reflection.Assembly
         Dim typeLibCache As TypeLibInfo = New TypeLibInfo()
 
-        Dim keyFile As Boolean
-        keyFile = True
+        Dim useDefaultKeyFile As Boolean
+        useDefaultKeyFile = True
 
         Dim command$
         command = OutputCode.FormatString("""§0"" ", fileName)
@@ -376,7 +376,7 @@ Public Class VBProjectReference
         Dim pragma As VBPragma = Nothing
         If Not ignorePragmas Then
             If TranslateHelpers.ImportTypeLibPragmas.TryGetValue(Path.GetFileName(fileName), pragma) OrElse TranslateHelpers.ImportTypeLibPragmas.TryGetValue(fileName, pragma) Then
-                keyFile = False
+                useDefaultKeyFile = False
                 command = pragma.Arguments(1)
                 DebugHelpers.Trace(1, Resources.TraceUsingImportTypeLibPragma, fileName, command)
             End If
@@ -399,7 +399,7 @@ Public Class VBProjectReference
                                            Resources.CannotReplaceLibraryForAssembly,
                                            fileName, interopFileName)
                 'Resort using giving warning
-                keyFile = True
+                useDefaultKeyFile = True
                 command = OutputCode.FormatString("""§0"" ", fileName)
             End If
         End If
@@ -450,7 +450,7 @@ Public Class VBProjectReference
         If tinfo IsNot Nothing AndAlso Not String.IsNullOrEmpty(tinfo.InteropFileName) Then
             Dim interopFileName = tinfo.GetInteropFileName()
             If tinfo.AssemblyIsUpToDate() AndAlso
-               ((tinfo.TlbImpCommand = String.Empty AndAlso keyFile = True) OrElse
+               ((tinfo.TlbImpCommand = String.Empty AndAlso useDefaultKeyFile = True) OrElse
                 tinfo.TlbImpCommand = command) Then
 
                 Dim ia = AssemblyLoader.LoadFile(interopFileName, False, False)
@@ -490,7 +490,7 @@ Public Class VBProjectReference
         End If
 
         ' Create the assembly and set up the needed parameters for the command line
-        If keyFile = True Then
+        If useDefaultKeyFile = True Then
             command &= GetDefaultKeyFile()
         End If
         prj.Solution.LogInfo(Resources.ConvertingLibrary, fileName)
@@ -601,7 +601,7 @@ Public Class VBProjectReference
         typeLibCache.TypeLibFileName = DropTypelibNumber(fileName)
         typeLibCache.TypeLibNumber = GetTypeLibNumber(fileName)
         typeLibCache.InteropFileName = Path.GetFileName(assemblyName)
-        typeLibCache.TlbImpCommand = If(keyFile, String.Empty, command)
+        typeLibCache.TlbImpCommand = If(useDefaultKeyFile, String.Empty, command)
         typeLibCache.IsNativeNetAssembly = isNativeNetAssembly
         typeLibCache.TypeLibraryNamespace = TranslateHelpers.GetTypeLibraryNamespace(typeLibCache.Name)
 

@@ -54,8 +54,8 @@ Public Class VBSolution
         CheckEscapeKeyIsPressed(0)
         ' The result is capped at 100 because ProgressValue can run past ProgressSize. For
         ' example, 6100 of 6000 gives 101, which is reported as 100.
-        Dim _percentage As Integer = Math.Min(CInt(ProgressValue * 100 / ProgressSize), 100)
-        Dim args As New ParserProgressEventArgs(_percentage)
+        Dim percentage As Integer = Math.Min(CInt(ProgressValue * 100 / ProgressSize), 100)
+        Dim args As New ParserProgressEventArgs(percentage)
         RaiseEvent ParserProgress(Me, args)
         ' Cancellation unwinds as an exception up to Process or Convert, which log it and set
         ' UserCanceled.

@@ -98,7 +98,7 @@ Public Class VBStatement
 
         If Me.Column = 0 Then Return True
 
-        Dim onlySpaces As Boolean = False
+        Dim seenDigit As Boolean = False
 
         ' The scan runs backward to the line start. It allows spaces and tabs, or a run of digits
         ' that begins the line. Once a digit has been seen, any other character makes it false.
@@ -108,8 +108,8 @@ Public Class VBStatement
                     Return True
                 Case Else
                     If Char.IsDigit(Me.ProjectItem.SourceCode.Chars(i)) Then
-                        onlySpaces = True
-                    ElseIf onlySpaces Then
+                        seenDigit = True
+                    ElseIf seenDigit Then
                         Return False
                     ElseIf Not (Me.ProjectItem.SourceCode.Chars(i) = " "c OrElse Me.ProjectItem.SourceCode.Chars(i) = ChrW(9)) Then
                         Return False

@@ -80,7 +80,7 @@ Public Class VBSymbol
     End Sub
 
     Public Sub New(ByVal name As String, ByVal statement As VBStatement, ByVal parent As VBSymbol, ByVal kind As SymbolKind)
-        Me.New(name, statement, parent, kind, CType(0, SymbolScope))
+        Me.New(name, statement, parent, kind, SymbolScope.None)
     End Sub
 
     Public Sub New(ByVal name As String, ByVal statement As VBStatement, ByVal parent As VBSymbol, ByVal kind As SymbolKind, ByVal scope As SymbolScope)
@@ -93,7 +93,7 @@ Public Class VBSymbol
 
     Public Sub New(ByVal name As String, ByVal statement As VBStatement, ByVal parent As VBSymbol, ByVal kind As SymbolKind, ByVal scope As SymbolScope, ByVal modifiers As SymbolModifiers, ByVal implicitTypes() As String)
         '' se l'ambito non è specificato, applica quello di default per il tipo di simbolo
-        If CShort(scope) = 0 Then
+        If scope = SymbolScope.None Then
             Select Case kind
                 Case SymbolKind.Type, SymbolKind.Enum
                     ' UDTs are implicitly public
@@ -191,7 +191,7 @@ Public Class VBSymbol
 
     ' toglie i bit passati nel parametro bits
     Public Sub ClearModifiers(ByVal bits As SymbolModifiers)
-        Modifiers = CType((Modifiers And (Not bits)), SymbolModifiers)
+        Modifiers = Modifiers And Not bits
     End Sub
 
     Public Function Clone() As VBSymbol
@@ -297,14 +297,14 @@ Public Class VBSymbol
 
                 '' verifica se il membro ha un attributo Annotation o Name
                 Dim attr As VB6AnnotationAttribute = GetCustomAttribute(Of VB6AnnotationAttribute)(mi)
-                Dim name6Attr1 As VB6NameAttribute = GetCustomAttribute(Of VB6NameAttribute)(mi)
+                Dim nameAttr As VB6NameAttribute = GetCustomAttribute(Of VB6NameAttribute)(mi)
                 Dim netName As String = Nothing
                 Dim vb6Name As String = mi.Name
                 ' With VB6NameAttribute, the .NET member name goes to NetName and the VB6 name
                 ' becomes the symbol's Name.
-                If name6Attr1 IsNot Nothing Then
+                If nameAttr IsNot Nothing Then
                     netName = vb6Name
-                    vb6Name = name6Attr1.Name
+                    vb6Name = nameAttr.Name
                 End If
 
                 '' i campi Enum e Const sono considerati EnumItem
@@ -526,17 +526,17 @@ Public Class VBSymbol
             Dim isByRef As Boolean = False
 
             ' crea il parametro aggiuntivo
-            Dim symb As New VBSymbol(p.Name, Nothing, parentSymbol, SymbolKind.Parameter, CType(0, SymbolScope), SymbolModifiers.External) With {.NetType = p.ParameterType}
+            Dim symb As New VBSymbol(p.Name, Nothing, parentSymbol, SymbolKind.Parameter, SymbolScope.None, SymbolModifiers.External) With {.NetType = p.ParameterType}
 
             If symb.NetType.IsByRef Then
                 ' modifica il tipo e annota il parametro
                 isByRef = True
                 ' A ByRef type is T&, and GetElementType gives T.
                 symb.NetType = symb.NetType.GetElementType
-                Dim attr1 As InAttribute = GetCustomAttribute(Of InAttribute)(p)
-                Dim attr2 As OutAttribute = GetCustomAttribute(Of OutAttribute)(p)
+                Dim inAttr As InAttribute = GetCustomAttribute(Of InAttribute)(p)
+                Dim outAttr As OutAttribute = GetCustomAttribute(Of OutAttribute)(p)
                 ' marca il parametro se ha il solo attributo [Out]
-                If attr1 Is Nothing AndAlso attr2 IsNot Nothing Then symb.SetModifiers(SymbolModifiers.GraphicMethod)
+                If inAttr Is Nothing AndAlso outAttr IsNot Nothing Then symb.SetModifiers(SymbolModifiers.GraphicMethod)
             End If
 
             '' annota se è un parametro array
@@ -1060,9 +1060,9 @@ Public Class VBSymbol
 
             '' tipi .NET
             Dim netTypeName As String = GetNetTypeName(Nothing)
-            Dim re As Match = Regex.Match(declarationText, "\bAs\s+(?<type>Byte|Boolean|Short|Integer|Long|Single|Double|Decimal|Date|String|Object)\b", RegexOptions.IgnoreCase)
-            If re.Success Then
-                netTypeName = re.Groups("type").Value
+            Dim asMatch As Match = Regex.Match(declarationText, "\bAs\s+(?<type>Byte|Boolean|Short|Integer|Long|Single|Double|Decimal|Date|String|Object)\b", RegexOptions.IgnoreCase)
+            If asMatch.Success Then
+                netTypeName = asMatch.Groups("type").Value
             End If
             Select Case netTypeName.ToLower
                 Case "byte", "short", "integer", "long", "single", "double", "decimal"
@@ -2552,7 +2552,7 @@ Public Class VBSymbol
             AndAlso Me.GetBooleanPragma("inferscalar", False) _
         Then
             Dim tokenName As String = "\b" & Name & "\b"
-            Dim scalaToken As String = tokenName & "[\.\(!]"
+            Dim memberAccessPattern As String = tokenName & "[\.\(!]"
             Dim prjItem As VBProjectItem = Parent.Statement.ProjectItem
             For k As Integer = Parent.Statement.StatementIndex + 1 To prjItem.Statements.Count - 1
                 Dim stat As VBStatement = prjItem.Statements(k)
@@ -2568,7 +2568,7 @@ Public Class VBSymbol
                     If Regex.IsMatch(code, tokenName, RegexOptions.IgnoreCase) Then
                         ' Member access, indexing or a bang after the name means the value is used
                         ' as an object or array.
-                        If Regex.IsMatch(code, scalaToken, RegexOptions.IgnoreCase) Then
+                        If Regex.IsMatch(code, memberAccessPattern, RegexOptions.IgnoreCase) Then
                             Return False
                         End If
                         For Each arg As VBArgument In stat.Arguments
@@ -2939,11 +2939,11 @@ Public Class VBSymbol
     End Function
 
     Public Function TranslateEvent(ByVal eventName As String) As String
-        Dim newName As String = GetTextPragma("translateevents", String.Empty)
-        If newName.Length > 0 Then
+        Dim translateEventsText As String = GetTextPragma("translateevents", String.Empty)
+        If translateEventsText.Length > 0 Then
             ' Takes the text after "eventName=" up to the next word boundary. For example, with
             ' "Click=Tap", Click becomes Tap.
-            Dim m As Match = Regex.Match(newName, "\b" & eventName & "=(?<newname>.+?)\b", RegexOptions.IgnoreCase)
+            Dim m As Match = Regex.Match(translateEventsText, "\b" & eventName & "=(?<newname>.+?)\b", RegexOptions.IgnoreCase)
             If m.Success Then eventName = m.Groups("newname").Value
         End If
         Return eventName

@@ -107,22 +107,22 @@ Public Class VBWarning
    Public Shared Function GetText(ByVal warningID As VB6WarningID, ByVal ParamArray arguments As Object()) As String
       Dim name As String = warningID.ToString
       ' The template is a Shared field of VB6WarningMessages named exactly like the enum member.
-      Dim message As String = String.Format(Types.VB6WarningMessages.GetField(name, CType(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static, Reflection.BindingFlags)).GetValue(Nothing).ToString, arguments)
+      Dim message As String = String.Format(Types.VB6WarningMessages.GetField(name, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static).GetValue(Nothing).ToString, arguments)
       ' The low four bits of the ID encode the WarningKind.
       Dim warningKind As WarningKind = CType(warningID And &HF, WarningKind)
-      Dim warningHeader As String = Types.VBWarning.GetField(warningKind.ToString & "Text", CType(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static, Reflection.BindingFlags)).GetValue(Nothing).ToString
+      Dim warningHeader As String = Types.VBWarning.GetField(warningKind.ToString & "Text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing).ToString
       ' "X" on an Int32 enum pads to 8 digits, so &amp;H412 becomes "00000412" and Substring(4)
       ' keeps "0412".
       Return String.Format("{0} (#{1}): {2}", warningHeader, warningID.ToString("X").Substring(4), message)
    End Function
 
    Public Shared Function GetText(ByVal warningID As Object, ByVal ParamArray arguments As Object()) As String
-      Dim tt As Type = warningID.GetType
+      Dim idType As Type = warningID.GetType
       ' The message type is found in the same assembly by replacing "WarningID" with
       ' "WarningMessages" in the enum's full name; templates use §n placeholders.
-      Dim ttTarget As Type = tt.Assembly.GetType(tt.FullName.Replace("WarningID", "WarningMessages"))
+      Dim messagesType As Type = idType.Assembly.GetType(idType.FullName.Replace("WarningID", "WarningMessages"))
       Dim name As String = warningID.ToString
-      Dim message As String = OutputCode.FormatCode(ttTarget.GetField(name, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static).GetValue(Nothing).ToString, arguments)
+      Dim message As String = OutputCode.FormatCode(messagesType.GetField(name, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static).GetValue(Nothing).ToString, arguments)
       Dim warningValue As Integer = CInt(warningID)
       Dim warningKind As WarningKind = CType(warningValue And &HF, WarningKind)
       Dim warningHeader As String = Types.VBWarning.GetField(warningKind.ToString & "Text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing).ToString

@@ -37,8 +37,8 @@ Friend Module OutputCode
         ' CrLf. Otherwise the text continues the current line. Labels are never indented.
         If sb.Length < 2 OrElse sb(sb.Length - 2) = ControlChars.Cr AndAlso sb(sb.Length - 1) = ControlChars.Lf Then
 
-            Dim p = ParseHelpers.CheckLabel(codeLine)
-            If Not p Then sb.Append(indentText)
+            Dim isLabel = ParseHelpers.CheckLabel(codeLine)
+            If Not isLabel Then sb.Append(indentText)
 
         End If
         sb.Append(codeLine)
