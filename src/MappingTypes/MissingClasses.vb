@@ -423,7 +423,7 @@ End Class
 Public Class VB6WLFrame
 End Class
 
-<VB6Object("MSWLEss.WLHScroll", MappingType:=GetType(VB6HScrollBar))>
+<VB6Object("MSWLess.WLHScroll", MappingType:=GetType(VB6HScrollBar))>
 Public Class VB6WLHScroll
 End Class
 
