@@ -321,24 +321,29 @@ Partial Public Module TranslateHelpers
                         bmp.Save(ms, ImageFormat.Bmp)
                         ' When an icon is wanted, the BMP data is dropped and the result holds the
                         ' icon bytes instead.
-                        If convertToIcon Then
-                            Dim hIcon As IntPtr = bmp.GetHicon()
-                            Try
-                                Using ico As Icon = Icon.FromHandle(hIcon)
-                                    ms = New MemoryStream()
-                                    ico.Save(ms)
-                                End Using
-                            Finally
-                                DestroyIcon(hIcon)
-                            End Try
-                        End If
-                        bytes = ms.ToArray()
+                        bytes = If(convertToIcon, GetIconBytes(bmp), ms.ToArray())
                     End Using
                 End Using
             End Using
             Return True
         Catch ex As Exception
             Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The bitmap saved as an icon. The Icon does not own the HICON that GetHicon creates, so it
+    ''' is destroyed here.
+    ''' </summary>
+    Private Function GetIconBytes(bmp As Bitmap) As Byte()
+        Dim hIcon As IntPtr = bmp.GetHicon()
+        Try
+            Using ico As Icon = Icon.FromHandle(hIcon), ms As New MemoryStream()
+                ico.Save(ms)
+                Return ms.ToArray()
+            End Using
+        Finally
+            DestroyIcon(hIcon)
         End Try
     End Function
 
@@ -388,16 +393,7 @@ Partial Public Module TranslateHelpers
                     If bmp Is Nothing Then
                         Return False
                     End If
-                    Dim hIcon As IntPtr = bmp.GetHicon()
-                    Try
-                        Using ico As Icon = Icon.FromHandle(hIcon)
-                            Dim ms As New MemoryStream()
-                            ico.Save(ms)
-                            bytes = ms.ToArray()
-                        End Using
-                    Finally
-                        DestroyIcon(hIcon)
-                    End Try
+                    bytes = GetIconBytes(bmp)
                 End If
             End Using
             Return True
