@@ -947,8 +947,6 @@ Public Class VBProjectItem
             Else
                 ' Would need a better parser here
                 builder.Append("' NÃO É POSSÍVEL EXCLUIR INSTRUÇÕES A PARTIR DESTE PONTO" & vbCrLf)
-                builder.Append(text.Substring(index))
-                index = text.Length
                 Exit For
             End If
         Next mt
