@@ -424,9 +424,9 @@ Partial Public Class CodeGenerator
 
     'Verifica se o metodo esta vazio (sub/function/property let/set sem statement)
     Private Function MethodCanBeIgnored(statIndex As Integer, ByVal acceptAssignmentsToFields As Boolean) As Boolean
-        ' Returns True only if the body reaches "end sub", "end function" or "end property" through remarks, empty
-        ' statements and assignments to this class's own fields. Any other statement makes it
-        ' False.
+        ' Returns True only if the body reaches "end sub", "end function" or "end property"
+        ' through remarks, empty statements and assignments to this class's own fields. Any other
+        ' statement makes it False.
         Dim i As Integer, stat As VBStatement, keywd As String
         For i = statIndex + 1 To _projectItem.Statements.Count - 1
             stat = _projectItem.Statements(i)
@@ -559,8 +559,8 @@ Partial Public Class CodeGenerator
             EmitCode("§0§1:§nIf §2.Count = 0 Then Err.Raise(3)§nSelect Case §2.Pop()§n", _labelPrefix, ReturnHandlerName, ReturnStackName)
             For labelNumber = 1 To _returnLabelCount
                 Dim returnLabelText As String = _labelPrefix & ReturnLabelName & labelNumber.ToString
-                ' Only return labels actually generated, with value MigrationMode.On in _generatedLabels, get a
-                ' Case.
+                ' Only return labels actually generated, with value MigrationMode.On in
+                ' _generatedLabels, get a Case.
                 If _generatedLabels.ContainsKey(returnLabelText) AndAlso _
                             _generatedLabels(returnLabelText) = MigrationMode.On Then
                     EmitCode("§tCase §0: GoTo §1§n", labelNumber, returnLabelText)

@@ -563,8 +563,8 @@ RenderTypeName:
 #Region "Emissão de código e delegates"
     ' Emite o texto no código gerado, comentando-o se o bloco atual estiver em modo de comentário
     Private Sub EmitCode(ByVal text As String, ByVal ParamArray args() As Object)
-        ' Nothing is written when output is Off or the block mode is MigrationMode.On. In remark mode the
-        ' text is formatted before the comment prefix is added.
+        ' Nothing is written when output is Off or the block mode is MigrationMode.On. In remark
+        ' mode the text is formatted before the comment prefix is added.
         If _outputMode <> MigrationMode.Off AndAlso _currentBlockRemoveMode <> MigrationMode.On Then
             If _outputMode = MigrationMode.Remarks OrElse _currentBlockRemoveMode = MigrationMode.Remarks OrElse _remarkMethodBody Then
                 text = OutputCode.FormatCode(text, args)
@@ -610,8 +610,8 @@ RenderTypeName:
             _pendingIconWarning = False
         End If
 
-        ' Warnings are written only in output mode MigrationMode.On for a statement that is neither ignored
-        ' nor remarked. Otherwise they are discarded, because the buffer is always emptied.
+        ' Warnings are written only in output mode MigrationMode.On for a statement that is neither
+        ' ignored nor remarked. Otherwise they are discarded, because the buffer is always emptied.
         If _pendingWarnings.Length > 0 Then
             If _outputMode = MigrationMode.On AndAlso Not _ignoreNextStatement AndAlso Not _remarkMethodBody Then
                 If _pendingColonDelimiter Then EmitCode("§n")

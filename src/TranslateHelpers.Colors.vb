@@ -6,9 +6,9 @@ Partial Module TranslateHelpers
         ' Handle alpha channel
         If value.Length = 10 AndAlso value.StartsWith("&H00") Then
             ' A 10-character literal starting with &H00 carries eight hex digits with a zero top
-            ' byte. Dropping that byte and any leading zeros lets it match the cases below, e.g. "&H00FF0000"
-            ' becomes "&HFF0000" (blue). value must not be Nothing, since the Length check above
-            ' would throw.
+            ' byte. Dropping that byte and any leading zeros lets it match the cases below, e.g.
+            ' "&H00FF0000" becomes "&HFF0000" (blue). value must not be Nothing, since the Length
+            ' check above would throw.
             value = "&H" & value.Substring(4).TrimStart("0"c)
             If value = "&H" Then value = "&H0"
         End If

@@ -10,8 +10,8 @@ Namespace Mirrors
         <VB6ObjectAttribute("VBA._HiddenModule")>
         Public Class _HiddenModule
             ''' <summary>
-            ''' The warning ID argument is VB6WarningID.InputBMayNotWork (4132), which is attached to every translation of
-            ''' InputB to InputB6.
+            ''' The warning ID argument is VB6WarningID.InputBMayNotWork (4132), which is attached to
+            ''' every translation of InputB to InputB6.
             ''' </summary>
             <VB6TranslateAttribute("InputB6", VB6WarningID.InputBMayNotWork)>
             Public Function InputB(ByVal Number As Integer, ByVal FileNumber As Integer) As String
