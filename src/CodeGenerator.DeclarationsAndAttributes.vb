@@ -299,7 +299,7 @@ Partial Public Class CodeGenerator
 
                         ' The native declaration is renamed to Name_Private and made Private.
                         ' Access modifiers are removed only when Declare follows them.
-                        methodDeclare = Regex.Replace(methodDeclare, "\b" & declareSymbol.Name & "\b\s+Lib", declareSymbol.Name & "_Private Lib", RegexOptions.IgnoreCase)
+                        methodDeclare = Regex.Replace(methodDeclare, "\b" & fixedParamDeclareSymbol.Name & "\b\s+Lib", fixedParamDeclareSymbol.Name & "_Private Lib", RegexOptions.IgnoreCase)
                         methodDeclare = "Private " & Regex.Replace(methodDeclare, "\b(Public|Friend|Private)\b(?=.+\bDeclare\b)", String.Empty, RegexOptions.IgnoreCase)
                         ' The Alias is inserted just before the parameter list, so the renamed
                         ' Private declaration still binds to the public overload name.
